@@ -1,0 +1,1106 @@
+Partial Friend NotInheritable Class GameScreen2
+    'data
+    Private vv_logo As System.Drawing.Bitmap
+    Private vv_logo_poloha As Point
+    Private vd_mys_plus As Integer
+    'poloha
+    Private vd_mys_poloha As Point
+    Private vd_mys_stav As System.Windows.Forms.MouseButtons
+    Private vd_mys_posledny_stav As System.Windows.Forms.MouseButtons
+    Private vx_stranka As Localization.Screen = Localization.Screen.Obchod
+    ''' <summary>
+    ''' scoreBrushes gives the colour for each high-score row by row index. It has 13 entries.
+    ''' </summary>
+    Private scoreBrushes As Brush() = {Brushes.Gold, Brushes.Wheat, Brushes.NavajoWhite, Brushes.Moccasin, _
+        Brushes.BlanchedAlmond, Brushes.PapayaWhip, Brushes.Cornsilk, Brushes.LightYellow, Brushes.Ivory, _
+        Brushes.Snow, Brushes.Snow, Brushes.Snow, Brushes.Snow}
+    'panel message
+    Private vd_msgbox_sirka_center As Integer
+    Private vj_msgBox_vyska_center As Integer
+    Private vl_msgbox_sirka As Integer
+    Private vm_msgbox_vyska As Integer
+    Private vn_msgBox_osloveni_posun As Integer
+    Private vo_msgBox_osloveni_vyska As Integer
+    Private vp_msgBox_text_posun As Integer
+    Private vq_msgBox_text_vyska As Integer
+    Private vr_msgBox_moznost_posun As Integer
+    Private vs_msgBox_moznost_vyska As Integer
+    Private vd_msgbox_text As String
+    Private vd_msgbox_osloveni As String
+    Private vd_msgbox_typ As MsgBoxStyle
+    Private vg_font_menu_mensie As Font
+    Private ve_msgbox_stin As Brush
+    Private vf_msgbox_stav As Localization.GameStatus
+    'menu
+    Private mainMenuItems As Localization.MenuAction() = {Localization.MenuAction.NewGame, Localization.MenuAction.Load, _
+        Localization.MenuAction.Save, Localization.MenuAction.Score, Localization.MenuAction.Quit}
+    ''' <summary>
+    ''' Exactly one entry starts True. The quit menu starts on No.
+    ''' </summary>
+    Private mainMenuSelected As Boolean() = {True, False, False, False, False}
+    Private quitMenuItems As Localization.MenuAction() = {Localization.MenuAction.QuitYes, Localization.MenuAction.QuitNo}
+    Private quitMenuSelected As Boolean() = {False, True}
+    Private bankItems As Localization.MenuAction() = {Localization.MenuAction.SellAll, Localization.MenuAction.SellPT, _
+        Localization.MenuAction.SellAU, Localization.MenuAction.SellAG, Localization.MenuAction.SellDiam}
+    Private bankSelected As Boolean() = {True, False, False, False, False}
+    Private shopItems As Localization.MenuAction() = {Localization.MenuAction.BuyLopata, Localization.MenuAction.BuyKrompac, _
+        Localization.MenuAction.BuyVrtak, Localization.MenuAction.BuyFakla, Localization.MenuAction.BuyLampa, _
+        Localization.MenuAction.BuyVedro, Localization.MenuAction.BuyDynamit, Localization.MenuAction.BuyElevator}
+    Private shopSelected As Boolean() = {True, False, False, False, False, False, False, False}
+    Private hospitalItems As Localization.MenuAction() = {Localization.MenuAction.NemUplne, Localization.MenuAction.HospitalDay, _
+        Localization.MenuAction.NemOper}
+    Private hospitalSelected As Boolean() = {True, False, False}
+    Private barItems As Localization.MenuAction() = {Localization.MenuAction.BarMimi, Localization.MenuAction.BarPivo, _
+        Localization.MenuAction.BarNoc, Localization.MenuAction.BarMaso, Localization.MenuAction.BarCondom}
+    Private barSelected As Boolean() = {True, False, False, False, False}
+    Private brushEnabled As Brush = Brushes.DeepSkyBlue
+    Private brushSelected As Brush = Brushes.LimeGreen
+    Private brushDisabled As Brush = Brushes.DimGray
+    Private brushSelectedDisabled As Brush = Brushes.DarkGray
+    'ceny
+    Private silverPrice As Integer
+    Private goldPrice As Integer
+    Private platinumPrice As Integer
+    'statické
+    Private currentFont As Font
+    Private ve_font_nadpis As Font
+    Private vf_font_menu_vetsie As Font
+    Private vh_msgBox_stred As StringFormat
+    Private formatLeft As StringFormat
+    Private formatRight As StringFormat
+    Private lineHeight As Integer
+    Private menuTop As Integer
+    Private saveExists As Boolean
+
+    Friend Sub New()
+        vh_msgBox_stred = New StringFormat()
+        vh_msgBox_stred.Alignment = StringAlignment.Center
+        ' NoClip lets text draw past its layout rectangle instead of being cut off.
+        vh_msgBox_stred.FormatFlags = StringFormatFlags.NoClip
+        formatLeft = New StringFormat()
+        formatLeft.Alignment = StringAlignment.Near
+        formatLeft.FormatFlags = StringFormatFlags.NoClip
+        formatRight = New StringFormat()
+        formatRight.Alignment = StringAlignment.Far
+        formatRight.FormatFlags = StringFormatFlags.NoClip
+        ' Fonts are sized in pixels, so the layout on the 1008 × 820 surface does not depend on
+        ' screen DPI.
+        ve_font_nadpis = New Font(GameModule.FontCollection.Families(0), 50, FontStyle.Regular, GraphicsUnit.Pixel)
+        vf_font_menu_vetsie = New Font(GameModule.FontCollection.Families(0), 32, FontStyle.Regular, GraphicsUnit.Pixel)
+        vg_font_menu_mensie = New Font(GameModule.FontCollection.Families(0), 18, FontStyle.Regular, GraphicsUnit.Pixel)
+        ' Menu rows are 1.5 × the height of the 32 px font. A Height of 37 gives CInt(55.5), which
+        ' rounds to 56.
+        lineHeight = CInt(vf_font_menu_vetsie.Height * 1.5)
+    End Sub
+    'logika
+    Private Sub CheckScreenChange()
+        'spracujem zmenu
+        If vx_stranka = Localization.CurrentScreen Then Exit Sub
+        Select Case Localization.CurrentScreen
+            Case Localization.Screen.Logo : EnterLogo()
+            ' MainMenu and MenuQuit share one Enter step, so moving between them rereads
+            ' saveExists.
+            Case Localization.Screen.MainMenu, Localization.Screen.MenuQuit : EnterMainMenu()
+            Case Localization.Screen.Game
+            Case Localization.Screen.Banka : EnterBank()
+            Case Localization.Screen.Bar : EnterBar()
+            Case Localization.Screen.Nemocnica : EnterHospital()
+            Case Localization.Screen.Obchod : EnterShop()
+            Case Localization.Screen.TopScore : EnterTopScore()
+            Case Localization.Screen.Koniec : EnterEnding()
+            Case Else
+                Localization.LogAndShowMessage(String.Format(StringResolver.GetString(258556510), Localization.CurrentScreen.ToString), MsgBoxStyle.Critical, True)
+        End Select
+        ' This is recorded even for an unknown screen, so its error is reported once rather than
+        ' on every frame.
+        vx_stranka = Localization.CurrentScreen
+    End Sub
+    Friend Sub RunFrame()
+        'hlavne vstupy/vystupy
+        Dim vk_fps_tieni_ms As Integer
+
+        Dim vk_ms As Integer
+        vk_ms = Environment.TickCount
+        ' Static keeps the last frame time across calls. Starting at 0 lets the first call draw at
+        ' once.
+        Static vh_fps_tieni_ms As Integer = 0
+        ' Frames run only when more than 66 ms have passed since the last one, which is at most
+        ' about 15 per second. Calls in between just sleep 1 ms.
+        If vk_ms > vh_fps_tieni_ms + 66 Then
+            vh_fps_tieni_ms = vk_ms
+            vk_fps_tieni_ms = Localization.Session.pv()
+            ' Mouse state is read before the screen change and drawing, so this frame's hit tests
+            ' and click detection use fresh input.
+            UpdateMouse(Localization.Session.pa, Localization.Session.pb)
+            ' The screen change is handled before drawing, so the Enter step sets currentFont,
+            ' prices and saveExists before the new screen is first drawn.
+            CheckScreenChange()
+            Localization.Session.pp().Clear(Color.Black)
+            Select Case Localization.CurrentScreen
+                Case Localization.Screen.Logo : DrawLogo()
+                Case Localization.Screen.MainMenu : DrawMainMenu()
+                Case Localization.Screen.MenuQuit : DrawQuitMenu()
+                Case Localization.Screen.Game : DrawGame()
+                Case Localization.Screen.Banka : DrawBank()
+                Case Localization.Screen.Bar : DrawBar()
+                Case Localization.Screen.Nemocnica : DrawHospital()
+                Case Localization.Screen.Obchod : DrawShop()
+                Case Localization.Screen.TopScore : DrawTopScore()
+                Case Localization.Screen.Koniec : DrawEnding()
+                Case Else
+                    Localization.LogAndShowMessage(String.Format(StringResolver.GetString(258556526), Localization.CurrentScreen.ToString), MsgBoxStyle.Critical, True)
+            End Select
+            If Localization.UseFallback Then
+                Localization.Session.pp().DrawString( _
+                    StringResolver.GetString(258556473) & CStr(vk_fps_tieni_ms), vf_font_menu_vetsie, _
+                    Brushes.Yellow, 10, 10)
+            End If
+            ' The panel is drawn last so it covers the screen, and only while IsInitialized is
+            ' True.
+            If Localization.IsInitialized Then vk_msgbox_vykresli()
+            Localization.Session.pq()
+            ' Pending window messages are processed between frames.
+            Application.DoEvents()
+        Else
+            System.Threading.Thread.Sleep(1)
+        End If
+    End Sub
+    '========================
+    'msbBox logika
+    '========================
+    Friend Sub ShowDialog(ByVal vk_text As String, ByVal vk_osloveni As String, _
+    ByVal vk_typ As MsgBoxStyle, ByVal vk_vysledok_ak_typ As Localization.GameStatus)
+        'zobrazí MsgBox panel ako vstup do nasej hry
+        vd_msgbox_text = vk_text
+        vd_msgbox_osloveni = vk_osloveni
+        vd_msgbox_typ = vk_typ
+        If vk_typ = MsgBoxStyle.Critical Then
+            ve_msgbox_stin = Brushes.Tomato
+        ElseIf vk_typ = MsgBoxStyle.Exclamation Then
+            ve_msgbox_stin = Brushes.Gold
+        Else
+            ve_msgbox_stin = Brushes.LightSkyBlue
+        End If
+        vf_msgbox_stav = vk_vysledok_ak_typ
+        'pocita size
+        Dim vk_text_radky() As String
+        vk_text_radky = Split(vk_text, StringResolver.GetString(258563470))
+        Dim vk_radky_pocet As Integer = vk_text_radky.Length
+        'velkost
+        Dim vk_sirka_pixels As Integer
+        For vk_index As Integer = 0 To UBound(vk_text_radky)
+            Dim vk_size As SizeF
+            vk_size = Localization.Session.pp().MeasureString(vk_text_radky(vk_index), vg_font_menu_mensie)
+            If vk_size.Width > vk_sirka_pixels Then vk_sirka_pixels = CInt(vk_size.Width)
+        Next
+        'rozmer panelu pre text
+        vl_msgbox_sirka = vk_sirka_pixels + 60
+        ' In VB the = comparison treats Nothing as equal to String.Empty. So with no addressee,
+        ' its row takes no space.
+        If vd_msgbox_osloveni = String.Empty Then
+            vn_msgBox_osloveni_posun = 0 : vo_msgBox_osloveni_vyska = 0
+        Else
+            vn_msgBox_osloveni_posun = 10 : vo_msgBox_osloveni_vyska = vg_font_menu_mensie.Height
+        End If
+        vp_msgBox_text_posun = vn_msgBox_osloveni_posun + vo_msgBox_osloveni_vyska + 20
+        ' Panel layout is measured from the panel top. With an addressee it runs: addressee at 10,
+        ' its height H, a 20 gap, n text lines of H each, a 30 gap, a button 1.5H tall, then a 15
+        ' bottom margin. For example, H = 20 and n = 2 give text at 50, the button at 120 and a
+        ' total height of 165.
+        vq_msgBox_text_vyska = vk_radky_pocet * vg_font_menu_mensie.Height
+        vr_msgBox_moznost_posun = vp_msgBox_text_posun + vq_msgBox_text_vyska + 30
+        vs_msgBox_moznost_vyska = CInt(vg_font_menu_mensie.Height * 1.5)
+        'celkovy rozmer panelu
+        vm_msgbox_vyska = vr_msgBox_moznost_posun + vs_msgBox_moznost_vyska + 15
+        'stred obrazovky
+        vd_msgbox_sirka_center = CInt((1008 - vl_msgbox_sirka) / 2)
+        vj_msgBox_vyska_center = CInt((820 - vm_msgbox_vyska) / 2)
+        'obsah
+        vn_msgBox_osloveni_posun = vn_msgBox_osloveni_posun + vj_msgBox_vyska_center
+        vp_msgBox_text_posun = vp_msgBox_text_posun + vj_msgBox_vyska_center
+        vr_msgBox_moznost_posun = vr_msgBox_moznost_posun + vj_msgBox_vyska_center
+
+        ' Critical and Exclamation messages also go to LogAndShowMessage. Other styles are only
+        ' shown in the panel.
+        If vd_msgbox_typ = MsgBoxStyle.Critical Or vd_msgbox_typ = MsgBoxStyle.Exclamation Then
+            'nepotrebuje result
+            Localization.LogAndShowMessage(vk_text, vd_msgbox_typ, False)
+        End If
+        ' The flag is set only after every layout field is computed, so the panel is never drawn
+        ' half laid out. It also stops menu hit-testing in DrawMenuItem.
+        Localization.IsInitialized = True
+    End Sub
+    Private Sub vk_msgbox_vykresli()
+        'vykresli msgbox modalneho zobrazenia
+
+        Localization.Session.pp().FillRectangle(New Pen(Color.FromArgb(200, Color.Black)).Brush, _
+            0, 0, 1008, 820)
+        Localization.Session.pp().FillRectangle( _
+            New Pen(Color.FromArgb(60, 60, 60)).Brush, vd_msgbox_sirka_center, _
+            vj_msgBox_vyska_center, vl_msgbox_sirka, vm_msgbox_vyska)
+        Localization.Session.pp().DrawRectangle( _
+            Pens.Gold, vd_msgbox_sirka_center, vj_msgBox_vyska_center, vl_msgbox_sirka, vm_msgbox_vyska)
+
+        'osloveni ak existuje
+        Dim vk_rectangle As Rectangle
+        If vd_msgbox_osloveni = String.Empty Then
+        Else
+            vk_rectangle = New Rectangle( _
+                vd_msgbox_sirka_center, vn_msgBox_osloveni_posun, vl_msgbox_sirka, vg_font_menu_mensie.Height)
+            Localization.Session.pp().DrawString( _
+                vd_msgbox_osloveni, vg_font_menu_mensie, ve_msgbox_stin, vk_rectangle, vh_msgBox_stred)
+        End If
+
+        'text
+        vk_rectangle = New Rectangle( _
+            vd_msgbox_sirka_center, vp_msgBox_text_posun, vl_msgbox_sirka, vq_msgBox_text_vyska)
+        Localization.Session.pp().DrawString( _
+            vd_msgbox_text, vg_font_menu_mensie, Brushes.White, vk_rectangle, vh_msgBox_stred)
+
+        'button vysledok
+        vk_rectangle = New Rectangle( _
+            CInt(vd_msgbox_sirka_center + (vl_msgbox_sirka - 100) / 2), vr_msgBox_moznost_posun, _
+            100, vs_msgBox_moznost_vyska)
+
+        If vk_rectangle.Contains(vd_mys_poloha) Then
+            Localization.Session.pp().FillRectangle( _
+                Pens.LightGray.Brush, vk_rectangle)
+
+            ' Confirms on release over the button, the same click rule the menus use.
+            If vd_mys_stav = MouseButtons.None Then _
+                If vd_mys_posledny_stav = MouseButtons.Left Then ConfirmDialog()
+
+        Else
+            Localization.Session.pp().FillRectangle( _
+                Pens.DarkGray.Brush, vk_rectangle)
+        End If
+        Localization.Session.pp().DrawRectangle(Pens.White, vk_rectangle)
+        ' Centres the label vertically in the button. A button 30 tall and a font 20 tall shift it
+        ' down by 5.
+        vk_rectangle.Y = vk_rectangle.Y + CInt((vs_msgBox_moznost_vyska / 2) - (vg_font_menu_mensie.Height / 2))
+        Localization.Session.pp().DrawString( _
+            Localization.Translate(StringResolver.GetString(258561842)), vg_font_menu_mensie, Brushes.Black, vk_rectangle, vh_msgBox_stred)
+    End Sub
+    Friend Sub ConfirmDialog()
+        'vykona ho ak bude ok
+        Localization.IsInitialized = False
+        If vf_msgbox_stav <> Localization.GameStatus.None Then
+            'ak je vysledok pouzity
+            Localization.DefaultDifficulty = vf_msgbox_stav
+            GameModule.CheckGameState()
+        End If
+        'dam zvuk
+        GameModule.PlaySound(Localization.SoundEffect.MenuClick, False)
+    End Sub
+    Friend Sub UpdateMouse(ByVal mys As Point, ByVal mys_tlacidla As MouseButtons)
+        vd_mys_poloha = mys
+        ' The previous button state must be saved before it is overwritten. A click is recognised
+        ' everywhere as previous = Left and current = None. Both buttons held together do not
+        ' equal Left, so that does not count as a click.
+        vd_mys_posledny_stav = vd_mys_stav
+        vd_mys_stav = mys_tlacidla
+        If vd_mys_posledny_stav = MouseButtons.Left Then
+            If vd_mys_stav = MouseButtons.None Then
+                Select Case Localization.CurrentScreen
+                    Case Localization.Screen.Logo : Localization.CurrentScreen = Localization.Screen.MainMenu
+                End Select
+            End If
+        End If
+    End Sub
+    Private Sub vd_plus_vynuluj()
+        'vynuluje plus zaznam zo spracovania steberka
+        If vd_mys_plus <> 0 Then GameModule.Player._offset += vd_mys_plus
+        ' The pending delta is added once and then cleared. The clamp to 0..106 runs on every game
+        ' frame, so changes from ApplyMiniGameResult are also clamped at the next DrawGame.
+        If GameModule.Player._offset < 0 Then GameModule.Player._offset = 0 Else If GameModule.Player._offset > 106 Then GameModule.Player._offset = 106
+        vd_mys_plus = 0
+    End Sub
+    Friend Sub ApplyMiniGameResult()
+        Dim target As Integer = 10
+        Dim x As Integer
+        Dim y As Integer
+        GameModule.Game.GetPosition(x, y)
+        If y < target Then
+            ' Both branches add y - 10 to _offset. For example, y = 7 gives -3 and y = 14 gives
+            ' +4.
+            GameModule.Player._offset -= (target - y)
+        Else
+            GameModule.Player._offset += (y - target)
+        End If
+    End Sub
+    Friend Sub SetPendingDelta(ByVal delta As Integer)
+        vd_mys_plus = delta
+    End Sub
+    Private Sub DrawGame()
+        ' Applied before rendering, so this frame already shows the new offset.
+        vd_plus_vynuluj()
+        GameModule.Player.Render()
+        GameModule.Game.Refresh()
+        GameModule.Settings.cv()
+    End Sub
+    '=========================
+    'banka
+    '=========================
+    Friend Sub EnterBank()
+        currentFont = vf_font_menu_vetsie
+        ' Prices are drawn once per bank visit and stay fixed while the bank screen is shown.
+        ' Sales use the same values.
+        GeneratePrices()
+        If GameModule.Game._money > 0 Then
+            ' With money of zero or less, InitialOffset keeps its previous value.
+            Localization.InitialOffset = -Localization.Session.pw(1, 100)
+        End If
+    End Sub
+    Private Sub DrawBank()
+        Dim brush As Brush = Nothing
+        Dim rect As New Rectangle(0, 20, 1008, currentFont.Height)
+        Localization.Session.pp().DrawString(Localization.Translate(StringResolver.GetString(258556453)), currentFont, Brushes.PaleGoldenrod, rect, vh_msgBox_stred)
+        rect.Y += 50
+        Localization.Session.pp().DrawString(Localization.Translate(StringResolver.GetString(258556636)), currentFont, Brushes.DarkGoldenrod, rect, vh_msgBox_stred)
+        rect.Y += 30
+        Localization.Session.pp().DrawString(Localization.Translate(StringResolver.GetString(258556546)), currentFont, Brushes.DarkGoldenrod, rect, vh_msgBox_stred)
+        rect.Y += CInt(lineHeight * 1.5)
+        Localization.Session.pp().DrawString(String.Format(Localization.Translate(StringResolver.GetString(258556236)), platinumPrice, goldPrice, silverPrice), currentFont, Brushes.White, rect, vh_msgBox_stred)
+        rect.Y += lineHeight
+        Localization.Session.pp().DrawString(String.Format(Localization.Translate(StringResolver.GetString(258556173)), _
+            GameModule.Game._platinumCount, GameModule.Game._goldCount, GameModule.Game._silverCount, GameModule.Game._diamondCount), _
+            currentFont, Brushes.White, rect, vh_msgBox_stred)
+        rect.Y += lineHeight
+        Localization.Session.pp().DrawString(String.Format(Localization.Translate(StringResolver.GetString(258556406)), _
+            platinumPrice * GameModule.Game._platinumCount, goldPrice * GameModule.Game._goldCount, silverPrice * GameModule.Game._silverCount), _
+            currentFont, Brushes.White, rect, vh_msgBox_stred)
+        rect.Y += CInt(lineHeight * 1.5)
+        ' DrawMenuItem returns True only after it has run the item's action. The rest of this
+        ' frame is skipped because that action may have changed money, counts or the current
+        ' screen.
+        If DrawMenuItem(Localization.MenuAction.SellAll, brush, rect) Then Exit Sub
+        Localization.Session.pp().DrawString(Localization.Translate(StringResolver.GetString(258556338)), currentFont, brush, rect, vh_msgBox_stred)
+        rect.Y += lineHeight
+        If DrawMenuItem(Localization.MenuAction.SellPT, brush, rect) Then Exit Sub
+        Localization.Session.pp().DrawString(Localization.Translate(StringResolver.GetString(258555985)), currentFont, brush, rect, vh_msgBox_stred)
+        rect.Y += lineHeight
+        If DrawMenuItem(Localization.MenuAction.SellAU, brush, rect) Then Exit Sub
+        Localization.Session.pp().DrawString(Localization.Translate(StringResolver.GetString(258555980)), currentFont, brush, rect, vh_msgBox_stred)
+        rect.Y += lineHeight
+        If DrawMenuItem(Localization.MenuAction.SellAG, brush, rect) Then Exit Sub
+        Localization.Session.pp().DrawString(Localization.Translate(StringResolver.GetString(258556007)), currentFont, brush, rect, vh_msgBox_stred)
+        rect.Y += lineHeight
+        If DrawMenuItem(Localization.MenuAction.SellDiam, brush, rect) Then Exit Sub
+        Localization.Session.pp().DrawString(Localization.Translate(StringResolver.GetString(258555904)), currentFont, brush, rect, vh_msgBox_stred)
+        GameModule.Settings.cv()
+    End Sub
+    Private Sub GeneratePrices()
+        Dim basePrice As Integer = Localization.Session.pw(45, 54)
+        ' Platinum is based on five times basePrice, gold on basePrice and silver on basePrice /
+        ' 5, each with pw(9) added. The / is floating-point division and CInt rounds, so basePrice
+        ' 48 gives 9.6, which becomes 10.
+        platinumPrice = Localization.Session.pw(9) + basePrice * 5
+        goldPrice = Localization.Session.pw(9) + basePrice
+        silverPrice = Localization.Session.pw(9) + CInt(basePrice / 5)
+    End Sub
+    '=========================
+    'bar
+    '=========================
+    Private Sub EnterBar()
+        currentFont = vf_font_menu_vetsie
+    End Sub
+    Private Sub DrawBar()
+        Dim brush As Brush = Nothing
+        Dim rect As New Rectangle(0, 20, 1008, currentFont.Height)
+        Localization.Session.pp().DrawString(Localization.Translate(StringResolver.GetString(258555967)), currentFont, Brushes.PaleGoldenrod, rect, vh_msgBox_stred)
+        rect.Y += 50
+        Localization.Session.pp().DrawString(Localization.Translate(StringResolver.GetString(258556125)), currentFont, Brushes.DarkGoldenrod, rect, vh_msgBox_stred)
+        rect.Y += 30
+        Localization.Session.pp().DrawString(Localization.Translate(StringResolver.GetString(258556063)), currentFont, Brushes.DarkGoldenrod, rect, vh_msgBox_stred)
+        rect.Y += 30
+        Localization.Session.pp().DrawString(Localization.Translate(StringResolver.GetString(258559809)), currentFont, Brushes.DarkGoldenrod, rect, vh_msgBox_stred)
+        rect.Y += lineHeight * 2
+        Localization.Session.pp().DrawString(Localization.Translate(CStr(IIf(GameModule.Game._health < 50, StringResolver.GetString(258559844), StringResolver.GetString(258559799)))), currentFont, Brushes.White, rect, vh_msgBox_stred)
+        rect.Y += CInt(lineHeight * 1.5)
+        If DrawMenuItem(Localization.MenuAction.BarMimi, brush, rect) Then Exit Sub
+        Localization.Session.pp().DrawString(Localization.Translate(StringResolver.GetString(258559943)), currentFont, brush, rect, vh_msgBox_stred)
+        rect.Y += lineHeight
+        If DrawMenuItem(Localization.MenuAction.BarPivo, brush, rect) Then Exit Sub
+        Localization.Session.pp().DrawString(Localization.Translate(StringResolver.GetString(258559998)) & CStr(2) & Localization.AppTitle, currentFont, brush, rect, vh_msgBox_stred)
+        rect.Y += lineHeight
+        If DrawMenuItem(Localization.MenuAction.BarNoc, brush, rect) Then Exit Sub
+        Localization.Session.pp().DrawString(Localization.Translate(StringResolver.GetString(258559895)) & CStr(50) & Localization.AppTitle, currentFont, brush, rect, vh_msgBox_stred)
+        rect.Y += lineHeight
+        If DrawMenuItem(Localization.MenuAction.BarMaso, brush, rect) Then Exit Sub
+        Localization.Session.pp().DrawString(Localization.Translate(StringResolver.GetString(258559886)) & CStr(10) & Localization.AppTitle, currentFont, brush, rect, vh_msgBox_stred)
+        rect.Y += lineHeight
+        If DrawMenuItem(Localization.MenuAction.BarCondom, brush, rect) Then Exit Sub
+        Localization.Session.pp().DrawString(Localization.Translate(StringResolver.GetString(258559907)) & CStr(5) & Localization.AppTitle, currentFont, brush, rect, vh_msgBox_stred)
+        GameModule.Settings.cv()
+    End Sub
+    '=========================
+    'obchod
+    '=========================
+    Private Sub EnterShop()
+        currentFont = vf_font_menu_vetsie
+    End Sub
+    ''' <summary>
+    ''' Prices drawn here must match the amounts charged in ExecuteAction and the minimums checked
+    ''' in IsItemEnabled. Each price is written in all three places.
+    ''' </summary>
+    Private Sub DrawShop()
+        Dim brush As Brush = Nothing
+        Dim iconX As Integer
+        Dim rect As New Rectangle(0, 20, 1008, currentFont.Height)
+        Localization.Session.pp().DrawString(Localization.Translate(StringResolver.GetString(258559578)), currentFont, Brushes.PaleGoldenrod, rect, vh_msgBox_stred)
+        rect.Y += 50
+        Localization.Session.pp().DrawString(Localization.Translate(StringResolver.GetString(258559566)), currentFont, Brushes.DarkGoldenrod, rect, vh_msgBox_stred)
+        rect.Y += 30
+        Localization.Session.pp().DrawString(Localization.Translate(StringResolver.GetString(258559540)), currentFont, Brushes.DarkGoldenrod, rect, vh_msgBox_stred)
+        iconX = 200
+        rect.Y += CInt(lineHeight * 1.5)
+        If DrawMenuItem(Localization.MenuAction.BuyLopata, brush, rect) Then Exit Sub
+        Localization.Session.pu(37, iconX, rect.Y)
+        Localization.Session.pp().DrawString(Localization.Translate(StringResolver.GetString(258559730)) & CStr(100) & Localization.AppTitle, currentFont, brush, rect, vh_msgBox_stred)
+        rect.Y += lineHeight
+        If DrawMenuItem(Localization.MenuAction.BuyKrompac, brush, rect) Then Exit Sub
+        Localization.Session.pu(36, iconX, rect.Y)
+        Localization.Session.pp().DrawString(Localization.Translate(StringResolver.GetString(258559720)) & CStr(150) & Localization.AppTitle, currentFont, brush, rect, vh_msgBox_stred)
+        rect.Y += lineHeight
+        If DrawMenuItem(Localization.MenuAction.BuyVrtak, brush, rect) Then Exit Sub
+        Localization.Session.pu(38, iconX, rect.Y)
+        Localization.Session.pp().DrawString(Localization.Translate(StringResolver.GetString(258559644)) & CStr(250) & Localization.AppTitle, currentFont, brush, rect, vh_msgBox_stred)
+        rect.Y += lineHeight
+        If DrawMenuItem(Localization.MenuAction.BuyFakla, brush, rect) Then Exit Sub
+        Localization.Session.pu(39, iconX, rect.Y)
+        Localization.Session.pp().DrawString(Localization.Translate(StringResolver.GetString(258559667)) & CStr(100) & Localization.AppTitle, currentFont, brush, rect, vh_msgBox_stred)
+        rect.Y += lineHeight
+        If DrawMenuItem(Localization.MenuAction.BuyLampa, brush, rect) Then Exit Sub
+        Localization.Session.pu(40, iconX, rect.Y)
+        Localization.Session.pp().DrawString(Localization.Translate(StringResolver.GetString(258559654)) & CStr(300) & Localization.AppTitle, currentFont, brush, rect, vh_msgBox_stred)
+        rect.Y += lineHeight
+        If DrawMenuItem(Localization.MenuAction.BuyVedro, brush, rect) Then Exit Sub
+        Localization.Session.pu(41, iconX, rect.Y)
+        Localization.Session.pp().DrawString(Localization.Translate(StringResolver.GetString(258559327)) & CStr(200) & Localization.AppTitle, currentFont, brush, rect, vh_msgBox_stred)
+        rect.Y += lineHeight
+        If DrawMenuItem(Localization.MenuAction.BuyDynamit, brush, rect) Then Exit Sub
+        Localization.Session.pu(44, iconX, rect.Y)
+        Localization.Session.pp().DrawString(Localization.Translate(StringResolver.GetString(258559349)) & CStr(300) & Localization.AppTitle, currentFont, brush, rect, vh_msgBox_stred)
+        rect.Y += lineHeight
+        If DrawMenuItem(Localization.MenuAction.BuyElevator, brush, rect) Then Exit Sub
+        Localization.Session.pp().DrawString(String.Format(Localization.Translate(StringResolver.GetString(258559341)), _
+            CStr((GameModule.Game._topFloor - 4) * Localization.SaveSlot) & Localization.SaveFile, _
+            CStr(10 * Localization.SaveSlot) & Localization.SaveFile, _
+            CStr(100) & Localization.AppTitle), currentFont, brush, rect, vh_msgBox_stred)
+        GameModule.Settings.cv()
+    End Sub
+    '=========================
+    'nemocnica
+    '=========================
+    Private Sub EnterHospital()
+        currentFont = vf_font_menu_vetsie
+    End Sub
+    Private Sub DrawHospital()
+        Dim healPrice As Double
+        Dim brush As Brush = Nothing
+        Dim rect As New Rectangle(0, 20, 1008, currentFont.Height)
+        Localization.Session.pp().DrawString(Localization.Translate(StringResolver.GetString(258559288)), currentFont, Brushes.PaleGoldenrod, rect, vh_msgBox_stred)
+        rect.Y += 50
+        Localization.Session.pp().DrawString(Localization.Translate(StringResolver.GetString(258559451)), currentFont, Brushes.DarkGoldenrod, rect, vh_msgBox_stred)
+        rect.Y += 30
+        Localization.Session.pp().DrawString(Localization.Translate(StringResolver.GetString(258559389)), currentFont, Brushes.DarkGoldenrod, rect, vh_msgBox_stred)
+        rect.Y += 30
+        Localization.Session.pp().DrawString(Localization.Translate(StringResolver.GetString(258559070)), currentFont, Brushes.DarkGoldenrod, rect, vh_msgBox_stred)
+        rect.Y += CInt(lineHeight * 1.5)
+        ' The text switches at health 10, the same limit at which ExecuteAction refuses full care
+        ' and the day stay.
+        Localization.Session.pp().DrawString(Localization.Translate(CStr(IIf(GameModule.Game._health > 10, StringResolver.GetString(258559078), StringResolver.GetString(258558989)))), currentFont, Brushes.White, rect, vh_msgBox_stred)
+        rect.Y += lineHeight
+        ' Shows (100 - health) / 10 to one decimal place, or 0 at health 97 and above. For
+        ' example, health 62 shows 3.8.
+        healPrice = Math.Round(CDbl(IIf(GameModule.Game._health >= 97, 0, (100 - GameModule.Game._health) / 10)), 1)
+        Localization.Session.pp().DrawString(String.Format(Localization.Translate(StringResolver.GetString(258559193)), healPrice.ToString()), currentFont, Brushes.White, rect, vh_msgBox_stred)
+        rect.Y += lineHeight
+        Localization.Session.pp().DrawString(String.Format(Localization.Translate(StringResolver.GetString(258559215)), CStr(100) & Localization.AppTitle), currentFont, Brushes.White, rect, vh_msgBox_stred)
+        rect.Y += CInt(lineHeight * 1.5)
+        If DrawMenuItem(Localization.MenuAction.NemUplne, brush, rect) Then Exit Sub
+        Localization.Session.pp().DrawString(Localization.Translate(StringResolver.GetString(258559137)), currentFont, brush, rect, vh_msgBox_stred)
+        rect.Y += lineHeight
+        If DrawMenuItem(Localization.MenuAction.HospitalDay, brush, rect) Then Exit Sub
+        Localization.Session.pp().DrawString(Localization.Translate(StringResolver.GetString(258558814)), currentFont, brush, rect, vh_msgBox_stred)
+        rect.Y += lineHeight
+        If DrawMenuItem(Localization.MenuAction.NemOper, brush, rect) Then Exit Sub
+        Localization.Session.pp().DrawString(Localization.Translate(StringResolver.GetString(258558845)) & CStr(300) & Localization.AppTitle, currentFont, brush, rect, vh_msgBox_stred)
+        GameModule.Settings.cv()
+    End Sub
+    '=========================
+    'menu
+    '=========================
+    Private Sub EnterMainMenu()
+        currentFont = ve_font_nadpis
+        menuTop = 210
+        ' The save file is checked only when the main or quit menu is entered. Load is enabled
+        ' only if the file existed at that moment.
+        saveExists = System.IO.File.Exists(Application.StartupPath & StringResolver.GetString(258563342) & Localization.SavePath & StringResolver.GetString(258563361))
+    End Sub
+    Private Sub DrawMainMenu()
+        Dim brush As Brush = Nothing
+        Dim rect As New Rectangle(0, menuTop, 1008, currentFont.Height)
+        If DrawMenuItem(Localization.MenuAction.NewGame, brush, rect) Then Exit Sub
+        Localization.Session.pp().DrawString(Localization.Translate(StringResolver.GetString(258558742)), currentFont, brush, rect, vh_msgBox_stred)
+        rect.Y += 80
+        If DrawMenuItem(Localization.MenuAction.Load, brush, rect) Then Exit Sub
+        Localization.Session.pp().DrawString(Localization.Translate(StringResolver.GetString(258558727)), currentFont, brush, rect, vh_msgBox_stred)
+        rect.Y += 80
+        If DrawMenuItem(Localization.MenuAction.Save, brush, rect) Then Exit Sub
+        Localization.Session.pp().DrawString(Localization.Translate(StringResolver.GetString(258558768)), currentFont, brush, rect, vh_msgBox_stred)
+        rect.Y += 80
+        If DrawMenuItem(Localization.MenuAction.Score, brush, rect) Then Exit Sub
+        Localization.Session.pp().DrawString(Localization.Translate(StringResolver.GetString(258558781)), currentFont, brush, rect, vh_msgBox_stred)
+        rect.Y += 80
+        If DrawMenuItem(Localization.MenuAction.Quit, brush, rect) Then Exit Sub
+        Localization.Session.pp().DrawString(Localization.Translate(StringResolver.GetString(258558764)), currentFont, brush, rect, vh_msgBox_stred)
+    End Sub
+    Private Sub DrawQuitMenu()
+        Dim brush As Brush = Nothing
+        Dim half As Integer
+        ' The row is split at 504, the centre. Yes is right-aligned and ends 20 px left of the
+        ' centre; No is left-aligned and starts 20 px right of it.
+        Dim rect As New Rectangle(0, 330, 1008, currentFont.Height)
+        Localization.Session.pp().DrawString(Localization.Translate(StringResolver.GetString(258558937)), currentFont, brushEnabled, rect, vh_msgBox_stred)
+        half = 504
+        rect.Y += 80
+        rect.Width = half - 20
+        If DrawMenuItem(Localization.MenuAction.QuitYes, brush, rect) Then Exit Sub
+        Localization.Session.pp().DrawString(Localization.Translate(StringResolver.GetString(258558972)), currentFont, brush, rect, formatRight)
+        rect.X = half + 20
+        rect.Width = half
+        If DrawMenuItem(Localization.MenuAction.QuitNo, brush, rect) Then Exit Sub
+        Localization.Session.pp().DrawString(Localization.Translate(StringResolver.GetString(258558950)), currentFont, brush, rect, formatLeft)
+    End Sub
+    Private Sub DrawLogo()
+        Localization.Session.pp().DrawImage(vv_logo, vv_logo_poloha.X, vv_logo_poloha.Y, vv_logo.Width, vv_logo.Height)
+        currentFont = ve_font_nadpis
+        Dim rect As New Rectangle(0, 670, 1008, currentFont.Height)
+        Localization.Session.pp().DrawString(Localization.Translate(StringResolver.GetString(258558865)), currentFont, brushEnabled, rect, vh_msgBox_stred)
+    End Sub
+    '=========================
+    'top score
+    '=========================
+    Friend Sub EnterTopScore()
+        currentFont = vf_font_menu_vetsie
+        If Localization.ItemTable Is Nothing Then
+            GameModule.LoadHighScores()
+        End If
+    End Sub
+    Private Sub DrawTopScore()
+        If Localization.ItemTable Is Nothing Then Exit Sub
+        Dim index As Integer
+        Dim brush As Brush
+        Dim text As String
+        Dim rectScore As Rectangle
+        Dim lastIndex As Integer = UBound(Localization.ItemTable)
+        rectScore = New Rectangle(0, 50, 1008, currentFont.Height)
+        Localization.Session.pp().DrawString(StringResolver.GetString(258563457) & Localization.Translate(StringResolver.GetString(258558897)), ve_font_nadpis, brushEnabled, rectScore, vh_msgBox_stred)
+        rectScore = New Rectangle(20, 150, 150, currentFont.Height)
+        Dim rectName As New Rectangle(200, 150, 600, currentFont.Height)
+        Dim rectFlag As New Rectangle(800, 150, 200, currentFont.Height)
+        For index = 0 To lastIndex
+            ' A row with zf set is drawn in Tomato instead of its scoreBrushes colour.
+            If Localization.ItemTable(index).zf Then
+                brush = Brushes.Tomato
+            Else
+                brush = scoreBrushes(index)
+            End If
+            ' The score is padded to 6 characters and drawn right-aligned in its column.
+            text = Localization.ItemTable(index).zc.ToString(StringResolver.GetString(258558889)).PadLeft(6)
+            Localization.Session.pp().DrawString(text, currentFont, brush, rectScore, formatRight)
+            Localization.Session.pp().DrawString(Localization.ItemTable(index).zd, currentFont, brush, rectName, formatLeft)
+            text = IIf(Localization.ItemTable(index).ze, Localization.Translate(StringResolver.GetString(258558544)), String.Empty).ToString()
+            Localization.Session.pp().DrawString(text, currentFont, brush, rectFlag, formatLeft)
+            If Localization.UseFallback Then
+                Localization.Session.pp().DrawRectangle(Pens.Red, rectScore)
+                Localization.Session.pp().DrawRectangle(Pens.Red, rectName)
+                Localization.Session.pp().DrawRectangle(Pens.Red, rectFlag)
+            End If
+            ' Rows step by 1.5 × font size, so with the 32 px menu font each row is 48 px lower.
+            rectScore.Y += CInt(1.5 * currentFont.Size)
+            rectName.Y += CInt(1.5 * currentFont.Size)
+            rectFlag.Y += CInt(1.5 * currentFont.Size)
+        Next
+    End Sub
+    '=========================
+    'koniec
+    '=========================
+    Friend Sub EnterEnding()
+        currentFont = vf_font_menu_vetsie
+        If Localization.DefaultDifficulty = Localization.GameStatus.Won Then
+            GameModule.PlaySound(Localization.SoundEffect.Vyhral, True)
+        End If
+    End Sub
+    Private Sub DrawEnding()
+        ' Starts one font size above the vertical centre. With the 32 px font that is 378. The
+        ' Retired text starts 64 px higher and then steps down by 48 and 96.
+        Dim rect As New Rectangle(0, CInt(820 / 2 - currentFont.Size), 1008, currentFont.Height)
+        Select Case Localization.DefaultDifficulty
+            Case Localization.GameStatus.Retired
+                rect.Y -= CInt(2 * currentFont.Size)
+                Localization.Session.pp().DrawString(Localization.Translate(StringResolver.GetString(258558531)), currentFont, Brushes.White, rect, vh_msgBox_stred)
+                rect.Y += CInt(1.5 * currentFont.Size)
+                Localization.Session.pp().DrawString(Localization.Translate(StringResolver.GetString(258558560)), currentFont, Brushes.White, rect, vh_msgBox_stred)
+                rect.Y += CInt(3 * currentFont.Size)
+                Localization.Session.pp().DrawString(String.Format(Localization.Translate(StringResolver.GetString(258558506)), GameModule.Game._health, CStr(GameModule.Game._money) & Localization.AppTitle), currentFont, Brushes.Gray, rect, vh_msgBox_stred)
+            Case Localization.GameStatus.Died
+                Localization.Session.pp().DrawString(Localization.Translate(StringResolver.GetString(258558712)), currentFont, Brushes.White, rect, vh_msgBox_stred)
+            Case Localization.GameStatus.Won
+                Localization.Session.pp().DrawString(Localization.Translate(StringResolver.GetString(258558605)), currentFont, Brushes.White, rect, vh_msgBox_stred)
+        End Select
+        rect.Y = 760
+        Localization.Session.pp().DrawString(Localization.Translate(StringResolver.GetString(258558295)), currentFont, Brushes.DodgerBlue, rect, vh_msgBox_stred)
+    End Sub
+    '=========================
+    'vyber
+    '=========================
+    Friend Sub ActivateSelectedItem()
+        Dim action As Localization.MenuAction = GetSelectedItem()
+        Select Case action
+            Case Localization.MenuAction.NewGame
+                GameModule.PlaySound(Localization.SoundEffect.MenuClick, False)
+                GameModule.ResetLevel()
+                GameModule.Settings.cw(StringResolver.GetString(258558333), Brushes.Khaki, True)
+                Localization.CurrentScreen = Localization.Screen.Game
+            Case Localization.MenuAction.Save
+                ' Save works only while the status is Playing and the player is on the ground. If
+                ' SaveGame fails, the screen stays as it is.
+                If Not IsItemEnabled(action) Then Exit Sub
+                If GameModule.Game.IsOnGround() Then
+                    If GameModule.SaveGame() Then
+                        GameModule.PlaySound(Localization.SoundEffect.MenuClick, False)
+                        GameModule.Settings.cw(StringResolver.GetString(258558229), Brushes.Khaki, True)
+                        Localization.CurrentScreen = Localization.Screen.Game
+                    End If
+                Else
+                    GameModule.PlaySound(Localization.SoundEffect.NedaSa, False)
+                    GameModule.Settings.cw(StringResolver.GetString(258558215), Brushes.OrangeRed, True)
+                    Localization.CurrentScreen = Localization.Screen.Game
+                End If
+            Case Localization.MenuAction.Load
+                If GameModule.LoadGame() Then
+                    GameModule.PlaySound(Localization.SoundEffect.MenuClick, False)
+                    GameModule.Settings.cw(StringResolver.GetString(258558253), Brushes.Khaki, True)
+                    Localization.CurrentScreen = Localization.Screen.Game
+                Else
+                    GameModule.PlaySound(Localization.SoundEffect.NedaSa, False)
+                End If
+            Case Localization.MenuAction.Score
+                GameModule.PlaySound(Localization.SoundEffect.MenuClick, False)
+                Localization.CurrentScreen = Localization.Screen.TopScore
+            Case Localization.MenuAction.Quit
+                GameModule.PlaySound(Localization.SoundEffect.MenuClick, False)
+                Localization.CurrentScreen = Localization.Screen.MenuQuit
+            Case Localization.MenuAction.QuitYes
+                GameModule.PlaySound(Localization.SoundEffect.MenuClick, False)
+                GameModule.Shutdown()
+            Case Localization.MenuAction.QuitNo
+                GameModule.PlaySound(Localization.SoundEffect.MenuClick, False)
+                Localization.CurrentScreen = Localization.Screen.MainMenu
+            Case Localization.MenuAction.SellAll, Localization.MenuAction.SellPT, Localization.MenuAction.SellAU, _
+                Localization.MenuAction.SellAG, Localization.MenuAction.SellDiam, Localization.MenuAction.BuyLopata, _
+                Localization.MenuAction.BuyKrompac, Localization.MenuAction.BuyVrtak, Localization.MenuAction.BuyFakla, _
+                Localization.MenuAction.BuyLampa, Localization.MenuAction.BuyVedro, Localization.MenuAction.BuyDynamit, _
+                Localization.MenuAction.BuyElevator, Localization.MenuAction.NemUplne, Localization.MenuAction.HospitalDay, _
+                Localization.MenuAction.NemOper, Localization.MenuAction.BarPivo, Localization.MenuAction.BarMimi, _
+                Localization.MenuAction.BarMaso, Localization.MenuAction.BarCondom, Localization.MenuAction.BarNoc
+                ExecuteAction(action)
+            Case Else
+                Localization.LogAndShowMessage(String.Format(StringResolver.GetString(258558400), action.ToString), MsgBoxStyle.Critical, True)
+        End Select
+    End Sub
+    Private Function DrawMenuItem(ByVal action As Localization.MenuAction, ByRef brush As Brush, ByVal rect As Rectangle) As Boolean
+        ' Keeps the last pointer position that selected an item, shared by every item and screen.
+        ' Hovering selects only when the pointer has moved since then, so a still mouse does not
+        ' undo a keyboard selection on the next frame.
+        Static lastHoverPoint As Point
+        brush = GetItemBrush(action)
+        ' While the message panel is open, items are still coloured but never hit-tested. This
+        ' keeps clicks from passing through the panel.
+        If Localization.IsInitialized Then Return False
+        ' Hover selects only items drawn with brushEnabled, which are enabled and not yet
+        ' selected. A click runs only an item that is already selected and enabled, and it fires
+        ' on the release frame (now None, before Left). Disabled items react to neither.
+        If rect.Contains(vd_mys_poloha) Then
+            ' Brushes are compared by reference with Is, so brushEnabled and brushSelected must
+            ' stay distinct objects.
+            If brush Is brushEnabled Then
+                If lastHoverPoint <> vd_mys_poloha Then
+                    lastHoverPoint = vd_mys_poloha
+                    SelectItem(action)
+                End If
+            ElseIf brush Is brushSelected AndAlso (vd_mys_stav = MouseButtons.None And vd_mys_posledny_stav = MouseButtons.Left) Then
+                ActivateSelectedItem()
+                Return True
+            End If
+        End If
+        Return False
+    End Function
+    ''' <summary>
+    ''' Four states: selected and enabled, selected and disabled, enabled, and disabled.
+    ''' </summary>
+    Private Function GetItemBrush(ByVal action As Localization.MenuAction) As Brush
+        Dim enabled As Boolean = IsItemEnabled(action)
+        If GetSelectedItem() = action Then
+            If enabled Then Return brushSelected
+            Return brushSelectedDisabled
+        End If
+        If enabled Then Return brushEnabled
+        Return brushDisabled
+    End Function
+    Private Sub ExecuteAction(ByVal action As Localization.MenuAction)
+        If Not IsItemEnabled(action) Then Exit Sub
+        Dim amount As Integer
+        ' For SellAll, amount builds up across the platinum, gold and silver branches, and one
+        ' total message follows. For a single metal, amount starts at 0, so each message shows
+        ' only that sale. Diamonds are never part of SellAll.
+        If action = Localization.MenuAction.SellPT Or action = Localization.MenuAction.SellAll Then
+            amount = GameModule.Game._platinumCount * platinumPrice
+            GameModule.Game._platinumCount = 0
+            If action <> Localization.MenuAction.SellAll Then
+                GameModule.Settings.cw(String.Format(Localization.Translate(StringResolver.GetString(258558447)), amount, Localization.AppTitle), Brushes.LightBlue, False)
+            End If
+        End If
+        If action = Localization.MenuAction.SellAU Or action = Localization.MenuAction.SellAll Then
+            amount += GameModule.Game._goldCount * goldPrice
+            GameModule.Game._goldCount = 0
+            If action <> Localization.MenuAction.SellAll Then
+                GameModule.Settings.cw(String.Format(Localization.Translate(StringResolver.GetString(258558387)), amount, Localization.AppTitle), Brushes.Gold, False)
+            End If
+        End If
+        If action = Localization.MenuAction.SellAG Or action = Localization.MenuAction.SellAll Then
+            amount += GameModule.Game._silverCount * silverPrice
+            GameModule.Game._silverCount = 0
+            If action <> Localization.MenuAction.SellAll Then
+                GameModule.Settings.cw(String.Format(Localization.Translate(StringResolver.GetString(258558038)), amount, Localization.AppTitle), Brushes.White, False)
+            End If
+        End If
+        If action = Localization.MenuAction.SellAll Then
+            GameModule.Settings.cw(String.Format(Localization.Translate(StringResolver.GetString(258558076)), amount, Localization.AppTitle), Brushes.Beige, False)
+        End If
+        If action = Localization.MenuAction.SellDiam Then
+            ' Each diamond pays a fixed 1000, no matter what the bank prices are.
+            amount = GameModule.Game._diamondCount * 1000
+            GameModule.Game._diamondCount = 0
+            GameModule.Settings.cw(String.Format(Localization.Translate(StringResolver.GetString(258557983)), amount, Localization.AppTitle), Brushes.LightCyan, False)
+        End If
+        If action = Localization.MenuAction.BuyLopata Then
+            amount = -100
+            GameModule.Game.SetItemState(Localization.TileType.Lopata, True, True)
+        End If
+        If action = Localization.MenuAction.BuyKrompac Then
+            amount = -150
+            GameModule.Game.SetItemState(Localization.TileType.Krompac, True, True)
+        End If
+        If action = Localization.MenuAction.BuyVrtak Then
+            amount = -250
+            GameModule.Game.SetItemState(Localization.TileType.Vrtak, True, True)
+        End If
+        If action = Localization.MenuAction.BuyFakla Then
+            amount = -100
+            GameModule.Game.SetItemState(Localization.TileType.Fakla, True, True)
+        End If
+        If action = Localization.MenuAction.BuyLampa Then
+            amount = -300
+            GameModule.Game.SetItemState(Localization.TileType.Lampa, True, True)
+        End If
+        If action = Localization.MenuAction.BuyVedro Then
+            amount = -200
+            GameModule.Game.SetItemState(Localization.TileType.Vedro, True, True)
+        End If
+        If action = Localization.MenuAction.BuyDynamit Then
+            amount = -300
+            GameModule.Game.SetItemState(Localization.TileType.Dynamit, True, True)
+        End If
+        Dim newHealth As Integer
+        If action = Localization.MenuAction.BuyElevator Then
+            amount = -100
+            GameModule.Game._topFloor += 10
+        End If
+        If action = Localization.MenuAction.NemUplne Or action = Localization.MenuAction.HospitalDay Then
+            ' At health 10 or less, both full care and the day stay are refused with a message.
+            ' amount stays 0, so no money is taken and no sound plays.
+            If GameModule.Game._health <= 10 Then
+                GameModule.Settings.cw(StringResolver.GetString(258558006), Brushes.White, True)
+            ElseIf action = Localization.MenuAction.HospitalDay Then
+                amount = -100
+                GameModule.Game._health += Localization.Session.pw(2, 14)
+                GameModule.Settings.cw(StringResolver.GetString(258558163), Brushes.White, True)
+            Else
+                newHealth = Localization.Session.pw(97, 101)
+                ' The charge is 10 per point of health gained. For example, health 60 raised to 99
+                ' gives amount -390. IsItemEnabled asks for (100 - health) * 10 in advance, which
+                ' is 400 for health 60.
+                amount -= (newHealth - GameModule.Game._health) * 10
+                GameModule.Game._health = newHealth
+                GameModule.Settings.cw(StringResolver.GetString(258558159), Brushes.White, True)
+            End If
+        End If
+        If action = Localization.MenuAction.NemOper Then
+            amount = -300
+            GameModule.Game._health += 15
+            GameModule.Settings.cw(StringResolver.GetString(258558187), Brushes.White, True)
+        End If
+        If action = Localization.MenuAction.BarMimi Then
+            ' BarMimi leaves amount at 0, so it never costs money. Below 10000 it is refused.
+            ' Above 20000 with _hasRing it opens the panel with result Won. Otherwise visibility
+            ' drops by 2 (not below 0) and health rises by 2, capped at 115.
+            If GameModule.Game._money < 10000 Then
+                GameModule.PlaySound(Localization.SoundEffect.No, False)
+                GameModule.Settings.cw(StringResolver.GetString(258558088), Brushes.White, True)
+            ElseIf GameModule.Game._money > 20000 And GameModule.Game._hasRing Then
+                GameModule.PlaySound(Localization.SoundEffect.NasielNieco, False)
+                GameModule.MessageService.ShowDialog(Localization.Translate(StringResolver.GetString(258558117)), Localization.Translate(StringResolver.GetString(258570054)), MsgBoxStyle.Information, Localization.GameStatus.Won)
+            Else
+                GameModule.PlaySound(Localization.SoundEffect.Hi, False)
+                GameModule.Settings.cw(StringResolver.GetString(258570085), Brushes.White, True)
+                GameModule.Game._visibility -= 2
+                If GameModule.Game._visibility < 0 Then
+                    GameModule.Game._visibility = 0
+                End If
+                GameModule.Game._health += 2
+                If GameModule.Game._health > 115 Then
+                    GameModule.Game._health = 115
+                End If
+            End If
+        End If
+        If action = Localization.MenuAction.BarPivo Then
+            amount = -2
+            GameModule.Settings.cw(StringResolver.GetString(258569995), Brushes.White, True)
+            TellRumour()
+        End If
+        If action = Localization.MenuAction.BarMaso Then
+            amount = -10
+            GameModule.Settings.cw(StringResolver.GetString(258570039), Brushes.White, True)
+        End If
+        If action = Localization.MenuAction.BarCondom Then
+            amount = -5
+            GameModule.Game.SetItemState(Localization.TileType.Primak, True, True)
+        End If
+        If action = Localization.MenuAction.BarNoc Then
+            amount = -50
+            ' The 50 is charged in both branches. With _hasHammer, health goes up by 1 and Primak
+            ' is cleared; without it, health drops by 20.
+            If GameModule.Game._hasHammer Then
+                GameModule.Game._health += 1
+                GameModule.Settings.cw(StringResolver.GetString(258570021), Brushes.GreenYellow, True)
+                GameModule.Game.SetItemState(Localization.TileType.Primak, False, False)
+                TellRumour()
+            Else
+                GameModule.Game._health -= 20
+                GameModule.Settings.cw(StringResolver.GetString(258570194), Brushes.LightCoral, True)
+            End If
+        End If
+        ' Money changes only here, once per action, after every branch has set amount. Negative
+        ' amounts are purchases.
+        GameModule.Game._money += amount
+        If amount <> 0 Then
+            GameModule.PlaySound(Localization.SoundEffect.Peniaze, False)
+        End If
+    End Sub
+    Private Sub TellRumour()
+        Dim rumours() As String
+        Dim index As Integer
+        rumours = New String() { _
+            StringResolver.GetString(258570228), StringResolver.GetString(258570160), StringResolver.GetString(258569823), _
+            StringResolver.GetString(258569837), StringResolver.GetString(258569765), StringResolver.GetString(258569980), _
+            StringResolver.GetString(258569915), StringResolver.GetString(258569593), StringResolver.GetString(258569482), _
+            StringResolver.GetString(258569669), StringResolver.GetString(258569619), StringResolver.GetString(258569655), _
+            StringResolver.GetString(258569306), StringResolver.GetString(258569325), StringResolver.GetString(258569273), _
+            StringResolver.GetString(258569414), StringResolver.GetString(258569346), StringResolver.GetString(258569389), _
+            StringResolver.GetString(258569087), StringResolver.GetString(258568969), StringResolver.GetString(258569157), _
+            StringResolver.GetString(258569112), StringResolver.GetString(258569133), StringResolver.GetString(258568809), _
+            StringResolver.GetString(258568741), StringResolver.GetString(258568947), StringResolver.GetString(258568844), _
+            StringResolver.GetString(258568520), StringResolver.GetString(258568471), StringResolver.GetString(258568656), _
+            StringResolver.GetString(258568702), StringResolver.GetString(258568625), StringResolver.GetString(258568286), _
+            StringResolver.GetString(258568302), StringResolver.GetString(258568252), StringResolver.GetString(258568395), _
+            StringResolver.GetString(258568326)}
+        index = Localization.Session.pw(UBound(rumours))
+        If index = 0 Then
+            ' The first rumour also sets _hasCompass.
+            GameModule.Game._hasCompass = True
+        End If
+        GameModule.Settings.cw(Localization.Translate(StringResolver.GetString(258568365)) & Localization.Translate(rumours(index)), Brushes.Coral, False)
+    End Sub
+    Private Function IsItemEnabled(ByVal action As Localization.MenuAction) As Boolean
+        Select Case action
+            Case Localization.MenuAction.SellAll
+                ' SellAll ignores diamonds, so it is disabled when only diamonds are held.
+                Return GameModule.Game._platinumCount > 0 Or GameModule.Game._goldCount > 0 Or GameModule.Game._silverCount > 0
+            Case Localization.MenuAction.SellPT
+                Return GameModule.Game._platinumCount > 0
+            Case Localization.MenuAction.SellAU
+                Return GameModule.Game._goldCount > 0
+            Case Localization.MenuAction.SellAG
+                Return GameModule.Game._silverCount > 0
+            Case Localization.MenuAction.SellDiam
+                Return GameModule.Game._diamondCount > 0
+            Case Localization.MenuAction.BuyLopata
+                If GameModule.Game._hasShovel OrElse GameModule.Game._money < 100 Then Return False
+                Return True
+            Case Localization.MenuAction.BuyKrompac
+                If GameModule.Game._hasPickaxe OrElse GameModule.Game._money < 150 Then Return False
+                Return True
+            Case Localization.MenuAction.BuyVrtak
+                If GameModule.Game._hasDrill OrElse GameModule.Game._money < 250 Then Return False
+                Return True
+            Case Localization.MenuAction.BuyFakla
+                If GameModule.Game._torchOn OrElse GameModule.Game._money < 100 Then Return False
+                Return True
+            Case Localization.MenuAction.BuyLampa
+                If GameModule.Game._lampOn OrElse GameModule.Game._money < 300 Then Return False
+                Return True
+            Case Localization.MenuAction.BuyVedro
+                If GameModule.Game._hasBucket OrElse GameModule.Game._money < 200 Then Return False
+                Return True
+            Case Localization.MenuAction.BuyDynamit
+                Return GameModule.Game._money >= 300
+            Case Localization.MenuAction.BuyElevator
+                ' Each purchase adds 10 to _topFloor. The item is disabled only when the value is
+                ' exactly 120.
+                If GameModule.Game._topFloor = 120 OrElse GameModule.Game._money < 100 Then Return False
+                Return True
+            Case Localization.MenuAction.NemUplne
+                ' Enabled below health 97 when money covers (100 - health) * 10. For example,
+                ' health 80 needs 200.
+                If GameModule.Game._health >= 97 OrElse GameModule.Game._money < (100 - GameModule.Game._health) * 10 Then Return False
+                Return True
+            Case Localization.MenuAction.HospitalDay
+                If GameModule.Game._health >= 100 OrElse GameModule.Game._money < 100 Then Return False
+                Return True
+            Case Localization.MenuAction.NemOper
+                If GameModule.Game._health >= 100 OrElse GameModule.Game._money < 300 Then Return False
+                Return True
+            Case Localization.MenuAction.BarMimi
+                Return True
+            Case Localization.MenuAction.BarPivo
+                Return GameModule.Game._money >= 2
+            Case Localization.MenuAction.BarMaso
+                Return GameModule.Game._money >= 10
+            Case Localization.MenuAction.BarNoc
+                Return GameModule.Game._money >= 50
+            Case Localization.MenuAction.BarCondom
+                ' BarCondom is disabled while _hasHammer is set.
+                If GameModule.Game._money < 5 OrElse GameModule.Game._hasHammer Then Return False
+                Return True
+            Case Localization.MenuAction.NewGame, Localization.MenuAction.Score, Localization.MenuAction.Quit, _
+                Localization.MenuAction.QuitYes, Localization.MenuAction.QuitNo
+                Return True
+            Case Localization.MenuAction.Load
+                Return saveExists
+            Case Localization.MenuAction.Save
+                ' Save is enabled only while DefaultDifficulty is Playing.
+                Return Localization.DefaultDifficulty = Localization.GameStatus.Playing
+            ' An action with no rule is reported and treated as disabled.
+            Case Else
+                Localization.LogAndShowMessage(String.Format(StringResolver.GetString(258572123), action.ToString), MsgBoxStyle.Critical, True)
+                Return False
+        End Select
+    End Function
+    ''' <summary>
+    ''' Selection wraps around. Setting index to -1 makes index + 1 the first item, and setting it
+    ''' to the count makes index - 1 the last. The new item is set before the old one is cleared; a
+    ''' one-item menu would end with nothing selected, and every menu here has at least two items.
+    ''' </summary>
+    Friend Sub MoveSelection(ByVal down As Boolean)
+        Dim index As Integer, previous As Integer
+        Dim selected() As Boolean = Nothing
+        index = FindSelectedIndex(selected)
+        If index = -1 Then Exit Sub
+        previous = index
+        If down Then
+            If index = UBound(selected) Then
+                index = -1
+            End If
+            selected(index + 1) = True
+        Else
+            If index = 0 Then
+                index = UBound(selected) + 1
+            End If
+            selected(index - 1) = True
+        End If
+        selected(previous) = False
+        GameModule.PlaySound(Localization.SoundEffect.MenuMove, False)
+    End Sub
+    Private Function FindSelectedIndex(ByRef selected() As Boolean) As Integer
+        Dim index As Integer
+        Dim items() As Localization.MenuAction = Nothing
+        If Not GetMenu(items, selected) Then Return -1
+        For index = 0 To UBound(selected)
+            If selected(index) Then Return index
+        Next
+        Return -1
+    End Function
+    Private Function GetSelectedItem() As Localization.MenuAction
+        Dim index As Integer
+        Dim selected() As Boolean
+        Dim items() As Localization.MenuAction = Nothing
+        selected = Nothing
+        If Not GetMenu(items, selected) Then Return Localization.MenuAction.None
+        For index = 0 To UBound(selected)
+            If selected(index) Then Return items(index)
+        Next
+        Return Localization.MenuAction.None
+    End Function
+    Private Function SelectItem(ByVal action As Localization.MenuAction) As Boolean
+        Dim found As Boolean
+        Dim index As Integer
+        Dim selected() As Boolean
+        Dim items() As Localization.MenuAction = Nothing
+        selected = Nothing
+        ' On any screen with a menu, hovering selects the item and plays the move sound. An action
+        ' missing from the current menu is reported and clears the selection.
+        If Not GetMenu(items, selected) Then Return False
+        For index = 0 To UBound(selected)
+            If items(index) = action Then
+                selected(index) = True
+                found = True
+            Else
+                selected(index) = False
+            End If
+        Next
+        If found Then
+            GameModule.PlaySound(Localization.SoundEffect.MenuMove, False)
+        Else
+            Localization.LogAndShowMessage(String.Format(StringResolver.GetString(258572134), action.ToString), MsgBoxStyle.Critical, True)
+        End If
+        Return found
+    End Function
+    ''' <summary>
+    ''' Returns the stored field arrays themselves. Writes into selected by MoveSelection and
+    ''' SelectItem therefore change the kept selection for that screen.
+    ''' </summary>
+    Private Function GetMenu(ByRef items() As Localization.MenuAction, ByRef selected() As Boolean) As Boolean
+        Dim result As Boolean = True
+        Select Case Localization.CurrentScreen
+            Case Localization.Screen.MainMenu
+                items = mainMenuItems
+                selected = mainMenuSelected
+            Case Localization.Screen.MenuQuit
+                items = quitMenuItems
+                selected = quitMenuSelected
+            Case Localization.Screen.Banka
+                items = bankItems
+                selected = bankSelected
+            Case Localization.Screen.Obchod
+                items = shopItems
+                selected = shopSelected
+            Case Localization.Screen.Nemocnica
+                items = hospitalItems
+                selected = hospitalSelected
+            Case Localization.Screen.Bar
+                items = barItems
+                selected = barSelected
+            ' On screens without a menu it reports the screen and returns False. The callers then
+            ' return -1, None or False and change nothing.
+            Case Else
+                items = Nothing
+                selected = Nothing
+                result = False
+                Localization.LogAndShowMessage(String.Format(StringResolver.GetString(258572088), Localization.CurrentScreen.ToString), MsgBoxStyle.Critical, True)
+        End Select
+        Return result
+    End Function
+End Class

@@ -1,0 +1,204 @@
+''' <summary>
+''' Draws the bottom HUD band. It keeps up to four recent messages, oldest first, and draws
+''' everything through Localization.Session's graphics.
+''' </summary>
+Public NotInheritable Class HudOverlay
+    Private _messages As List(Of HudMessage) = New List(Of HudMessage)()
+    ''' <summary>
+    ''' Families(0) needs at least one family already loaded into the collection, or construction
+    ''' throws.
+    ''' </summary>
+    Private _textFont As Font = New Font(GameModule.FontCollection.Families(0), 20, FontStyle.Regular, GraphicsUnit.Pixel)
+
+    Private _countFont As Font = New Font(StringResolver.GetString(258562391), 12, FontStyle.Bold, GraphicsUnit.Pixel)
+    Private _format As StringFormat
+
+    Private _lineHeight As Integer
+    Public Sub New()
+        _format = New StringFormat()
+        _format.Alignment = StringAlignment.Near
+        _format.FormatFlags = StringFormatFlags.NoClip
+
+        ' Text rows are spaced by the font's own height, so changing the font size moves every
+        ' message and figure row.
+        _lineHeight = _textFont.Height
+    End Sub
+
+    Friend Sub DrawStats()
+        Dim gap As Integer = 9
+        ' Item grid has six 24x36 slots at a 33 px pitch. For example, 1008 - 33*6 = 810, giving
+        ' columns 810, 843, 876, 909, 942, 975. The last slot ends at 999.
+        Dim col1 As Integer = 1008 - (24 + gap) * 6
+        Dim posline1_Left As Integer = col1 + 24 + gap
+        Dim col3 As Integer = posline1_Left + 24 + gap
+        Dim col4 As Integer = col3 + 24 + gap
+        Dim col5 As Integer = col4 + 24 + gap
+        Dim col6 As Integer = col5 + 24 + gap
+
+        ' Rows are 729 and 729 + 36 + 9 = 774.
+        Dim row1 As Integer = 720 + gap
+        Dim row2 As Integer = row1 + 36 + gap
+
+        If GameModule.Game.HasWarriorSword Then
+            Localization.Session.DrawItem(GhAutoType.A37_WarriorSword, col1, row1)
+        End If
+        If GameModule.Game.HasDivineShield Then
+            Localization.Session.DrawItem(GhAutoType.A36_DevineShield, posline1_Left, row1)
+        End If
+        If GameModule.Game.HasManaSap Then
+            Localization.Session.DrawItem(GhAutoType.A38_AncientManaSap, col3, row1)
+        End If
+        If GameModule.Game.HasCrystalRefractor Then
+            Localization.Session.DrawItem(GhAutoType.A39_CrystalRefractor, col4, row1)
+        End If
+        If GameModule.Game.HasContingencyCrystal Then
+            Localization.Session.DrawItem(GhAutoType.A40_ContingencyCrystal, col5, row1)
+        End If
+        If GameModule.Game.HasYesnCrystal Then
+            Localization.Session.DrawItem(GhAutoType.A41_YesnCrystal, col6, row1)
+        End If
+        ' The stack count is drawn only above one, so a single item shows the bare icon. The count
+        ' sits 30 px down, near the bottom of the 36 px slot.
+        If GameModule.Game.GrandgemCount > 0 Then
+            Localization.Session.DrawItem(GhAutoType.A44_Grandgem, col1, row2)
+            If GameModule.Game.GrandgemCount > 1 Then
+                Localization.Session.GetGraphics().DrawString(CStr(GameModule.Game.GrandgemCount), _countFont, Brushes.Chartreuse, CSng(col1), row2 + 30, _format)
+            End If
+        End If
+        If GameModule.Game.HasDoublePotion Then
+            Localization.Session.DrawItem(GhAutoType.A47_Potion_Double, posline1_Left, row2)
+        End If
+        If GameModule.Game.MissileCount > 0 Then
+            Localization.Session.DrawItem(GhAutoType.A45_MissileLauncher, col3, row2)
+            If GameModule.Game.MissileCount > 1 Then
+                Localization.Session.GetGraphics().DrawString(CStr(GameModule.Game.MissileCount), _countFont, Brushes.Chartreuse, CSng(col3), row2 + 30, _format)
+            End If
+        End If
+        If GameModule.Game.HasDamageTome Then
+            Localization.Session.DrawItem(GhAutoType.A46_Tome_1Damage, col4, row2)
+        End If
+        If GameModule.Game.HasFrostOrb Then
+            Localization.Session.DrawItem(GhAutoType.A42_FrostOrb, col5, row2)
+        End If
+        If GameModule.Game.HasVenetianMask Then
+            Localization.Session.DrawItem(GhAutoType.A43_VenetianMask, col6, row2)
+        End If
+        ' Debug mode outlines only the four corner slots to show the grid's extent.
+        If Localization.UseFallback Then
+            Localization.Session.GetGraphics().DrawRectangle(Pens.Red, col1, row1, 24, 36)
+            Localization.Session.GetGraphics().DrawRectangle(Pens.Red, col1, row2, 24, 36)
+            Localization.Session.GetGraphics().DrawRectangle(Pens.Red, col6, row1, 24, 36)
+            Localization.Session.GetGraphics().DrawRectangle(Pens.Red, col6, row2, 24, 36)
+        End If
+
+        ' Text rows start at 722 and step by _lineHeight. The fourth row is used only by the
+        ' fourth message.
+        Dim lz1_m_Top As Integer = 722
+        Dim lz2_m_Top As Integer = lz1_m_Top + _lineHeight
+        Dim lz3_m_Top As Integer = lz2_m_Top + _lineHeight
+        Dim lineLevel2_Top As Integer = lz3_m_Top + _lineHeight
+
+        ' 800 serves as the width of the fourth message row, so from x=5 it stops at 805, just
+        ' left of the first item column at 810.
+        Dim line1_Left As Integer = col1 - 10
+
+        Dim line_Left As Integer = 5
+        Dim line_Widths As Integer = 400
+        Dim line1_Width As Integer = 550
+        ' The first three message rows are 390 wide from x=5, ending at 395, before the resource
+        ' figures at x=400.
+        Dim r1 As New Rectangle(line_Left, lz1_m_Top, line_Widths - 10, _lineHeight)
+
+        ' Index 0 is the oldest message, so the newest always appears lowest.
+        If _messages.Count > 0 Then Localization.Session.GetGraphics().DrawString(_messages(0).Text, _textFont, _messages(0).Fill, CType(r1, RectangleF), _format)
+        If _messages.Count > 1 Then
+            r1.Y = lz2_m_Top
+            Localization.Session.GetGraphics().DrawString(_messages(1).Text, _textFont, _messages(1).Fill, CType(r1, RectangleF), _format)
+        End If
+        If _messages.Count > 2 Then
+            r1.Y = lz3_m_Top
+            Localization.Session.GetGraphics().DrawString(_messages(2).Text, _textFont, _messages(2).Fill, CType(r1, RectangleF), _format)
+        End If
+        If _messages.Count > 3 Then
+            r1.Y = lineLevel2_Top
+            r1.Width = line1_Left
+            Localization.Session.GetGraphics().DrawString(_messages(3).Text, _textFont, _messages(3).Fill, CType(r1, RectangleF), _format)
+        End If
+        If Localization.UseFallback Then
+            r1.Y = lz1_m_Top
+            r1.Width = line_Widths - 10
+            Localization.Session.GetGraphics().DrawRectangle(Pens.Red, r1)
+            r1.Y = lz2_m_Top
+            Localization.Session.GetGraphics().DrawRectangle(Pens.Red, r1)
+            r1.Y = lz3_m_Top
+            Localization.Session.GetGraphics().DrawRectangle(Pens.Red, r1)
+            r1.Y = lineLevel2_Top
+            r1.Width = line1_Left
+            Localization.Session.GetGraphics().DrawRectangle(Pens.Red, r1)
+        End If
+        ' line_Widths is used here as the x position of the resource column.
+        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258562469)) + CStr(GameModule.Game.SoulCount), _textFont, Brushes.LightBlue, CSng(line_Widths), lz1_m_Top, _format)
+        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258562478)) + CStr(GameModule.Game.GoldCount), _textFont, Brushes.Gold, CSng(line_Widths), lz2_m_Top, _format)
+        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258562139)) + CStr(GameModule.Game.DonationCount), _textFont, Brushes.White, CSng(line_Widths), lz3_m_Top, _format)
+        If Localization.UseFallback Then
+            ' Debug boxes are lineHeight squares marking only where each figure starts, not its
+            ' full width.
+            Localization.Session.GetGraphics().DrawRectangle(Pens.Red, line_Widths, lz1_m_Top, _lineHeight, _lineHeight)
+            Localization.Session.GetGraphics().DrawRectangle(Pens.Red, line_Widths, lz2_m_Top, _lineHeight, _lineHeight)
+            Localization.Session.GetGraphics().DrawRectangle(Pens.Red, line_Widths, lz3_m_Top, _lineHeight, _lineHeight)
+        End If
+
+
+        Dim hitBrush As Brush
+        ' Above 50 is lime, above 20 up to 50 is orange, and 20 or below is red.
+        If GameModule.Game.HitPercent > 50 Then
+            hitBrush = Brushes.Lime
+        Else
+            If GameModule.Game.HitPercent > 20 Then
+                hitBrush = Brushes.Orange
+            Else
+                hitBrush = Brushes.Red
+            End If
+        End If
+        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258562116)) + CStr(GameModule.Game.HitPercent) + StringResolver.GetString(258562165), _textFont, hitBrush, CSng(line1_Width), lz1_m_Top, _format)
+        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258562173)) + Format(GameModule.Game.Speed, StringResolver.GetString(258562155)) + Localization.AppTitle, _textFont, Brushes.ForestGreen, CSng(line1_Width), lz2_m_Top, _format)
+        ' Levels up to 4 show 0. For example, level 7 shows 3 times Localization.SaveSlot.
+        Dim lvl As Integer = 0
+        If GameModule.Game.Level > 4 Then
+            lvl = GameModule.Game.Level - 4
+        End If
+        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258562077)) + CStr(lvl * Localization.SaveSlot) + Localization.SaveFile, _textFont, Brushes.Sienna, CSng(line1_Width), lz3_m_Top, _format)
+        If Localization.UseFallback Then
+            Localization.Session.GetGraphics().DrawRectangle(Pens.Red, line1_Width, lz1_m_Top, _lineHeight, _lineHeight)
+            Localization.Session.GetGraphics().DrawRectangle(Pens.Red, line1_Width, lz2_m_Top, _lineHeight, _lineHeight)
+            Localization.Session.GetGraphics().DrawRectangle(Pens.Red, line1_Width, lz3_m_Top, _lineHeight, _lineHeight)
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' Keeps at most four messages. This is the only place entries are added, one at a time, so
+    ''' checking for exactly 4 is enough to drop the oldest before appending.
+    ''' </summary>
+    Friend Sub AddMessage(message As String, brush As Brush, translate As Boolean)
+        Dim _logline As New HudMessage()
+        If translate = True Then
+            _logline.Text = Localization.Translate(message)
+        Else
+            _logline.Text = message
+        End If
+        _logline.Fill = brush
+        If _messages.Count = 4 Then
+            _messages.RemoveAt(0)
+        End If
+        _messages.Add(_logline)
+    End Sub
+
+    ''' <summary>
+    ''' Value type, so list entries are copies. Changing a retrieved item does not change the stored
+    ''' one.
+    ''' </summary>
+    Private Structure HudMessage
+        Friend Text As String
+        Friend Fill As Brush
+    End Structure
+End Class

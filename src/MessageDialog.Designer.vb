@@ -1,0 +1,4 @@
+Partial Class MessageDialog
+    Inherits System.Windows.Forms.Form
+
+End Class
