@@ -52,7 +52,7 @@ Friend NotInheritable Class BoardRenderer
                             Me.DrawTile(CByte(Pix), m * 24, k * 36)
                     End Select
                     'Overim rovno aj objekty
-                    If GameModule.Game.IsLegal(Pix) Then
+                    If GameModule.Game.IsDiggable(Pix) Then
                         'Ziskam mu kluc a posuniem obrazok
                         Me.IsLegalTiles(pos, m * 24, k * 36)
                     End If

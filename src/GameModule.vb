@@ -119,7 +119,7 @@ Friend Module GameModule
       SpriteMap(i) = ItemKind.Hracia
     Next
 
-    DefaultDifficulty = GameStatus.Hracia
+    DefaultDifficulty = GameStatus.Playing
 
   End Sub
 
@@ -269,7 +269,7 @@ Friend Module GameModule
       ' This must come after TileMap is replaced, because it sizes SpriteMap from the new map and
       ' reveals cells from it.
       RebuildSpriteMap() 'tu sa deje aj suradnica, takze som tam dal toto, ze chodenie sa spravi na zaklade start tu sa len nacita
-      DefaultDifficulty = GameStatus.Hracia
+      DefaultDifficulty = GameStatus.Playing
 
       Return True
     Catch ex As Exception
@@ -449,14 +449,14 @@ Friend Module GameModule
   Friend Sub CheckGameState()
 
     ' Order matters: health below zero wins over low money, and both win over a status already set
-    ' to Prehral.
+    ' to Won.
     If Game._health < 0 Then
-      DefaultDifficulty = GameStatus.Vyhral
+      DefaultDifficulty = GameStatus.Died
       CurrentScreen = Localization.Screen.Koniec
     ElseIf Game._money < InitialOffset Then
-      DefaultDifficulty = GameStatus.Demo
+      DefaultDifficulty = GameStatus.Retired
       CurrentScreen = Localization.Screen.Koniec
-    ElseIf DefaultDifficulty = GameStatus.Prehral Then
+    ElseIf DefaultDifficulty = GameStatus.Won Then
       CurrentScreen = Localization.Screen.Koniec
     End If
 
@@ -488,7 +488,7 @@ Friend Module GameModule
   Friend Sub PlaySound(ByVal effect As SoundEffect, Optional ByVal sopec As Boolean = False)
     Dim rnd As Integer = -1
 
-    If Localization.Player = GameMode.Zabaleny Then Exit Sub
+    If Localization.Player = GameMode.NoSound Then Exit Sub
 
     Static walkLeft As Boolean
     Static x As Integer

@@ -128,14 +128,14 @@ Partial Friend NotInheritable Class GameScreen2
         ' about 15 per second. Calls in between just sleep 1 ms.
         If vk_ms > vh_fps_tieni_ms + 66 Then
             vh_fps_tieni_ms = vk_ms
-            vk_fps_tieni_ms = Localization.Session.pv()
+            vk_fps_tieni_ms = Localization.Session.GetFramesPerSecond()
             ' Mouse state is read before the screen change and drawing, so this frame's hit tests
             ' and click detection use fresh input.
-            UpdateMouse(Localization.Session.pa, Localization.Session.pb)
+            UpdateMouse(Localization.Session.MouseLocation, Localization.Session.LastMouseButtons)
             ' The screen change is handled before drawing, so the Enter step sets currentFont,
             ' prices and saveExists before the new screen is first drawn.
             CheckScreenChange()
-            Localization.Session.pp().Clear(Color.Black)
+            Localization.Session.GetGraphics().Clear(Color.Black)
             Select Case Localization.CurrentScreen
                 Case Localization.Screen.Logo : DrawLogo()
                 Case Localization.Screen.MainMenu : DrawMainMenu()
@@ -151,14 +151,14 @@ Partial Friend NotInheritable Class GameScreen2
                     Localization.LogAndShowMessage(String.Format(StringResolver.GetString(258556526), Localization.CurrentScreen.ToString), MsgBoxStyle.Critical, True)
             End Select
             If Localization.UseFallback Then
-                Localization.Session.pp().DrawString( _
+                Localization.Session.GetGraphics().DrawString( _
                     StringResolver.GetString(258556473) & CStr(vk_fps_tieni_ms), vf_font_menu_vetsie, _
                     Brushes.Yellow, 10, 10)
             End If
             ' The panel is drawn last so it covers the screen, and only while IsInitialized is
             ' True.
             If Localization.IsInitialized Then vk_msgbox_vykresli()
-            Localization.Session.pq()
+            Localization.Session.RefreshImage()
             ' Pending window messages are processed between frames.
             Application.DoEvents()
         Else
@@ -169,7 +169,7 @@ Partial Friend NotInheritable Class GameScreen2
     'msbBox logika
     '========================
     Friend Sub ShowDialog(ByVal vk_text As String, ByVal vk_osloveni As String, _
-    ByVal vk_typ As MsgBoxStyle, ByVal vk_vysledok_ak_typ As Localization.GameStatus)
+    ByVal vk_typ As MsgBoxStyle, Optional ByVal vk_vysledok_ak_typ As Localization.GameStatus = Localization.GameStatus.None)
         'zobrazí MsgBox panel ako vstup do nasej hry
         vd_msgbox_text = vk_text
         vd_msgbox_osloveni = vk_osloveni
@@ -190,7 +190,7 @@ Partial Friend NotInheritable Class GameScreen2
         Dim vk_sirka_pixels As Integer
         For vk_index As Integer = 0 To UBound(vk_text_radky)
             Dim vk_size As SizeF
-            vk_size = Localization.Session.pp().MeasureString(vk_text_radky(vk_index), vg_font_menu_mensie)
+            vk_size = Localization.Session.GetGraphics().MeasureString(vk_text_radky(vk_index), vg_font_menu_mensie)
             If vk_size.Width > vk_sirka_pixels Then vk_sirka_pixels = CInt(vk_size.Width)
         Next
         'rozmer panelu pre text
@@ -233,12 +233,12 @@ Partial Friend NotInheritable Class GameScreen2
     Private Sub vk_msgbox_vykresli()
         'vykresli msgbox modalneho zobrazenia
 
-        Localization.Session.pp().FillRectangle(New Pen(Color.FromArgb(200, Color.Black)).Brush, _
+        Localization.Session.GetGraphics().FillRectangle(New Pen(Color.FromArgb(200, Color.Black)).Brush, _
             0, 0, 1008, 820)
-        Localization.Session.pp().FillRectangle( _
+        Localization.Session.GetGraphics().FillRectangle( _
             New Pen(Color.FromArgb(60, 60, 60)).Brush, vd_msgbox_sirka_center, _
             vj_msgBox_vyska_center, vl_msgbox_sirka, vm_msgbox_vyska)
-        Localization.Session.pp().DrawRectangle( _
+        Localization.Session.GetGraphics().DrawRectangle( _
             Pens.Gold, vd_msgbox_sirka_center, vj_msgBox_vyska_center, vl_msgbox_sirka, vm_msgbox_vyska)
 
         'osloveni ak existuje
@@ -247,14 +247,14 @@ Partial Friend NotInheritable Class GameScreen2
         Else
             vk_rectangle = New Rectangle( _
                 vd_msgbox_sirka_center, vn_msgBox_osloveni_posun, vl_msgbox_sirka, vg_font_menu_mensie.Height)
-            Localization.Session.pp().DrawString( _
+            Localization.Session.GetGraphics().DrawString( _
                 vd_msgbox_osloveni, vg_font_menu_mensie, ve_msgbox_stin, vk_rectangle, vh_msgBox_stred)
         End If
 
         'text
         vk_rectangle = New Rectangle( _
             vd_msgbox_sirka_center, vp_msgBox_text_posun, vl_msgbox_sirka, vq_msgBox_text_vyska)
-        Localization.Session.pp().DrawString( _
+        Localization.Session.GetGraphics().DrawString( _
             vd_msgbox_text, vg_font_menu_mensie, Brushes.White, vk_rectangle, vh_msgBox_stred)
 
         'button vysledok
@@ -263,7 +263,7 @@ Partial Friend NotInheritable Class GameScreen2
             100, vs_msgBox_moznost_vyska)
 
         If vk_rectangle.Contains(vd_mys_poloha) Then
-            Localization.Session.pp().FillRectangle( _
+            Localization.Session.GetGraphics().FillRectangle( _
                 Pens.LightGray.Brush, vk_rectangle)
 
             ' Confirms on release over the button, the same click rule the menus use.
@@ -271,14 +271,14 @@ Partial Friend NotInheritable Class GameScreen2
                 If vd_mys_posledny_stav = MouseButtons.Left Then ConfirmDialog()
 
         Else
-            Localization.Session.pp().FillRectangle( _
+            Localization.Session.GetGraphics().FillRectangle( _
                 Pens.DarkGray.Brush, vk_rectangle)
         End If
-        Localization.Session.pp().DrawRectangle(Pens.White, vk_rectangle)
+        Localization.Session.GetGraphics().DrawRectangle(Pens.White, vk_rectangle)
         ' Centres the label vertically in the button. A button 30 tall and a font 20 tall shift it
         ' down by 5.
         vk_rectangle.Y = vk_rectangle.Y + CInt((vs_msgBox_moznost_vyska / 2) - (vg_font_menu_mensie.Height / 2))
-        Localization.Session.pp().DrawString( _
+        Localization.Session.GetGraphics().DrawString( _
             Localization.Translate(StringResolver.GetString(258561842)), vg_font_menu_mensie, Brushes.Black, vk_rectangle, vh_msgBox_stred)
     End Sub
     Friend Sub ConfirmDialog()
@@ -336,7 +336,7 @@ Partial Friend NotInheritable Class GameScreen2
         vd_plus_vynuluj()
         GameModule.Player.Render()
         GameModule.Game.Refresh()
-        GameModule.Settings.cv()
+        GameModule.Settings.DrawStats()
     End Sub
     '=========================
     'banka
@@ -348,25 +348,25 @@ Partial Friend NotInheritable Class GameScreen2
         GeneratePrices()
         If GameModule.Game._money > 0 Then
             ' With money of zero or less, InitialOffset keeps its previous value.
-            Localization.InitialOffset = -Localization.Session.pw(1, 100)
+            Localization.InitialOffset = -Localization.Session.NextRandom(1, 100)
         End If
     End Sub
     Private Sub DrawBank()
         Dim brush As Brush = Nothing
         Dim rect As New Rectangle(0, 20, 1008, currentFont.Height)
-        Localization.Session.pp().DrawString(Localization.Translate(StringResolver.GetString(258556453)), currentFont, Brushes.PaleGoldenrod, rect, vh_msgBox_stred)
+        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258556453)), currentFont, Brushes.PaleGoldenrod, rect, vh_msgBox_stred)
         rect.Y += 50
-        Localization.Session.pp().DrawString(Localization.Translate(StringResolver.GetString(258556636)), currentFont, Brushes.DarkGoldenrod, rect, vh_msgBox_stred)
+        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258556636)), currentFont, Brushes.DarkGoldenrod, rect, vh_msgBox_stred)
         rect.Y += 30
-        Localization.Session.pp().DrawString(Localization.Translate(StringResolver.GetString(258556546)), currentFont, Brushes.DarkGoldenrod, rect, vh_msgBox_stred)
+        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258556546)), currentFont, Brushes.DarkGoldenrod, rect, vh_msgBox_stred)
         rect.Y += CInt(lineHeight * 1.5)
-        Localization.Session.pp().DrawString(String.Format(Localization.Translate(StringResolver.GetString(258556236)), platinumPrice, goldPrice, silverPrice), currentFont, Brushes.White, rect, vh_msgBox_stred)
+        Localization.Session.GetGraphics().DrawString(String.Format(Localization.Translate(StringResolver.GetString(258556236)), platinumPrice, goldPrice, silverPrice), currentFont, Brushes.White, rect, vh_msgBox_stred)
         rect.Y += lineHeight
-        Localization.Session.pp().DrawString(String.Format(Localization.Translate(StringResolver.GetString(258556173)), _
+        Localization.Session.GetGraphics().DrawString(String.Format(Localization.Translate(StringResolver.GetString(258556173)), _
             GameModule.Game._platinumCount, GameModule.Game._goldCount, GameModule.Game._silverCount, GameModule.Game._diamondCount), _
             currentFont, Brushes.White, rect, vh_msgBox_stred)
         rect.Y += lineHeight
-        Localization.Session.pp().DrawString(String.Format(Localization.Translate(StringResolver.GetString(258556406)), _
+        Localization.Session.GetGraphics().DrawString(String.Format(Localization.Translate(StringResolver.GetString(258556406)), _
             platinumPrice * GameModule.Game._platinumCount, goldPrice * GameModule.Game._goldCount, silverPrice * GameModule.Game._silverCount), _
             currentFont, Brushes.White, rect, vh_msgBox_stred)
         rect.Y += CInt(lineHeight * 1.5)
@@ -374,29 +374,29 @@ Partial Friend NotInheritable Class GameScreen2
         ' frame is skipped because that action may have changed money, counts or the current
         ' screen.
         If DrawMenuItem(Localization.MenuAction.SellAll, brush, rect) Then Exit Sub
-        Localization.Session.pp().DrawString(Localization.Translate(StringResolver.GetString(258556338)), currentFont, brush, rect, vh_msgBox_stred)
+        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258556338)), currentFont, brush, rect, vh_msgBox_stred)
         rect.Y += lineHeight
         If DrawMenuItem(Localization.MenuAction.SellPT, brush, rect) Then Exit Sub
-        Localization.Session.pp().DrawString(Localization.Translate(StringResolver.GetString(258555985)), currentFont, brush, rect, vh_msgBox_stred)
+        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258555985)), currentFont, brush, rect, vh_msgBox_stred)
         rect.Y += lineHeight
         If DrawMenuItem(Localization.MenuAction.SellAU, brush, rect) Then Exit Sub
-        Localization.Session.pp().DrawString(Localization.Translate(StringResolver.GetString(258555980)), currentFont, brush, rect, vh_msgBox_stred)
+        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258555980)), currentFont, brush, rect, vh_msgBox_stred)
         rect.Y += lineHeight
         If DrawMenuItem(Localization.MenuAction.SellAG, brush, rect) Then Exit Sub
-        Localization.Session.pp().DrawString(Localization.Translate(StringResolver.GetString(258556007)), currentFont, brush, rect, vh_msgBox_stred)
+        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258556007)), currentFont, brush, rect, vh_msgBox_stred)
         rect.Y += lineHeight
         If DrawMenuItem(Localization.MenuAction.SellDiam, brush, rect) Then Exit Sub
-        Localization.Session.pp().DrawString(Localization.Translate(StringResolver.GetString(258555904)), currentFont, brush, rect, vh_msgBox_stred)
-        GameModule.Settings.cv()
+        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258555904)), currentFont, brush, rect, vh_msgBox_stred)
+        GameModule.Settings.DrawStats()
     End Sub
     Private Sub GeneratePrices()
-        Dim basePrice As Integer = Localization.Session.pw(45, 54)
+        Dim basePrice As Integer = Localization.Session.NextRandom(45, 54)
         ' Platinum is based on five times basePrice, gold on basePrice and silver on basePrice /
         ' 5, each with pw(9) added. The / is floating-point division and CInt rounds, so basePrice
         ' 48 gives 9.6, which becomes 10.
-        platinumPrice = Localization.Session.pw(9) + basePrice * 5
-        goldPrice = Localization.Session.pw(9) + basePrice
-        silverPrice = Localization.Session.pw(9) + CInt(basePrice / 5)
+        platinumPrice = Localization.Session.NextRandom(9) + basePrice * 5
+        goldPrice = Localization.Session.NextRandom(9) + basePrice
+        silverPrice = Localization.Session.NextRandom(9) + CInt(basePrice / 5)
     End Sub
     '=========================
     'bar
@@ -407,31 +407,31 @@ Partial Friend NotInheritable Class GameScreen2
     Private Sub DrawBar()
         Dim brush As Brush = Nothing
         Dim rect As New Rectangle(0, 20, 1008, currentFont.Height)
-        Localization.Session.pp().DrawString(Localization.Translate(StringResolver.GetString(258555967)), currentFont, Brushes.PaleGoldenrod, rect, vh_msgBox_stred)
+        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258555967)), currentFont, Brushes.PaleGoldenrod, rect, vh_msgBox_stred)
         rect.Y += 50
-        Localization.Session.pp().DrawString(Localization.Translate(StringResolver.GetString(258556125)), currentFont, Brushes.DarkGoldenrod, rect, vh_msgBox_stred)
+        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258556125)), currentFont, Brushes.DarkGoldenrod, rect, vh_msgBox_stred)
         rect.Y += 30
-        Localization.Session.pp().DrawString(Localization.Translate(StringResolver.GetString(258556063)), currentFont, Brushes.DarkGoldenrod, rect, vh_msgBox_stred)
+        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258556063)), currentFont, Brushes.DarkGoldenrod, rect, vh_msgBox_stred)
         rect.Y += 30
-        Localization.Session.pp().DrawString(Localization.Translate(StringResolver.GetString(258559809)), currentFont, Brushes.DarkGoldenrod, rect, vh_msgBox_stred)
+        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258559809)), currentFont, Brushes.DarkGoldenrod, rect, vh_msgBox_stred)
         rect.Y += lineHeight * 2
-        Localization.Session.pp().DrawString(Localization.Translate(CStr(IIf(GameModule.Game._health < 50, StringResolver.GetString(258559844), StringResolver.GetString(258559799)))), currentFont, Brushes.White, rect, vh_msgBox_stred)
+        Localization.Session.GetGraphics().DrawString(Localization.Translate(CStr(IIf(GameModule.Game._health < 50, StringResolver.GetString(258559844), StringResolver.GetString(258559799)))), currentFont, Brushes.White, rect, vh_msgBox_stred)
         rect.Y += CInt(lineHeight * 1.5)
         If DrawMenuItem(Localization.MenuAction.BarMimi, brush, rect) Then Exit Sub
-        Localization.Session.pp().DrawString(Localization.Translate(StringResolver.GetString(258559943)), currentFont, brush, rect, vh_msgBox_stred)
+        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258559943)), currentFont, brush, rect, vh_msgBox_stred)
         rect.Y += lineHeight
         If DrawMenuItem(Localization.MenuAction.BarPivo, brush, rect) Then Exit Sub
-        Localization.Session.pp().DrawString(Localization.Translate(StringResolver.GetString(258559998)) & CStr(2) & Localization.AppTitle, currentFont, brush, rect, vh_msgBox_stred)
+        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258559998)) & CStr(2) & Localization.AppTitle, currentFont, brush, rect, vh_msgBox_stred)
         rect.Y += lineHeight
         If DrawMenuItem(Localization.MenuAction.BarNoc, brush, rect) Then Exit Sub
-        Localization.Session.pp().DrawString(Localization.Translate(StringResolver.GetString(258559895)) & CStr(50) & Localization.AppTitle, currentFont, brush, rect, vh_msgBox_stred)
+        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258559895)) & CStr(50) & Localization.AppTitle, currentFont, brush, rect, vh_msgBox_stred)
         rect.Y += lineHeight
         If DrawMenuItem(Localization.MenuAction.BarMaso, brush, rect) Then Exit Sub
-        Localization.Session.pp().DrawString(Localization.Translate(StringResolver.GetString(258559886)) & CStr(10) & Localization.AppTitle, currentFont, brush, rect, vh_msgBox_stred)
+        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258559886)) & CStr(10) & Localization.AppTitle, currentFont, brush, rect, vh_msgBox_stred)
         rect.Y += lineHeight
         If DrawMenuItem(Localization.MenuAction.BarCondom, brush, rect) Then Exit Sub
-        Localization.Session.pp().DrawString(Localization.Translate(StringResolver.GetString(258559907)) & CStr(5) & Localization.AppTitle, currentFont, brush, rect, vh_msgBox_stred)
-        GameModule.Settings.cv()
+        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258559907)) & CStr(5) & Localization.AppTitle, currentFont, brush, rect, vh_msgBox_stred)
+        GameModule.Settings.DrawStats()
     End Sub
     '=========================
     'obchod
@@ -447,47 +447,47 @@ Partial Friend NotInheritable Class GameScreen2
         Dim brush As Brush = Nothing
         Dim iconX As Integer
         Dim rect As New Rectangle(0, 20, 1008, currentFont.Height)
-        Localization.Session.pp().DrawString(Localization.Translate(StringResolver.GetString(258559578)), currentFont, Brushes.PaleGoldenrod, rect, vh_msgBox_stred)
+        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258559578)), currentFont, Brushes.PaleGoldenrod, rect, vh_msgBox_stred)
         rect.Y += 50
-        Localization.Session.pp().DrawString(Localization.Translate(StringResolver.GetString(258559566)), currentFont, Brushes.DarkGoldenrod, rect, vh_msgBox_stred)
+        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258559566)), currentFont, Brushes.DarkGoldenrod, rect, vh_msgBox_stred)
         rect.Y += 30
-        Localization.Session.pp().DrawString(Localization.Translate(StringResolver.GetString(258559540)), currentFont, Brushes.DarkGoldenrod, rect, vh_msgBox_stred)
+        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258559540)), currentFont, Brushes.DarkGoldenrod, rect, vh_msgBox_stred)
         iconX = 200
         rect.Y += CInt(lineHeight * 1.5)
         If DrawMenuItem(Localization.MenuAction.BuyLopata, brush, rect) Then Exit Sub
-        Localization.Session.pu(37, iconX, rect.Y)
-        Localization.Session.pp().DrawString(Localization.Translate(StringResolver.GetString(258559730)) & CStr(100) & Localization.AppTitle, currentFont, brush, rect, vh_msgBox_stred)
+        Localization.Session.DrawGlyph(37, iconX, rect.Y)
+        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258559730)) & CStr(100) & Localization.AppTitle, currentFont, brush, rect, vh_msgBox_stred)
         rect.Y += lineHeight
         If DrawMenuItem(Localization.MenuAction.BuyKrompac, brush, rect) Then Exit Sub
-        Localization.Session.pu(36, iconX, rect.Y)
-        Localization.Session.pp().DrawString(Localization.Translate(StringResolver.GetString(258559720)) & CStr(150) & Localization.AppTitle, currentFont, brush, rect, vh_msgBox_stred)
+        Localization.Session.DrawGlyph(36, iconX, rect.Y)
+        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258559720)) & CStr(150) & Localization.AppTitle, currentFont, brush, rect, vh_msgBox_stred)
         rect.Y += lineHeight
         If DrawMenuItem(Localization.MenuAction.BuyVrtak, brush, rect) Then Exit Sub
-        Localization.Session.pu(38, iconX, rect.Y)
-        Localization.Session.pp().DrawString(Localization.Translate(StringResolver.GetString(258559644)) & CStr(250) & Localization.AppTitle, currentFont, brush, rect, vh_msgBox_stred)
+        Localization.Session.DrawGlyph(38, iconX, rect.Y)
+        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258559644)) & CStr(250) & Localization.AppTitle, currentFont, brush, rect, vh_msgBox_stred)
         rect.Y += lineHeight
         If DrawMenuItem(Localization.MenuAction.BuyFakla, brush, rect) Then Exit Sub
-        Localization.Session.pu(39, iconX, rect.Y)
-        Localization.Session.pp().DrawString(Localization.Translate(StringResolver.GetString(258559667)) & CStr(100) & Localization.AppTitle, currentFont, brush, rect, vh_msgBox_stred)
+        Localization.Session.DrawGlyph(39, iconX, rect.Y)
+        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258559667)) & CStr(100) & Localization.AppTitle, currentFont, brush, rect, vh_msgBox_stred)
         rect.Y += lineHeight
         If DrawMenuItem(Localization.MenuAction.BuyLampa, brush, rect) Then Exit Sub
-        Localization.Session.pu(40, iconX, rect.Y)
-        Localization.Session.pp().DrawString(Localization.Translate(StringResolver.GetString(258559654)) & CStr(300) & Localization.AppTitle, currentFont, brush, rect, vh_msgBox_stred)
+        Localization.Session.DrawGlyph(40, iconX, rect.Y)
+        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258559654)) & CStr(300) & Localization.AppTitle, currentFont, brush, rect, vh_msgBox_stred)
         rect.Y += lineHeight
         If DrawMenuItem(Localization.MenuAction.BuyVedro, brush, rect) Then Exit Sub
-        Localization.Session.pu(41, iconX, rect.Y)
-        Localization.Session.pp().DrawString(Localization.Translate(StringResolver.GetString(258559327)) & CStr(200) & Localization.AppTitle, currentFont, brush, rect, vh_msgBox_stred)
+        Localization.Session.DrawGlyph(41, iconX, rect.Y)
+        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258559327)) & CStr(200) & Localization.AppTitle, currentFont, brush, rect, vh_msgBox_stred)
         rect.Y += lineHeight
         If DrawMenuItem(Localization.MenuAction.BuyDynamit, brush, rect) Then Exit Sub
-        Localization.Session.pu(44, iconX, rect.Y)
-        Localization.Session.pp().DrawString(Localization.Translate(StringResolver.GetString(258559349)) & CStr(300) & Localization.AppTitle, currentFont, brush, rect, vh_msgBox_stred)
+        Localization.Session.DrawGlyph(44, iconX, rect.Y)
+        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258559349)) & CStr(300) & Localization.AppTitle, currentFont, brush, rect, vh_msgBox_stred)
         rect.Y += lineHeight
         If DrawMenuItem(Localization.MenuAction.BuyElevator, brush, rect) Then Exit Sub
-        Localization.Session.pp().DrawString(String.Format(Localization.Translate(StringResolver.GetString(258559341)), _
+        Localization.Session.GetGraphics().DrawString(String.Format(Localization.Translate(StringResolver.GetString(258559341)), _
             CStr((GameModule.Game._topFloor - 4) * Localization.SaveSlot) & Localization.SaveFile, _
             CStr(10 * Localization.SaveSlot) & Localization.SaveFile, _
             CStr(100) & Localization.AppTitle), currentFont, brush, rect, vh_msgBox_stred)
-        GameModule.Settings.cv()
+        GameModule.Settings.DrawStats()
     End Sub
     '=========================
     'nemocnica
@@ -499,34 +499,34 @@ Partial Friend NotInheritable Class GameScreen2
         Dim healPrice As Double
         Dim brush As Brush = Nothing
         Dim rect As New Rectangle(0, 20, 1008, currentFont.Height)
-        Localization.Session.pp().DrawString(Localization.Translate(StringResolver.GetString(258559288)), currentFont, Brushes.PaleGoldenrod, rect, vh_msgBox_stred)
+        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258559288)), currentFont, Brushes.PaleGoldenrod, rect, vh_msgBox_stred)
         rect.Y += 50
-        Localization.Session.pp().DrawString(Localization.Translate(StringResolver.GetString(258559451)), currentFont, Brushes.DarkGoldenrod, rect, vh_msgBox_stred)
+        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258559451)), currentFont, Brushes.DarkGoldenrod, rect, vh_msgBox_stred)
         rect.Y += 30
-        Localization.Session.pp().DrawString(Localization.Translate(StringResolver.GetString(258559389)), currentFont, Brushes.DarkGoldenrod, rect, vh_msgBox_stred)
+        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258559389)), currentFont, Brushes.DarkGoldenrod, rect, vh_msgBox_stred)
         rect.Y += 30
-        Localization.Session.pp().DrawString(Localization.Translate(StringResolver.GetString(258559070)), currentFont, Brushes.DarkGoldenrod, rect, vh_msgBox_stred)
+        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258559070)), currentFont, Brushes.DarkGoldenrod, rect, vh_msgBox_stred)
         rect.Y += CInt(lineHeight * 1.5)
         ' The text switches at health 10, the same limit at which ExecuteAction refuses full care
         ' and the day stay.
-        Localization.Session.pp().DrawString(Localization.Translate(CStr(IIf(GameModule.Game._health > 10, StringResolver.GetString(258559078), StringResolver.GetString(258558989)))), currentFont, Brushes.White, rect, vh_msgBox_stred)
+        Localization.Session.GetGraphics().DrawString(Localization.Translate(CStr(IIf(GameModule.Game._health > 10, StringResolver.GetString(258559078), StringResolver.GetString(258558989)))), currentFont, Brushes.White, rect, vh_msgBox_stred)
         rect.Y += lineHeight
         ' Shows (100 - health) / 10 to one decimal place, or 0 at health 97 and above. For
         ' example, health 62 shows 3.8.
         healPrice = Math.Round(CDbl(IIf(GameModule.Game._health >= 97, 0, (100 - GameModule.Game._health) / 10)), 1)
-        Localization.Session.pp().DrawString(String.Format(Localization.Translate(StringResolver.GetString(258559193)), healPrice.ToString()), currentFont, Brushes.White, rect, vh_msgBox_stred)
+        Localization.Session.GetGraphics().DrawString(String.Format(Localization.Translate(StringResolver.GetString(258559193)), healPrice.ToString()), currentFont, Brushes.White, rect, vh_msgBox_stred)
         rect.Y += lineHeight
-        Localization.Session.pp().DrawString(String.Format(Localization.Translate(StringResolver.GetString(258559215)), CStr(100) & Localization.AppTitle), currentFont, Brushes.White, rect, vh_msgBox_stred)
+        Localization.Session.GetGraphics().DrawString(String.Format(Localization.Translate(StringResolver.GetString(258559215)), CStr(100) & Localization.AppTitle), currentFont, Brushes.White, rect, vh_msgBox_stred)
         rect.Y += CInt(lineHeight * 1.5)
         If DrawMenuItem(Localization.MenuAction.NemUplne, brush, rect) Then Exit Sub
-        Localization.Session.pp().DrawString(Localization.Translate(StringResolver.GetString(258559137)), currentFont, brush, rect, vh_msgBox_stred)
+        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258559137)), currentFont, brush, rect, vh_msgBox_stred)
         rect.Y += lineHeight
         If DrawMenuItem(Localization.MenuAction.HospitalDay, brush, rect) Then Exit Sub
-        Localization.Session.pp().DrawString(Localization.Translate(StringResolver.GetString(258558814)), currentFont, brush, rect, vh_msgBox_stred)
+        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258558814)), currentFont, brush, rect, vh_msgBox_stred)
         rect.Y += lineHeight
         If DrawMenuItem(Localization.MenuAction.NemOper, brush, rect) Then Exit Sub
-        Localization.Session.pp().DrawString(Localization.Translate(StringResolver.GetString(258558845)) & CStr(300) & Localization.AppTitle, currentFont, brush, rect, vh_msgBox_stred)
-        GameModule.Settings.cv()
+        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258558845)) & CStr(300) & Localization.AppTitle, currentFont, brush, rect, vh_msgBox_stred)
+        GameModule.Settings.DrawStats()
     End Sub
     '=========================
     'menu
@@ -542,19 +542,19 @@ Partial Friend NotInheritable Class GameScreen2
         Dim brush As Brush = Nothing
         Dim rect As New Rectangle(0, menuTop, 1008, currentFont.Height)
         If DrawMenuItem(Localization.MenuAction.NewGame, brush, rect) Then Exit Sub
-        Localization.Session.pp().DrawString(Localization.Translate(StringResolver.GetString(258558742)), currentFont, brush, rect, vh_msgBox_stred)
+        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258558742)), currentFont, brush, rect, vh_msgBox_stred)
         rect.Y += 80
         If DrawMenuItem(Localization.MenuAction.Load, brush, rect) Then Exit Sub
-        Localization.Session.pp().DrawString(Localization.Translate(StringResolver.GetString(258558727)), currentFont, brush, rect, vh_msgBox_stred)
+        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258558727)), currentFont, brush, rect, vh_msgBox_stred)
         rect.Y += 80
         If DrawMenuItem(Localization.MenuAction.Save, brush, rect) Then Exit Sub
-        Localization.Session.pp().DrawString(Localization.Translate(StringResolver.GetString(258558768)), currentFont, brush, rect, vh_msgBox_stred)
+        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258558768)), currentFont, brush, rect, vh_msgBox_stred)
         rect.Y += 80
         If DrawMenuItem(Localization.MenuAction.Score, brush, rect) Then Exit Sub
-        Localization.Session.pp().DrawString(Localization.Translate(StringResolver.GetString(258558781)), currentFont, brush, rect, vh_msgBox_stred)
+        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258558781)), currentFont, brush, rect, vh_msgBox_stred)
         rect.Y += 80
         If DrawMenuItem(Localization.MenuAction.Quit, brush, rect) Then Exit Sub
-        Localization.Session.pp().DrawString(Localization.Translate(StringResolver.GetString(258558764)), currentFont, brush, rect, vh_msgBox_stred)
+        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258558764)), currentFont, brush, rect, vh_msgBox_stred)
     End Sub
     Private Sub DrawQuitMenu()
         Dim brush As Brush = Nothing
@@ -562,22 +562,27 @@ Partial Friend NotInheritable Class GameScreen2
         ' The row is split at 504, the centre. Yes is right-aligned and ends 20 px left of the
         ' centre; No is left-aligned and starts 20 px right of it.
         Dim rect As New Rectangle(0, 330, 1008, currentFont.Height)
-        Localization.Session.pp().DrawString(Localization.Translate(StringResolver.GetString(258558937)), currentFont, brushEnabled, rect, vh_msgBox_stred)
+        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258558937)), currentFont, brushEnabled, rect, vh_msgBox_stred)
         half = 504
         rect.Y += 80
         rect.Width = half - 20
         If DrawMenuItem(Localization.MenuAction.QuitYes, brush, rect) Then Exit Sub
-        Localization.Session.pp().DrawString(Localization.Translate(StringResolver.GetString(258558972)), currentFont, brush, rect, formatRight)
+        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258558972)), currentFont, brush, rect, formatRight)
         rect.X = half + 20
         rect.Width = half
         If DrawMenuItem(Localization.MenuAction.QuitNo, brush, rect) Then Exit Sub
-        Localization.Session.pp().DrawString(Localization.Translate(StringResolver.GetString(258558950)), currentFont, brush, rect, formatLeft)
+        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258558950)), currentFont, brush, rect, formatLeft)
+    End Sub
+    Private Sub EnterLogo()
+        vv_logo = Assets.Logo()
+        ' Centred across the screen, and in the space above the text line at y 670.
+        vv_logo_poloha = New Point((1008 - vv_logo.Width) \ 2, (670 - vv_logo.Height) \ 2)
     End Sub
     Private Sub DrawLogo()
-        Localization.Session.pp().DrawImage(vv_logo, vv_logo_poloha.X, vv_logo_poloha.Y, vv_logo.Width, vv_logo.Height)
+        Localization.Session.GetGraphics().DrawImage(vv_logo, vv_logo_poloha.X, vv_logo_poloha.Y, vv_logo.Width, vv_logo.Height)
         currentFont = ve_font_nadpis
         Dim rect As New Rectangle(0, 670, 1008, currentFont.Height)
-        Localization.Session.pp().DrawString(Localization.Translate(StringResolver.GetString(258558865)), currentFont, brushEnabled, rect, vh_msgBox_stred)
+        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258558865)), currentFont, brushEnabled, rect, vh_msgBox_stred)
     End Sub
     '=========================
     'top score
@@ -596,27 +601,27 @@ Partial Friend NotInheritable Class GameScreen2
         Dim rectScore As Rectangle
         Dim lastIndex As Integer = UBound(Localization.ItemTable)
         rectScore = New Rectangle(0, 50, 1008, currentFont.Height)
-        Localization.Session.pp().DrawString(StringResolver.GetString(258563457) & Localization.Translate(StringResolver.GetString(258558897)), ve_font_nadpis, brushEnabled, rectScore, vh_msgBox_stred)
+        Localization.Session.GetGraphics().DrawString(StringResolver.GetString(258563457) & Localization.Translate(StringResolver.GetString(258558897)), ve_font_nadpis, brushEnabled, rectScore, vh_msgBox_stred)
         rectScore = New Rectangle(20, 150, 150, currentFont.Height)
         Dim rectName As New Rectangle(200, 150, 600, currentFont.Height)
         Dim rectFlag As New Rectangle(800, 150, 200, currentFont.Height)
         For index = 0 To lastIndex
-            ' A row with zf set is drawn in Tomato instead of its scoreBrushes colour.
-            If Localization.ItemTable(index).zf Then
+            ' A row with _isHidden set is drawn in Tomato instead of its scoreBrushes colour.
+            If Localization.ItemTable(index)._isHidden Then
                 brush = Brushes.Tomato
             Else
                 brush = scoreBrushes(index)
             End If
             ' The score is padded to 6 characters and drawn right-aligned in its column.
-            text = Localization.ItemTable(index).zc.ToString(StringResolver.GetString(258558889)).PadLeft(6)
-            Localization.Session.pp().DrawString(text, currentFont, brush, rectScore, formatRight)
-            Localization.Session.pp().DrawString(Localization.ItemTable(index).zd, currentFont, brush, rectName, formatLeft)
-            text = IIf(Localization.ItemTable(index).ze, Localization.Translate(StringResolver.GetString(258558544)), String.Empty).ToString()
-            Localization.Session.pp().DrawString(text, currentFont, brush, rectFlag, formatLeft)
+            text = Localization.ItemTable(index)._id.ToString(StringResolver.GetString(258558889)).PadLeft(6)
+            Localization.Session.GetGraphics().DrawString(text, currentFont, brush, rectScore, formatRight)
+            Localization.Session.GetGraphics().DrawString(Localization.ItemTable(index)._name, currentFont, brush, rectName, formatLeft)
+            text = IIf(Localization.ItemTable(index)._isAvailable, Localization.Translate(StringResolver.GetString(258558544)), String.Empty).ToString()
+            Localization.Session.GetGraphics().DrawString(text, currentFont, brush, rectFlag, formatLeft)
             If Localization.UseFallback Then
-                Localization.Session.pp().DrawRectangle(Pens.Red, rectScore)
-                Localization.Session.pp().DrawRectangle(Pens.Red, rectName)
-                Localization.Session.pp().DrawRectangle(Pens.Red, rectFlag)
+                Localization.Session.GetGraphics().DrawRectangle(Pens.Red, rectScore)
+                Localization.Session.GetGraphics().DrawRectangle(Pens.Red, rectName)
+                Localization.Session.GetGraphics().DrawRectangle(Pens.Red, rectFlag)
             End If
             ' Rows step by 1.5 × font size, so with the 32 px menu font each row is 48 px lower.
             rectScore.Y += CInt(1.5 * currentFont.Size)
@@ -640,18 +645,18 @@ Partial Friend NotInheritable Class GameScreen2
         Select Case Localization.DefaultDifficulty
             Case Localization.GameStatus.Retired
                 rect.Y -= CInt(2 * currentFont.Size)
-                Localization.Session.pp().DrawString(Localization.Translate(StringResolver.GetString(258558531)), currentFont, Brushes.White, rect, vh_msgBox_stred)
+                Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258558531)), currentFont, Brushes.White, rect, vh_msgBox_stred)
                 rect.Y += CInt(1.5 * currentFont.Size)
-                Localization.Session.pp().DrawString(Localization.Translate(StringResolver.GetString(258558560)), currentFont, Brushes.White, rect, vh_msgBox_stred)
+                Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258558560)), currentFont, Brushes.White, rect, vh_msgBox_stred)
                 rect.Y += CInt(3 * currentFont.Size)
-                Localization.Session.pp().DrawString(String.Format(Localization.Translate(StringResolver.GetString(258558506)), GameModule.Game._health, CStr(GameModule.Game._money) & Localization.AppTitle), currentFont, Brushes.Gray, rect, vh_msgBox_stred)
+                Localization.Session.GetGraphics().DrawString(String.Format(Localization.Translate(StringResolver.GetString(258558506)), GameModule.Game._health, CStr(GameModule.Game._money) & Localization.AppTitle), currentFont, Brushes.Gray, rect, vh_msgBox_stred)
             Case Localization.GameStatus.Died
-                Localization.Session.pp().DrawString(Localization.Translate(StringResolver.GetString(258558712)), currentFont, Brushes.White, rect, vh_msgBox_stred)
+                Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258558712)), currentFont, Brushes.White, rect, vh_msgBox_stred)
             Case Localization.GameStatus.Won
-                Localization.Session.pp().DrawString(Localization.Translate(StringResolver.GetString(258558605)), currentFont, Brushes.White, rect, vh_msgBox_stred)
+                Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258558605)), currentFont, Brushes.White, rect, vh_msgBox_stred)
         End Select
         rect.Y = 760
-        Localization.Session.pp().DrawString(Localization.Translate(StringResolver.GetString(258558295)), currentFont, Brushes.DodgerBlue, rect, vh_msgBox_stred)
+        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258558295)), currentFont, Brushes.DodgerBlue, rect, vh_msgBox_stred)
     End Sub
     '=========================
     'vyber
@@ -662,7 +667,7 @@ Partial Friend NotInheritable Class GameScreen2
             Case Localization.MenuAction.NewGame
                 GameModule.PlaySound(Localization.SoundEffect.MenuClick, False)
                 GameModule.ResetLevel()
-                GameModule.Settings.cw(StringResolver.GetString(258558333), Brushes.Khaki, True)
+                GameModule.Settings.AddMessage(StringResolver.GetString(258558333), Brushes.Khaki, True)
                 Localization.CurrentScreen = Localization.Screen.Game
             Case Localization.MenuAction.Save
                 ' Save works only while the status is Playing and the player is on the ground. If
@@ -671,18 +676,18 @@ Partial Friend NotInheritable Class GameScreen2
                 If GameModule.Game.IsOnGround() Then
                     If GameModule.SaveGame() Then
                         GameModule.PlaySound(Localization.SoundEffect.MenuClick, False)
-                        GameModule.Settings.cw(StringResolver.GetString(258558229), Brushes.Khaki, True)
+                        GameModule.Settings.AddMessage(StringResolver.GetString(258558229), Brushes.Khaki, True)
                         Localization.CurrentScreen = Localization.Screen.Game
                     End If
                 Else
                     GameModule.PlaySound(Localization.SoundEffect.NedaSa, False)
-                    GameModule.Settings.cw(StringResolver.GetString(258558215), Brushes.OrangeRed, True)
+                    GameModule.Settings.AddMessage(StringResolver.GetString(258558215), Brushes.OrangeRed, True)
                     Localization.CurrentScreen = Localization.Screen.Game
                 End If
             Case Localization.MenuAction.Load
                 If GameModule.LoadGame() Then
                     GameModule.PlaySound(Localization.SoundEffect.MenuClick, False)
-                    GameModule.Settings.cw(StringResolver.GetString(258558253), Brushes.Khaki, True)
+                    GameModule.Settings.AddMessage(StringResolver.GetString(258558253), Brushes.Khaki, True)
                     Localization.CurrentScreen = Localization.Screen.Game
                 Else
                     GameModule.PlaySound(Localization.SoundEffect.NedaSa, False)
@@ -760,31 +765,31 @@ Partial Friend NotInheritable Class GameScreen2
             amount = GameModule.Game._platinumCount * platinumPrice
             GameModule.Game._platinumCount = 0
             If action <> Localization.MenuAction.SellAll Then
-                GameModule.Settings.cw(String.Format(Localization.Translate(StringResolver.GetString(258558447)), amount, Localization.AppTitle), Brushes.LightBlue, False)
+                GameModule.Settings.AddMessage(String.Format(Localization.Translate(StringResolver.GetString(258558447)), amount, Localization.AppTitle), Brushes.LightBlue, False)
             End If
         End If
         If action = Localization.MenuAction.SellAU Or action = Localization.MenuAction.SellAll Then
             amount += GameModule.Game._goldCount * goldPrice
             GameModule.Game._goldCount = 0
             If action <> Localization.MenuAction.SellAll Then
-                GameModule.Settings.cw(String.Format(Localization.Translate(StringResolver.GetString(258558387)), amount, Localization.AppTitle), Brushes.Gold, False)
+                GameModule.Settings.AddMessage(String.Format(Localization.Translate(StringResolver.GetString(258558387)), amount, Localization.AppTitle), Brushes.Gold, False)
             End If
         End If
         If action = Localization.MenuAction.SellAG Or action = Localization.MenuAction.SellAll Then
             amount += GameModule.Game._silverCount * silverPrice
             GameModule.Game._silverCount = 0
             If action <> Localization.MenuAction.SellAll Then
-                GameModule.Settings.cw(String.Format(Localization.Translate(StringResolver.GetString(258558038)), amount, Localization.AppTitle), Brushes.White, False)
+                GameModule.Settings.AddMessage(String.Format(Localization.Translate(StringResolver.GetString(258558038)), amount, Localization.AppTitle), Brushes.White, False)
             End If
         End If
         If action = Localization.MenuAction.SellAll Then
-            GameModule.Settings.cw(String.Format(Localization.Translate(StringResolver.GetString(258558076)), amount, Localization.AppTitle), Brushes.Beige, False)
+            GameModule.Settings.AddMessage(String.Format(Localization.Translate(StringResolver.GetString(258558076)), amount, Localization.AppTitle), Brushes.Beige, False)
         End If
         If action = Localization.MenuAction.SellDiam Then
             ' Each diamond pays a fixed 1000, no matter what the bank prices are.
             amount = GameModule.Game._diamondCount * 1000
             GameModule.Game._diamondCount = 0
-            GameModule.Settings.cw(String.Format(Localization.Translate(StringResolver.GetString(258557983)), amount, Localization.AppTitle), Brushes.LightCyan, False)
+            GameModule.Settings.AddMessage(String.Format(Localization.Translate(StringResolver.GetString(258557983)), amount, Localization.AppTitle), Brushes.LightCyan, False)
         End If
         If action = Localization.MenuAction.BuyLopata Then
             amount = -100
@@ -823,25 +828,25 @@ Partial Friend NotInheritable Class GameScreen2
             ' At health 10 or less, both full care and the day stay are refused with a message.
             ' amount stays 0, so no money is taken and no sound plays.
             If GameModule.Game._health <= 10 Then
-                GameModule.Settings.cw(StringResolver.GetString(258558006), Brushes.White, True)
+                GameModule.Settings.AddMessage(StringResolver.GetString(258558006), Brushes.White, True)
             ElseIf action = Localization.MenuAction.HospitalDay Then
                 amount = -100
-                GameModule.Game._health += Localization.Session.pw(2, 14)
-                GameModule.Settings.cw(StringResolver.GetString(258558163), Brushes.White, True)
+                GameModule.Game._health += Localization.Session.NextRandom(2, 14)
+                GameModule.Settings.AddMessage(StringResolver.GetString(258558163), Brushes.White, True)
             Else
-                newHealth = Localization.Session.pw(97, 101)
+                newHealth = Localization.Session.NextRandom(97, 101)
                 ' The charge is 10 per point of health gained. For example, health 60 raised to 99
                 ' gives amount -390. IsItemEnabled asks for (100 - health) * 10 in advance, which
                 ' is 400 for health 60.
                 amount -= (newHealth - GameModule.Game._health) * 10
                 GameModule.Game._health = newHealth
-                GameModule.Settings.cw(StringResolver.GetString(258558159), Brushes.White, True)
+                GameModule.Settings.AddMessage(StringResolver.GetString(258558159), Brushes.White, True)
             End If
         End If
         If action = Localization.MenuAction.NemOper Then
             amount = -300
             GameModule.Game._health += 15
-            GameModule.Settings.cw(StringResolver.GetString(258558187), Brushes.White, True)
+            GameModule.Settings.AddMessage(StringResolver.GetString(258558187), Brushes.White, True)
         End If
         If action = Localization.MenuAction.BarMimi Then
             ' BarMimi leaves amount at 0, so it never costs money. Below 10000 it is refused.
@@ -849,13 +854,13 @@ Partial Friend NotInheritable Class GameScreen2
             ' drops by 2 (not below 0) and health rises by 2, capped at 115.
             If GameModule.Game._money < 10000 Then
                 GameModule.PlaySound(Localization.SoundEffect.No, False)
-                GameModule.Settings.cw(StringResolver.GetString(258558088), Brushes.White, True)
+                GameModule.Settings.AddMessage(StringResolver.GetString(258558088), Brushes.White, True)
             ElseIf GameModule.Game._money > 20000 And GameModule.Game._hasRing Then
                 GameModule.PlaySound(Localization.SoundEffect.NasielNieco, False)
                 GameModule.MessageService.ShowDialog(Localization.Translate(StringResolver.GetString(258558117)), Localization.Translate(StringResolver.GetString(258570054)), MsgBoxStyle.Information, Localization.GameStatus.Won)
             Else
                 GameModule.PlaySound(Localization.SoundEffect.Hi, False)
-                GameModule.Settings.cw(StringResolver.GetString(258570085), Brushes.White, True)
+                GameModule.Settings.AddMessage(StringResolver.GetString(258570085), Brushes.White, True)
                 GameModule.Game._visibility -= 2
                 If GameModule.Game._visibility < 0 Then
                     GameModule.Game._visibility = 0
@@ -868,12 +873,12 @@ Partial Friend NotInheritable Class GameScreen2
         End If
         If action = Localization.MenuAction.BarPivo Then
             amount = -2
-            GameModule.Settings.cw(StringResolver.GetString(258569995), Brushes.White, True)
+            GameModule.Settings.AddMessage(StringResolver.GetString(258569995), Brushes.White, True)
             TellRumour()
         End If
         If action = Localization.MenuAction.BarMaso Then
             amount = -10
-            GameModule.Settings.cw(StringResolver.GetString(258570039), Brushes.White, True)
+            GameModule.Settings.AddMessage(StringResolver.GetString(258570039), Brushes.White, True)
         End If
         If action = Localization.MenuAction.BarCondom Then
             amount = -5
@@ -885,12 +890,12 @@ Partial Friend NotInheritable Class GameScreen2
             ' is cleared; without it, health drops by 20.
             If GameModule.Game._hasHammer Then
                 GameModule.Game._health += 1
-                GameModule.Settings.cw(StringResolver.GetString(258570021), Brushes.GreenYellow, True)
+                GameModule.Settings.AddMessage(StringResolver.GetString(258570021), Brushes.GreenYellow, True)
                 GameModule.Game.SetItemState(Localization.TileType.Primak, False, False)
                 TellRumour()
             Else
                 GameModule.Game._health -= 20
-                GameModule.Settings.cw(StringResolver.GetString(258570194), Brushes.LightCoral, True)
+                GameModule.Settings.AddMessage(StringResolver.GetString(258570194), Brushes.LightCoral, True)
             End If
         End If
         ' Money changes only here, once per action, after every branch has set amount. Negative
@@ -917,12 +922,12 @@ Partial Friend NotInheritable Class GameScreen2
             StringResolver.GetString(258568702), StringResolver.GetString(258568625), StringResolver.GetString(258568286), _
             StringResolver.GetString(258568302), StringResolver.GetString(258568252), StringResolver.GetString(258568395), _
             StringResolver.GetString(258568326)}
-        index = Localization.Session.pw(UBound(rumours))
+        index = Localization.Session.NextRandom(UBound(rumours))
         If index = 0 Then
             ' The first rumour also sets _hasCompass.
             GameModule.Game._hasCompass = True
         End If
-        GameModule.Settings.cw(Localization.Translate(StringResolver.GetString(258568365)) & Localization.Translate(rumours(index)), Brushes.Coral, False)
+        GameModule.Settings.AddMessage(Localization.Translate(StringResolver.GetString(258568365)) & Localization.Translate(rumours(index)), Brushes.Coral, False)
     End Sub
     Private Function IsItemEnabled(ByVal action As Localization.MenuAction) As Boolean
         Select Case action

@@ -16,7 +16,7 @@ Friend NotInheritable Class GameWindow
             ' Keys.Return and Keys.Enter have the same value, so Enter also closes the message
             ' here.
             If e.KeyCode = Keys.Escape Or e.KeyCode = Keys.Return Or e.KeyCode = Keys.Space Then
-                GameModule.MessageService.CloseMessage()
+                GameModule.MessageService.ConfirmDialog()
             End If
             Return
         End If
@@ -24,55 +24,55 @@ Friend NotInheritable Class GameWindow
             Case Localization.Screen.Game
                 ' Keys are ignored while animating, not queued, and CheckGameState does not run
                 ' for them.
-                If GameModule.Game.IsAnimating Then
+                If GameModule.Game._unusedFlag Then
                     Return
                 End If
                 ' Shift state is stored before the key is handled, so the move or selection below
                 ' sees it.
-                GameModule.Game.ShiftDown = e.Shift
+                GameModule.Game._hasWater = e.Shift
                 Select Case e.KeyCode
                     Case Keys.Escape
                         Localization.CurrentScreen = Localization.Screen.MainMenu
                     Case Keys.Space
-                        GameModule.MessageService.ShowStatus()
+                        GameModule.MessageService.ApplyMiniGameResult()
                     Case Keys.Up
                         If e.Control Then
-                            GameModule.MessageService.ScrollMessages(-1)
+                            GameModule.MessageService.SetPendingDelta(-1)
                         Else
-                            GameModule.Game.MoveBy(0, -1)
+                            GameModule.Game.MovePlayer(0, -1)
                         End If
                     Case Keys.Down
                         If e.Control Then
-                            GameModule.MessageService.ScrollMessages(1)
+                            GameModule.MessageService.SetPendingDelta(1)
                         Else
-                            GameModule.Game.MoveBy(0, 1)
+                            GameModule.Game.MovePlayer(0, 1)
                         End If
-                    ' SelectItem receives the key code itself (D1 to D4), not an index from 0 to
+                    ' HandleDigitKey receives the key code itself (D1 to D4), not an index from 0 to
                     ' 3.
                     Case Keys.D1, Keys.D2, Keys.D3, Keys.D4
-                        GameModule.Game.SelectItem(e.KeyCode)
+                        GameModule.Game.HandleDigitKey(e.KeyCode)
                     Case Keys.Home
-                        GameModule.Game.UseElevator(True)
+                        GameModule.Game.HandleElevator(True)
                     Case Keys.End
-                        GameModule.Game.UseElevator(False)
+                        GameModule.Game.HandleElevator(False)
                     ' The turn happens only when the facing differs, but the step is always
                     ' attempted, so one key press can both turn and move.
                     Case Keys.Left
-                        If GameModule.Game.Facing <> Localization.Direction.klucOtoc_Vlavo Then
-                            GameModule.Game.Turn(Localization.Direction.klucOtoc_Vlavo)
+                        If GameModule.Game._facing <> Localization.Direction.klucOtoc_Vlavo Then
+                            GameModule.Game.SetFacing(Localization.Direction.klucOtoc_Vlavo)
                         End If
-                        GameModule.Game.MoveBy(-1, 0)
+                        GameModule.Game.MovePlayer(-1, 0)
                     Case Keys.Right
-                        If GameModule.Game.Facing <> Localization.Direction.klucOtoc_Vpravo Then
-                            GameModule.Game.Turn(Localization.Direction.klucOtoc_Vpravo)
+                        If GameModule.Game._facing <> Localization.Direction.klucOtoc_Vpravo Then
+                            GameModule.Game.SetFacing(Localization.Direction.klucOtoc_Vpravo)
                         End If
-                        GameModule.Game.MoveBy(1, 0)
+                        GameModule.Game.MovePlayer(1, 0)
                     Case Keys.Enter
-                        GameModule.Game.Interact()
+                        GameModule.Game.EnterBuilding()
                     Case Keys.Oemtilde
                         GameModule.WaitForKeyRelease(Me)
                     Case Keys.D
-                        GameModule.Game.Dig()
+                        GameModule.Game.UseDynamite()
                 End Select
                 ' Runs after every key handled on the game screen, including keys with no case
                 ' above.
@@ -100,11 +100,11 @@ Friend NotInheritable Class GameWindow
                     Case Keys.Down
                         GameModule.MessageService.MoveSelection(True)
                     Case Keys.Enter
-                        GameModule.MessageService.ConfirmSelection()
+                        GameModule.MessageService.ActivateSelectedItem()
                     Case Keys.Escape
                         ' Escape returns to the game only when DefaultDifficulty equals
-                        ' Pred_Override. Otherwise it opens the quit menu.
-                        If Localization.DefaultDifficulty = Localization.GameStatus.Pred_Override Then
+                        ' Playing. Otherwise it opens the quit menu.
+                        If Localization.DefaultDifficulty = Localization.GameStatus.Playing Then
                             Localization.CurrentScreen = Localization.Screen.Game
                         Else
                             Localization.CurrentScreen = Localization.Screen.MenuQuit
@@ -117,7 +117,7 @@ Friend NotInheritable Class GameWindow
                     Case Keys.Right
                         GameModule.MessageService.MoveSelection(True)
                     Case Keys.Enter
-                        GameModule.MessageService.ConfirmSelection()
+                        GameModule.MessageService.ActivateSelectedItem()
                     Case Keys.Escape
                         Localization.CurrentScreen = Localization.Screen.MainMenu
                 End Select
@@ -128,19 +128,19 @@ Friend NotInheritable Class GameWindow
                     Case Keys.Down
                         GameModule.MessageService.MoveSelection(True)
                     Case Keys.Enter
-                        GameModule.MessageService.ConfirmSelection()
+                        GameModule.MessageService.ActivateSelectedItem()
                     Case Keys.Escape
                         ' The notice depends on which of the four screens was open, so
                         ' CurrentScreen must still hold it until the switch to Game below.
                         GameModule.PlaySound(Localization.SoundEffect.DoorClose, False)
                         If Localization.CurrentScreen = Localization.Screen.Obchod Then
-                            GameModule.Settings.ShowNotice(StringResolver.GetString(258572189), Brushes.White, True)
+                            GameModule.Settings.AddMessage(StringResolver.GetString(258572189), Brushes.White, True)
                         ElseIf Localization.CurrentScreen = Localization.Screen.Banka Then
-                            GameModule.Settings.ShowNotice(StringResolver.GetString(258572222), Brushes.White, True)
+                            GameModule.Settings.AddMessage(StringResolver.GetString(258572222), Brushes.White, True)
                         ElseIf Localization.CurrentScreen = Localization.Screen.Nemocnica Then
-                            GameModule.Settings.ShowNotice(StringResolver.GetString(258571847), Brushes.White, True)
+                            GameModule.Settings.AddMessage(StringResolver.GetString(258571847), Brushes.White, True)
                         ElseIf Localization.CurrentScreen = Localization.Screen.Bar Then
-                            GameModule.Settings.ShowNotice(StringResolver.GetString(258571882), Brushes.White, True)
+                            GameModule.Settings.AddMessage(StringResolver.GetString(258571882), Brushes.White, True)
                         End If
                         Localization.CurrentScreen = Localization.Screen.Game
                 End Select
@@ -153,12 +153,12 @@ Friend NotInheritable Class GameWindow
         Me.CenterToScreen()
     End Sub
     ''' <summary>
-    ''' Each pass is one ProcessFrame call, so the stop flag set by FormClosing is seen only between
+    ''' Each pass is one RunFrame call, so the stop flag set by FormClosing is seen only between
     ''' frames.
     ''' </summary>
     Private Sub RunGameLoop()
         Do While Not Me._stopRequested
-            GameModule.MessageService.ProcessFrame()
+            GameModule.MessageService.RunFrame()
         Loop
     End Sub
     Private Sub GameWindow_FormClosing(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosingEventArgs) Handles Me.FormClosing

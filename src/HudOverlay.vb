@@ -39,49 +39,49 @@ Public NotInheritable Class HudOverlay
         Dim row1 As Integer = 720 + gap
         Dim row2 As Integer = row1 + 36 + gap
 
-        If GameModule.Game.HasWarriorSword Then
-            Localization.Session.DrawItem(GhAutoType.A37_WarriorSword, col1, row1)
+        If GameModule.Game._hasShovel Then
+            Localization.Session.DrawGlyph(TileType.Lopata, col1, row1)
         End If
-        If GameModule.Game.HasDivineShield Then
-            Localization.Session.DrawItem(GhAutoType.A36_DevineShield, posline1_Left, row1)
+        If GameModule.Game._hasPickaxe Then
+            Localization.Session.DrawGlyph(TileType.Krompac, posline1_Left, row1)
         End If
-        If GameModule.Game.HasManaSap Then
-            Localization.Session.DrawItem(GhAutoType.A38_AncientManaSap, col3, row1)
+        If GameModule.Game._hasDrill Then
+            Localization.Session.DrawGlyph(TileType.Vrtak, col3, row1)
         End If
-        If GameModule.Game.HasCrystalRefractor Then
-            Localization.Session.DrawItem(GhAutoType.A39_CrystalRefractor, col4, row1)
+        If GameModule.Game._torchOn Then
+            Localization.Session.DrawGlyph(TileType.Fakla, col4, row1)
         End If
-        If GameModule.Game.HasContingencyCrystal Then
-            Localization.Session.DrawItem(GhAutoType.A40_ContingencyCrystal, col5, row1)
+        If GameModule.Game._lampOn Then
+            Localization.Session.DrawGlyph(TileType.Lampa, col5, row1)
         End If
-        If GameModule.Game.HasYesnCrystal Then
-            Localization.Session.DrawItem(GhAutoType.A41_YesnCrystal, col6, row1)
+        If GameModule.Game._hasBucket Then
+            Localization.Session.DrawGlyph(TileType.Vedro, col6, row1)
         End If
         ' The stack count is drawn only above one, so a single item shows the bare icon. The count
         ' sits 30 px down, near the bottom of the 36 px slot.
-        If GameModule.Game.GrandgemCount > 0 Then
-            Localization.Session.DrawItem(GhAutoType.A44_Grandgem, col1, row2)
-            If GameModule.Game.GrandgemCount > 1 Then
-                Localization.Session.GetGraphics().DrawString(CStr(GameModule.Game.GrandgemCount), _countFont, Brushes.Chartreuse, CSng(col1), row2 + 30, _format)
+        If GameModule.Game._dynamiteCount > 0 Then
+            Localization.Session.DrawGlyph(TileType.Dynamit, col1, row2)
+            If GameModule.Game._dynamiteCount > 1 Then
+                Localization.Session.GetGraphics().DrawString(CStr(GameModule.Game._dynamiteCount), _countFont, Brushes.Chartreuse, CSng(col1), row2 + 30, _format)
             End If
         End If
-        If GameModule.Game.HasDoublePotion Then
-            Localization.Session.DrawItem(GhAutoType.A47_Potion_Double, posline1_Left, row2)
+        If GameModule.Game._hasHammer Then
+            Localization.Session.DrawGlyph(TileType.Primak, posline1_Left, row2)
         End If
-        If GameModule.Game.MissileCount > 0 Then
-            Localization.Session.DrawItem(GhAutoType.A45_MissileLauncher, col3, row2)
-            If GameModule.Game.MissileCount > 1 Then
-                Localization.Session.GetGraphics().DrawString(CStr(GameModule.Game.MissileCount), _countFont, Brushes.Chartreuse, CSng(col3), row2 + 30, _format)
+        If GameModule.Game._diamondCount > 0 Then
+            Localization.Session.DrawGlyph(TileType.Diamant, col3, row2)
+            If GameModule.Game._diamondCount > 1 Then
+                Localization.Session.GetGraphics().DrawString(CStr(GameModule.Game._diamondCount), _countFont, Brushes.Chartreuse, CSng(col3), row2 + 30, _format)
             End If
         End If
-        If GameModule.Game.HasDamageTome Then
-            Localization.Session.DrawItem(GhAutoType.A46_Tome_1Damage, col4, row2)
+        If GameModule.Game._hasRing Then
+            Localization.Session.DrawGlyph(TileType.Prsten, col4, row2)
         End If
-        If GameModule.Game.HasFrostOrb Then
-            Localization.Session.DrawItem(GhAutoType.A42_FrostOrb, col5, row2)
+        If GameModule.Game._hasPump Then
+            Localization.Session.DrawGlyph(TileType.Pumpa, col5, row2)
         End If
-        If GameModule.Game.HasVenetianMask Then
-            Localization.Session.DrawItem(GhAutoType.A43_VenetianMask, col6, row2)
+        If GameModule.Game._hasClover Then
+            Localization.Session.DrawGlyph(TileType.Stvorlistok, col6, row2)
         End If
         ' Debug mode outlines only the four corner slots to show the grid's extent.
         If Localization.UseFallback Then
@@ -137,9 +137,9 @@ Public NotInheritable Class HudOverlay
             Localization.Session.GetGraphics().DrawRectangle(Pens.Red, r1)
         End If
         ' line_Widths is used here as the x position of the resource column.
-        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258562469)) + CStr(GameModule.Game.SoulCount), _textFont, Brushes.LightBlue, CSng(line_Widths), lz1_m_Top, _format)
-        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258562478)) + CStr(GameModule.Game.GoldCount), _textFont, Brushes.Gold, CSng(line_Widths), lz2_m_Top, _format)
-        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258562139)) + CStr(GameModule.Game.DonationCount), _textFont, Brushes.White, CSng(line_Widths), lz3_m_Top, _format)
+        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258562469)) + CStr(GameModule.Game._platinumCount), _textFont, Brushes.LightBlue, CSng(line_Widths), lz1_m_Top, _format)
+        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258562478)) + CStr(GameModule.Game._goldCount), _textFont, Brushes.Gold, CSng(line_Widths), lz2_m_Top, _format)
+        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258562139)) + CStr(GameModule.Game._silverCount), _textFont, Brushes.White, CSng(line_Widths), lz3_m_Top, _format)
         If Localization.UseFallback Then
             ' Debug boxes are lineHeight squares marking only where each figure starts, not its
             ' full width.
@@ -151,21 +151,21 @@ Public NotInheritable Class HudOverlay
 
         Dim hitBrush As Brush
         ' Above 50 is lime, above 20 up to 50 is orange, and 20 or below is red.
-        If GameModule.Game.HitPercent > 50 Then
+        If GameModule.Game._health > 50 Then
             hitBrush = Brushes.Lime
         Else
-            If GameModule.Game.HitPercent > 20 Then
+            If GameModule.Game._health > 20 Then
                 hitBrush = Brushes.Orange
             Else
                 hitBrush = Brushes.Red
             End If
         End If
-        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258562116)) + CStr(GameModule.Game.HitPercent) + StringResolver.GetString(258562165), _textFont, hitBrush, CSng(line1_Width), lz1_m_Top, _format)
-        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258562173)) + Format(GameModule.Game.Speed, StringResolver.GetString(258562155)) + Localization.AppTitle, _textFont, Brushes.ForestGreen, CSng(line1_Width), lz2_m_Top, _format)
+        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258562116)) + CStr(GameModule.Game._health) + StringResolver.GetString(258562165), _textFont, hitBrush, CSng(line1_Width), lz1_m_Top, _format)
+        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258562173)) + Format(GameModule.Game._money, StringResolver.GetString(258562155)) + Localization.AppTitle, _textFont, Brushes.ForestGreen, CSng(line1_Width), lz2_m_Top, _format)
         ' Levels up to 4 show 0. For example, level 7 shows 3 times Localization.SaveSlot.
         Dim lvl As Integer = 0
-        If GameModule.Game.Level > 4 Then
-            lvl = GameModule.Game.Level - 4
+        If GameModule.Game._playerY > 4 Then
+            lvl = GameModule.Game._playerY - 4
         End If
         Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258562077)) + CStr(lvl * Localization.SaveSlot) + Localization.SaveFile, _textFont, Brushes.Sienna, CSng(line1_Width), lz3_m_Top, _format)
         If Localization.UseFallback Then

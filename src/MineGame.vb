@@ -46,7 +46,7 @@ Friend NotInheritable Class MineGame
       }
     Friend _hasWater As Boolean
     Friend _topFloor As Integer
-    Friend _facing As Direction = Direction.Left
+    Friend _facing As Direction = Direction.klucOtoc_Vlavo
 
     Public Sub New()
     End Sub
@@ -79,7 +79,7 @@ Friend NotInheritable Class MineGame
 
     Friend Sub GetPosition(ByRef gx As Integer, ByRef gy As Integer)
         gx = _playerX
-        gy = _playerY - Player.CenterY
+        gy = _playerY - GameModule.Player._offset
     End Sub
 
     Friend Sub MovePlayer(ByVal DX As Integer, ByVal DY As Integer)
@@ -109,9 +109,9 @@ Friend NotInheritable Class MineGame
 
         ' Rows 1 and 18 of the view trigger a scroll of 5 rows up or down.
         If Height = 1 Then
-            MessageService.Scroll(-5)
+            MessageService.SetPendingDelta(-5)
         ElseIf Height + 2 = 20 Then
-            MessageService.Scroll(5)
+            MessageService.SetPendingDelta(5)
         End If
 
         ' Column 42 and beyond lies outside the 42-wide grid and is treated like an impassable
@@ -125,7 +125,7 @@ Friend NotInheritable Class MineGame
         Select Case DigItem
             Case TileType.Ramik, TileType.Null
                 PlaySound(SoundEffect.NedaSa, False)
-                Settings.ShowWarning(StringResolver.GetString(258562059), Brushes.Pink, True)
+                Settings.AddMessage(StringResolver.GetString(258562059), Brushes.Pink, True)
             Case TileType.Dirt, TileType.QuestionMark, TileType.Nieco
                 If DigZem(DigItem, NewX, NewY) = True Then MoveTo(NewX, NewY)
             Case TileType.Sopecny, TileType.Pieskovec, TileType.Platina, TileType.Zlato, TileType.Striebro, TileType.Pumpa, TileType.Stvorlistok, TileType.Diamant, TileType.Prsten
@@ -138,11 +138,11 @@ Friend NotInheritable Class MineGame
                         SetTile(NewX, NewY, TileType.Empty)
                     Else
                         PlaySound(SoundEffect.Chime, False)
-                        Settings.ShowWarning(StringResolver.GetString(258562085), Brushes.Tomato, True)
+                        Settings.AddMessage(StringResolver.GetString(258562085), Brushes.Tomato, True)
                     End If
                 Else
                     PlaySound(SoundEffect.Chime, False)
-                    Settings.ShowWarning(StringResolver.GetString(258562269), Brushes.DimGray, True)
+                    Settings.AddMessage(StringResolver.GetString(258562269), Brushes.DimGray, True)
                 End If
             Case TileType.Voda
                 ' Without _hasWater the tile stays and the player loses 2 health.
@@ -153,11 +153,11 @@ Friend NotInheritable Class MineGame
                         SetTile(NewX, NewY, TileType.Empty)
                         RevealNeighbors(NewX, NewY)
                     Else
-                        Settings.ShowWarning(StringResolver.GetString(258562303), Brushes.Tomato, True)
+                        Settings.AddMessage(StringResolver.GetString(258562303), Brushes.Tomato, True)
                     End If
                 Else
                     PlaySound(SoundEffect.Voda, False)
-                    Settings.ShowWarning(String.Format(Translate(StringResolver.GetString(258562198)), -2), Brushes.DodgerBlue, False)
+                    Settings.AddMessage(String.Format(Translate(StringResolver.GetString(258562198)), -2), Brushes.DodgerBlue, False)
                     _health -= 2
                 End If
             Case TileType.Pramen
@@ -177,7 +177,7 @@ Friend NotInheritable Class MineGame
                     If UseElevator(DY) = True Then MoveTo(NewX, NewY)
                 Else
                     PlaySound(SoundEffect.NedaSa, False)
-                    Settings.ShowWarning(StringResolver.GetString(258562232), Brushes.White, True)
+                    Settings.AddMessage(StringResolver.GetString(258562232), Brushes.White, True)
                 End If
             Case TileType.StrechaLeft, TileType.Strecha, TileType.StrechaRight, TileType.Obloha
                 ' Roof and sky tiles allow only sideways moves.
@@ -186,14 +186,14 @@ Friend NotInheritable Class MineGame
                     MoveTo(NewX, NewY)
                 Else
                     PlaySound(SoundEffect.NedaSa, False)
-                    Settings.ShowWarning(StringResolver.GetString(258557784), Brushes.PaleTurquoise, True)
+                    Settings.AddMessage(StringResolver.GetString(258557784), Brushes.PaleTurquoise, True)
                 End If
             Case TileType.Podlaha
                 PlaySound(SoundEffect.NedaSa, False)
-                Settings.ShowWarning(StringResolver.GetString(258557812), Brushes.Green, True)
+                Settings.AddMessage(StringResolver.GetString(258557812), Brushes.Green, True)
             Case TileType.Kaktus
                 PlaySound(SoundEffect.Ouch, False)
-                Settings.ShowWarning(StringResolver.GetString(258557714), Brushes.Red, True)
+                Settings.AddMessage(StringResolver.GetString(258557714), Brushes.Red, True)
                 _health -= 1
             Case Else
                 LogAndShowMessage(String.Format(StringResolver.GetString(258557726), DigItem.ToString), MsgBoxStyle.Critical, True)
@@ -265,7 +265,7 @@ Friend NotInheritable Class MineGame
 
                     If item = i Then
 
-                        r = Session.Rand(1, 100)
+                        r = Session.NextRandom(1, 100)
 
                         ' _visibility works as a percent chance: at 30, a roll of 1 to 30 notices
                         ' the tile. A match that is not noticed still returns True with Result.X
@@ -290,18 +290,18 @@ Friend NotInheritable Class MineGame
         Select Case Item
 
             Case TileType.Striebro
-                ii = Session.Rand(1, 8)
-                Settings.ShowWarning(String.Format(Translate(StringResolver.GetString(258557735)), ii), Brushes.White, False)
+                ii = Session.NextRandom(1, 8)
+                Settings.AddMessage(String.Format(Translate(StringResolver.GetString(258557735)), ii), Brushes.White, False)
                 _silverCount += ii
 
             Case TileType.Zlato
-                ii = Session.Rand(1, 7)
-                Settings.ShowWarning(String.Format(Translate(StringResolver.GetString(258557893)), ii), Brushes.Gold, False)
+                ii = Session.NextRandom(1, 7)
+                Settings.AddMessage(String.Format(Translate(StringResolver.GetString(258557893)), ii), Brushes.Gold, False)
                 _goldCount += ii
 
             Case TileType.Platina
-                ii = Session.Rand(1, 6)
-                Settings.ShowWarning(String.Format(Translate(StringResolver.GetString(258557921)), ii), Brushes.LightBlue, False)
+                ii = Session.NextRandom(1, 6)
+                Settings.AddMessage(String.Format(Translate(StringResolver.GetString(258557921)), ii), Brushes.LightBlue, False)
                 _platinumCount += ii
 
             Case TileType.Pumpa, TileType.Stvorlistok, TileType.Diamant, TileType.Prsten
@@ -378,7 +378,7 @@ Friend NotInheritable Class MineGame
     ''' <summary>
     ''' In the mask, 1 means left is open, 2 up, 4 right and 8 down. Left and down open give 1 + 8 =
     ''' 9, which maps to LiquidCorner5. Only two adjacent sides, three sides or all four have a
-    ''' shape. One side, opposite sides or none give Unknown.
+    ''' shape. One side, opposite sides or none give Hracia.
     ''' </summary>
     Private Function WaterTagToValue(ByVal Value As Integer) As ItemKind
         Select Case Value
@@ -404,7 +404,7 @@ Friend NotInheritable Class MineGame
                 Return ItemKind.LiquidFull
 
             Case Else
-                Return ItemKind.Unknown
+                Return ItemKind.Hracia
         End Select
     End Function
 
@@ -494,7 +494,7 @@ Friend NotInheritable Class MineGame
         ' The offset 1 - (40 - x) - y equals x - 39 - y, so the roll shrinks further left and
         ' deeper down. At (20, 50) the offset is -69, which pushes rolls toward the rare items at
         ' the bottom of the table.
-        i = Session.Rand(1, 1040) + (1 - (40 - _playerX) - _playerY)
+        i = Session.NextRandom(1, 1040) + (1 - (40 - _playerX) - _playerY)
 
         ' The ranges touch at their ends and the earlier test wins, so exactly 810 gives Pieskovec
         ' and exactly 570 gives Rope.
@@ -528,12 +528,12 @@ Friend NotInheritable Class MineGame
         Select Case Item
             Case TileType.Pieskovec
                 NewHeight = 0.5
-                Settings.ShowWarning(StringResolver.GetString(258557865), Brushes.SandyBrown, True)
+                Settings.AddMessage(StringResolver.GetString(258557865), Brushes.SandyBrown, True)
             Case TileType.Dirt
                 NewHeight = 1
             Case TileType.Sopecny
                 NewHeight = 1.5
-                Settings.ShowWarning(StringResolver.GetString(258557510), Brushes.SaddleBrown, True)
+                Settings.AddMessage(StringResolver.GetString(258557510), Brushes.SaddleBrown, True)
             Case TileType.Rope
                 Return 150
             Case TileType.Voda
@@ -583,15 +583,15 @@ Friend NotInheritable Class MineGame
         Select Case Item
             Case TileType.Voda
                 PlaySound(SoundEffect.Pramen, False)
-                maxy = Session.Rand(1, 10)
-                Height = Session.Rand(1, 3) * maxy
-                Settings.ShowWarning(String.Format(Translate(StringResolver.GetString(258557547)), 0 - Height), Brushes.DeepSkyBlue, False)
+                maxy = Session.NextRandom(1, 10)
+                Height = Session.NextRandom(1, 3) * maxy
+                Settings.AddMessage(String.Format(Translate(StringResolver.GetString(258557547)), 0 - Height), Brushes.DeepSkyBlue, False)
                 ' Disabled is True when the player holds the chosen item, so a flood takes away
                 ' one owned item without a message. For Dynamit and Diamant only one unit is
                 ' removed.
                 i2 = ChooseTool(disabled, BaseItem)
                 If disabled Then
-                    Settings.ShowWarning(String.Format(Translate(StringResolver.GetString(258557454)), BaseItem), Brushes.Red, False)
+                    Settings.AddMessage(String.Format(Translate(StringResolver.GetString(258557454)), BaseItem), Brushes.Red, False)
                     SetItemState(i2, False, False)
                 End If
                 ' The flood covers columns PosX - maxy to PosX + maxy and rows PosY to PosY +
@@ -613,7 +613,7 @@ Friend NotInheritable Class MineGame
 
             Case TileType.Dirt
                 PlaySound(SoundEffect.Zaval, False)
-                maxy = Session.Rand(1, 6)
+                maxy = Session.NextRandom(1, 6)
                 Select Case maxy
 
                     Case 1
@@ -622,27 +622,27 @@ Friend NotInheritable Class MineGame
                             ' .5, and CInt rounds to even, so 4 loses 2 but 6 loses 4.
                             Height = CInt(_platinumCount / 2 + 0.5)
                             _platinumCount -= Height
-                            Settings.ShowWarning(String.Format(Translate(StringResolver.GetString(258557651)), 0 - Height), Brushes.Tomato, False)
+                            Settings.AddMessage(String.Format(Translate(StringResolver.GetString(258557651)), 0 - Height), Brushes.Tomato, False)
                         End If
                     Case 2
                         If _goldCount > 0 Then
                             Height = CInt(_goldCount / 2 + 0.5)
                             _goldCount -= Height
-                            Settings.ShowWarning(String.Format(Translate(StringResolver.GetString(258557683)), 0 - Height), Brushes.Tomato, False)
+                            Settings.AddMessage(String.Format(Translate(StringResolver.GetString(258557683)), 0 - Height), Brushes.Tomato, False)
                         End If
                     Case 3
                         If _silverCount > 0 Then
                             Height = CInt(_silverCount / 2 + 0.5)
                             _silverCount -= Height
-                            Settings.ShowWarning(String.Format(Translate(StringResolver.GetString(258557679)), 0 - Height), Brushes.Tomato, False)
+                            Settings.AddMessage(String.Format(Translate(StringResolver.GetString(258557679)), 0 - Height), Brushes.Tomato, False)
                         End If
                 End Select
 
                 ' maxy is reused here. The metal loss above never reaches _health, because Height
                 ' is overwritten on the next line.
-                maxy = Session.Rand(1, 2)
-                Height = Session.Rand(1, 9) * maxy
-                Settings.ShowWarning(String.Format(Translate(StringResolver.GetString(258557581)), 0 - Height), Brushes.Red, False)
+                maxy = Session.NextRandom(1, 2)
+                Height = Session.NextRandom(1, 9) * maxy
+                Settings.AddMessage(String.Format(Translate(StringResolver.GetString(258557581)), 0 - Height), Brushes.Red, False)
                 e = maxy * 2
                 x = PosX - maxy
                 y = PosY - maxy
@@ -653,7 +653,7 @@ Friend NotInheritable Class MineGame
                             If GetItem(x + i, y + j) = TileType.Empty Then
                                 ' maxy is reused as a one-in-four roll. The square's bounds were
                                 ' already fixed in e, x and y.
-                                maxy = Session.Rand(1, 4)
+                                maxy = Session.NextRandom(1, 4)
                                 If maxy = 1 Then
                                     i2 = TileType.Nieco
                                 Else
@@ -675,7 +675,7 @@ Friend NotInheritable Class MineGame
                 Else
                     SetTile(PosX, PosY, TileType.Zlato)
                 End If
-                maxy = Session.Rand(2, 5)
+                maxy = Session.NextRandom(2, 5)
                 e = maxy * 2
                 x = PosX - maxy
                 y = PosY - maxy
@@ -706,10 +706,10 @@ Friend NotInheritable Class MineGame
                 ElseIf i <= 5 Then
                     Height = 25
                 ElseIf i <= 7 Then
-                    Height = Session.Rand(2, 16)
+                    Height = Session.NextRandom(2, 16)
                 End If
                 If Height <> 0 Then _
-                Settings.ShowWarning(String.Format(Translate(StringResolver.GetString(258557271)), 0 - Height), Brushes.Red, False)
+                Settings.AddMessage(String.Format(Translate(StringResolver.GetString(258557271)), 0 - Height), Brushes.Red, False)
         End Select
 
         _health -= Height
@@ -722,14 +722,14 @@ Friend NotInheritable Class MineGame
             Exit Sub
         End If
         If _dynamiteCount = 0 Then
-            Settings.ShowWarning(StringResolver.GetString(258557303), Brushes.White, True)
+            Settings.AddMessage(StringResolver.GetString(258557303), Brushes.White, True)
         Else
             If _torchOn = False Then
-                Settings.ShowWarning(StringResolver.GetString(258557294), Brushes.White, True)
+                Settings.AddMessage(StringResolver.GetString(258557294), Brushes.White, True)
             Else
                 ' Dynamite cannot be placed on the surface row 3 or in the elevator column 41.
                 If IsOnGround() = True Or _playerX = 41 Then
-                    Settings.ShowWarning(StringResolver.GetString(258557190), Brushes.White, True)
+                    Settings.AddMessage(StringResolver.GetString(258557190), Brushes.White, True)
                 Else
                     ' The charge is placed under the player, and Fuse_Complete later sets it off
                     ' at these coordinates.
@@ -746,7 +746,7 @@ Friend NotInheritable Class MineGame
             Case TileType.Lopata
                 If ShowMessage Then
                     If State Then
-                        Settings.ShowWarning(StringResolver.GetString(258557216), Brushes.White, True)
+                        Settings.AddMessage(StringResolver.GetString(258557216), Brushes.White, True)
                     End If
                 End If
                 _hasShovel = State
@@ -754,7 +754,7 @@ Friend NotInheritable Class MineGame
             Case TileType.Krompac
                 If ShowMessage Then
                     If State Then
-                        Settings.ShowWarning(StringResolver.GetString(258557407), Brushes.White, True)
+                        Settings.AddMessage(StringResolver.GetString(258557407), Brushes.White, True)
                     End If
                 End If
                 _hasPickaxe = State
@@ -762,14 +762,14 @@ Friend NotInheritable Class MineGame
             Case TileType.Vrtak
                 If ShowMessage Then
                     If State Then
-                        Settings.ShowWarning(StringResolver.GetString(258557432), Brushes.White, True)
+                        Settings.AddMessage(StringResolver.GetString(258557432), Brushes.White, True)
                     End If
                 End If
                 _hasDrill = State
 
             Case TileType.Fakla
                 If ShowMessage Then
-                    Settings.ShowWarning(CStr(IIf(State, StringResolver.GetString(258557332), StringResolver.GetString(258557360))), Brushes.White, True)
+                    Settings.AddMessage(CStr(IIf(State, StringResolver.GetString(258557332), StringResolver.GetString(258557360))), Brushes.White, True)
                 End If
                 _torchOn = State
                 ' Visibility changes on every call, not only when the state changes, so on and off
@@ -784,7 +784,7 @@ Friend NotInheritable Class MineGame
             Case TileType.Lampa
                 If State Then
                     If ShowMessage Then
-                        Settings.ShowWarning(CStr(IIf(State, StringResolver.GetString(258557356), StringResolver.GetString(258556999))), Brushes.White, True)
+                        Settings.AddMessage(CStr(IIf(State, StringResolver.GetString(258557356), StringResolver.GetString(258556999))), Brushes.White, True)
                     End If
                 End If
                 _lampOn = State
@@ -797,7 +797,7 @@ Friend NotInheritable Class MineGame
             Case TileType.Vedro
                 If ShowMessage Then
                     If State Then
-                        Settings.ShowWarning(StringResolver.GetString(258557025), Brushes.White, True)
+                        Settings.AddMessage(StringResolver.GetString(258557025), Brushes.White, True)
                     End If
                 End If
                 _hasBucket = State
@@ -805,7 +805,7 @@ Friend NotInheritable Class MineGame
             Case TileType.Pumpa
                 If ShowMessage Then
                     If State Then
-                        Settings.ShowWarning(StringResolver.GetString(258556955), Brushes.DeepSkyBlue, True)
+                        Settings.AddMessage(StringResolver.GetString(258556955), Brushes.DeepSkyBlue, True)
                     End If
                 End If
                 _hasPump = State
@@ -813,7 +813,7 @@ Friend NotInheritable Class MineGame
             Case TileType.Stvorlistok
                 If ShowMessage Then
                     If State Then
-                        Settings.ShowWarning(StringResolver.GetString(258556985), Brushes.LawnGreen, True)
+                        Settings.AddMessage(StringResolver.GetString(258556985), Brushes.LawnGreen, True)
                     End If
                 End If
                 _hasClover = State
@@ -825,7 +825,7 @@ Friend NotInheritable Class MineGame
             Case TileType.Dynamit
                 If State Then
                     If ShowMessage Then
-                        Settings.ShowWarning(StringResolver.GetString(258557136), Brushes.OrangeRed, True)
+                        Settings.AddMessage(StringResolver.GetString(258557136), Brushes.OrangeRed, True)
                     End If
                     _dynamiteCount += 1
                 ElseIf _dynamiteCount > 0 Then
@@ -835,7 +835,7 @@ Friend NotInheritable Class MineGame
             Case TileType.Diamant
                 If State Then
                     If ShowMessage Then
-                        Settings.ShowWarning(StringResolver.GetString(258557168), Brushes.LightCyan, True)
+                        Settings.AddMessage(StringResolver.GetString(258557168), Brushes.LightCyan, True)
                     End If
                     _diamondCount += 1
                 ElseIf _diamondCount > 0 Then
@@ -844,13 +844,13 @@ Friend NotInheritable Class MineGame
 
             Case TileType.Primak
                 If ShowMessage And State Then
-                    Settings.ShowWarning(StringResolver.GetString(258557162), Brushes.LightYellow, True)
+                    Settings.AddMessage(StringResolver.GetString(258557162), Brushes.LightYellow, True)
                 End If
                 _hasHammer = State
 
             Case TileType.Prsten
                 If ShowMessage And State Then
-                    Settings.ShowWarning(StringResolver.GetString(258557084), Brushes.LightGoldenrodYellow, True)
+                    Settings.AddMessage(StringResolver.GetString(258557084), Brushes.LightGoldenrodYellow, True)
                 End If
                 _hasRing = State
         End Select
@@ -858,7 +858,7 @@ Friend NotInheritable Class MineGame
 
     Private Function ChooseTool(ByRef Disabled As Boolean, ByRef Text As String) As TileType
         ' Twelve outcomes, one per item. Text names the item for the warning.
-        Select Case Session.Rand(1, 12)
+        Select Case Session.NextRandom(1, 12)
 
             Case 1
                 Text = Translate(StringResolver.GetString(258557095))
@@ -922,7 +922,7 @@ Friend NotInheritable Class MineGame
             Case TileType.DvereSalon
                 ' Entering the bar requires 5000, but nothing is charged here.
                 If _money < 5000 Then
-                    Settings.ShowWarning(StringResolver.GetString(258556890), Brushes.White, True)
+                    Settings.AddMessage(StringResolver.GetString(258556890), Brushes.White, True)
                     Exit Sub
                 Else
                     CurrentScreen = Localization.Screen.Bar
@@ -936,11 +936,11 @@ Friend NotInheritable Class MineGame
 
             Case TileType.Zachod
                 PlaySound(SoundEffect.Splash, False)
-                Settings.ShowWarning(StringResolver.GetString(258556918), Brushes.Brown, True)
+                Settings.AddMessage(StringResolver.GetString(258556918), Brushes.Brown, True)
                 Exit Sub
 
             Case Else
-                Settings.ShowWarning(StringResolver.GetString(258556825), Brushes.Red, True)
+                Settings.AddMessage(StringResolver.GetString(258556825), Brushes.Red, True)
                 Exit Sub
         End Select
 
@@ -952,7 +952,7 @@ Friend NotInheritable Class MineGame
         ' Height is the row change. A target below _topFloor is refused and returns False.
         If _topFloor < _playerY + Height Then
             PlaySound(SoundEffect.NedaSa, False)
-            Settings.ShowWarning(StringResolver.GetString(258556850), Brushes.White, True)
+            Settings.AddMessage(StringResolver.GetString(258556850), Brushes.White, True)
             Exit Function
         End If
 
@@ -1013,7 +1013,7 @@ Friend NotInheritable Class MineGame
                     UseElevator(GoY)
                     MoveTo(_playerX, _topFloor)
                     ' Places the camera so the player sits on row 5 of the view.
-                    Player.CenterY = _playerY - 5
+                    GameModule.Player._offset = _playerY - 5
                 Else
                     PlaySound(SoundEffect.WalkOut, False)
                     MoveTo(41, 3)
@@ -1027,14 +1027,14 @@ Friend NotInheritable Class MineGame
                     GoY = _playerY - 3
                     UseElevator(-GoY)
                     MoveTo(41, 3)
-                    Player.CenterY = 0
+                    GameModule.Player._offset = 0
                 Else
                     If Not _playerY = _topFloor Then
                         PlaySound(SoundEffect.Elevator, False)
                         GoY = _topFloor - _playerY
                         UseElevator(GoY)
                         MoveTo(_playerX, _topFloor)
-                        Player.CenterY = _playerY - 5
+                        GameModule.Player._offset = _playerY - 5
                     End If
                 End If
             End If
@@ -1082,14 +1082,14 @@ Friend NotInheritable Class MineGame
         Return _playerY = 3
     End Function
 
-    Private Sub TileEffect_Complete(ByVal i As TileType, ByVal i2 As Integer, ByVal x3 As Integer) Handles TileEffect.Complete
+    Private Sub TileEffect_Complete(ByVal i As TileType, ByVal i2 As Integer, ByVal x3 As Integer) Handles TileEffect.OnScroll
         CaughtTreasure(i, i2, x3)
         ' Disposed and cleared so the next dig can start a new effect.
         TileEffect.Dispose()
         TileEffect = Nothing
     End Sub
 
-    Private Sub Fuse_Complete(ByVal i As Integer, ByVal i2 As Integer) Handles Fuse.Complete
+    Private Sub Fuse_Complete(ByVal i As Integer, ByVal i2 As Integer) Handles Fuse.OnTime
         PlaySound(SoundEffect.Vybuch, False)
         TriggerHazard(i, i2, TileType.Dynamit)
         Fuse.Dispose()
