@@ -172,6 +172,6 @@ Friend NotInheritable Class GameWindow
         Me.RunGameLoop()
     End Sub
     Private Sub GameWindow_FormClosed(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosedEventArgs) Handles Me.FormClosed
-
+        GameModule.Shutdown()
     End Sub
 End Class
