@@ -8,15 +8,16 @@ Friend Module GameModule
   Friend MessageService As GameScreen2 'dialogy a vseobecne fukcie
 
   Friend FontCollection As New Drawing.Text.PrivateFontCollection 'zaregistrovane fonty
+  Private FontMemory As IntPtr
 
   Friend Sub Initialize(ByRef owner As Form)
 
     ' AddMemoryFont takes an unmanaged pointer, so the font bytes are copied into COM task memory
-    ' first.
+    ' first. The collection reads that memory as long as it is used, so Shutdown frees it.
     Dim res As IntPtr = Runtime.InteropServices.Marshal.AllocCoTaskMem(Assets.GameFont.Length)
     Runtime.InteropServices.Marshal.Copy(Assets.GameFont, 0, res, Assets.GameFont.Length)
     FontCollection.AddMemoryFont(res, Assets.GameFont.Length)
-    Runtime.InteropServices.Marshal.FreeCoTaskMem(res)
+    FontMemory = res
 
     Session = New GameScreen
     Session.Initialize(owner, 1008, 820)
@@ -42,6 +43,7 @@ Friend Module GameModule
     Settings = Nothing
     MessageService = Nothing
     Player = Nothing
+    Runtime.InteropServices.Marshal.FreeCoTaskMem(FontMemory)
     End
   End Sub
 
@@ -187,7 +189,7 @@ Friend Module GameModule
       ' The map block starts right after the status block. In the 100-byte example above it begins
       ' at offset 112.
       map_b.CopyTo(all_b, 12 + size_start_s + 1)
-      WriteBytesFile(System.Windows.Forms.Application.StartupPath & "\" & SavePath & ".map", all_b)
+      If WriteBytesFile(System.Windows.Forms.Application.StartupPath & "\" & SavePath & ".map", all_b) = False Then Return False
 
       Return True
     Catch ex As Exception
@@ -349,7 +351,7 @@ Friend Module GameModule
       ReDim all_b(UBound(top_b) + 4)
       dlzka_a_b.CopyTo(all_b, 0)
       top_b.CopyTo(all_b, 4)
-      WriteBytesFile(path, all_b)
+      If WriteBytesFile(path, all_b) = False Then Return False
 
       Return True
     Catch ex As Exception
@@ -365,7 +367,7 @@ Friend Module GameModule
     ' LoadHighScores fills ItemTable on first use. On later calls the previous highlight is
     ' cleared instead.
     If ItemTable Is Nothing Then
-      LoadHighScores()
+      If LoadHighScores() = False Then Return False
     Else
       For i = 0 To UBound(ItemTable)
         ItemTable(i)._isHidden = False
@@ -498,12 +500,13 @@ Friend Module GameModule
 
     ' x and last_e remember the last sound actually played. A new sound is dropped until the delay
     ' for that previous effect has passed. Example: after Vybuch at tick T, a Walk at T+500 is
-    ' skipped and one at T+700 plays.
-    time_zostanie = x + GetSoundDelay(effect, last_e, last_rnd)
+    ' skipped and one at T+700 plays. The time passed is taken modulo 2^32, so it stays right when
+    ' the tick count is negative or wraps.
+    time_zostanie = GetSoundDelay(effect, last_e, last_rnd)
 
     ' sopec bypasses the wait. Dropped and skipped sounds return before the statics below are
     ' updated, so they do not restart the delay.
-    If time_zostanie > Environment.TickCount And Not sopec Then Exit Sub
+    If ((CLng(Environment.TickCount) - x) And &HFFFFFFFFL) < time_zostanie And Not sopec Then Exit Sub
 
     Select Case effect
       Case SoundEffect.NedaSa : Session.CreateSoundFromBuffer(Assets.CantDoSound, 0)

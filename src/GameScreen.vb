@@ -13,6 +13,7 @@ Friend NotInheritable Class GameScreen
     Private _soundSystem As SoundSystem = Nothing
     Private _sound As Sound = Nothing
     Private _channel As Channel = Nothing
+    Private _channelSounds(1) As Sound
 
     ''' <summary>
     ''' All drawing goes to an off-screen bitmap, which is shown through a PictureBox covering the
@@ -108,7 +109,7 @@ Friend NotInheritable Class GameScreen
         Dim tick As Integer
         tick = System.Environment.TickCount
         frameCount += 1
-        If tick > lastTick + 1000 Then
+        If ((CLng(tick) - lastTick) And &HFFFFFFFFL) > 1000 Then
             lastTick = tick
             framesPerSecond = frameCount
             frameCount = 0
@@ -154,8 +155,8 @@ Friend NotInheritable Class GameScreen
     End Sub
     ''' <summary>
     ''' Returns True only when the sound system is created and initialised. A failed native call
-    ''' goes through CheckResult with True, which also switches the mode to NoSound. A driver count
-    ''' of zero switches the mode directly.
+    ''' goes through CheckResult with True, which also switches the mode to NoSound. A version
+    ''' below the required one and a driver count of zero switch the mode directly.
     ''' </summary>
     Private Function InitializeSound() As Boolean
         Dim driverCount As Integer
@@ -174,6 +175,7 @@ Friend NotInheritable Class GameScreen
         End If
         If version < requiredVersion Then
             Localization.LogAndShowMessage(String.Format(StringResolver.GetString(258562371), version.ToString(StringResolver.GetString(258562354)), requiredVersion.ToString(StringResolver.GetString(258562354))), MsgBoxStyle.Exclamation, True)
+            Localization.Player = GameMode.NoSound
             Return False
         End If
         result = Me._soundSystem.GetNumDrivers(driverCount)
@@ -194,7 +196,8 @@ Friend NotInheritable Class GameScreen
     End Function
     ''' <summary>
     ''' _sound and _channel hold only the most recent sound and channel, and each call replaces
-    ''' them. Errors here are reported but leave the sound mode unchanged.
+    ''' them. A new sound replaces the one before on its channel index, so that one is released.
+    ''' Errors here are reported but leave the sound mode unchanged.
     ''' </summary>
     Friend Sub CreateSoundFromBuffer(ByRef buffer As Byte(), ByVal channelIndex As Integer)
         Dim info As NativeApiTable
@@ -210,6 +213,8 @@ Friend NotInheritable Class GameScreen
         If Me.CheckResult(result, False) Then
             Return
         End If
+        If Me._channelSounds(channelIndex) IsNot Nothing Then Me._channelSounds(channelIndex).Release()
+        Me._channelSounds(channelIndex) = Me._sound
         Me.CheckResult(Me._soundSystem.PlaySound(CType(channelIndex, ChannelGroup), Me._sound, False, Me._channel), False)
     End Sub
     ''' <summary>

@@ -125,8 +125,9 @@ Partial Friend NotInheritable Class GameScreen2
         ' once.
         Static vh_fps_tieni_ms As Integer = 0
         ' Frames run only when more than 66 ms have passed since the last one, which is at most
-        ' about 15 per second. Calls in between just sleep 1 ms.
-        If vk_ms > vh_fps_tieni_ms + 66 Then
+        ' about 15 per second. Calls in between just sleep 1 ms. The time passed is taken modulo
+        ' 2^32, so it stays right when the tick count is negative or wraps.
+        If ((CLng(vk_ms) - vh_fps_tieni_ms) And &HFFFFFFFFL) > 66 Then
             vh_fps_tieni_ms = vk_ms
             vk_fps_tieni_ms = Localization.Session.GetFramesPerSecond()
             ' Mouse state is read before the screen change and drawing, so this frame's hit tests
@@ -233,11 +234,13 @@ Partial Friend NotInheritable Class GameScreen2
     Private Sub vk_msgbox_vykresli()
         'vykresli msgbox modalneho zobrazenia
 
-        Localization.Session.GetGraphics().FillRectangle(New Pen(Color.FromArgb(200, Color.Black)).Brush, _
-            0, 0, 1008, 820)
-        Localization.Session.GetGraphics().FillRectangle( _
-            New Pen(Color.FromArgb(60, 60, 60)).Brush, vd_msgbox_sirka_center, _
-            vj_msgBox_vyska_center, vl_msgbox_sirka, vm_msgbox_vyska)
+        Using vk_tien As New SolidBrush(Color.FromArgb(200, Color.Black)), vk_pozadie As New SolidBrush(Color.FromArgb(60, 60, 60))
+            Localization.Session.GetGraphics().FillRectangle(vk_tien, _
+                0, 0, 1008, 820)
+            Localization.Session.GetGraphics().FillRectangle( _
+                vk_pozadie, vd_msgbox_sirka_center, _
+                vj_msgBox_vyska_center, vl_msgbox_sirka, vm_msgbox_vyska)
+        End Using
         Localization.Session.GetGraphics().DrawRectangle( _
             Pens.Gold, vd_msgbox_sirka_center, vj_msgBox_vyska_center, vl_msgbox_sirka, vm_msgbox_vyska)
 

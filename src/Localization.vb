@@ -226,7 +226,14 @@ Partial Friend Module Localization
             size = BitConverter.ToInt32(sizeBytes, 0)
             ms.Position = 0
             buffer = New Byte(size - 1) {}
-            zip.Read(buffer, 0, size)
+            ' One read may return only part of the data, so reading goes on until the buffer is
+            ' full. A stream that ends before that is a failure.
+            Dim done As Integer
+            Do While done < size
+                Dim count As Integer = zip.Read(buffer, done, size - done)
+                If count = 0 Then Throw New EndOfStreamException()
+                done += count
+            Loop
             zip.Dispose()
             ms.Dispose()
             result = buffer
@@ -308,9 +315,13 @@ Partial Friend Module Localization
             slTemp = ssada.ReadLine
             'Kontrola ci je riadok prazdny alebo nie, ci moze byt prvy znak komentar
             If (slTemp Is Nothing = False) AndAlso Microsoft.VisualBasic.Left(slTemp, 1) <> "'" AndAlso Trim(slTemp) <> String.Empty Then
-                ' A repeated key in the base file makes Add throw, and that exception leaves this
-                ' method.
-                sMapPrefixTemp.Add(Microsoft.VisualBasic.Left(slTemp, 3), Microsoft.VisualBasic.Mid(slTemp, 5))
+                Try
+                    ' A repeated key in the base file makes Add throw. It is reported and skipped,
+                    ' so the file is still closed below.
+                    sMapPrefixTemp.Add(Microsoft.VisualBasic.Left(slTemp, 3), Microsoft.VisualBasic.Mid(slTemp, 5))
+                Catch ex As Exception
+                    LogAndShowMessage(ex.Message, MsgBoxStyle.Critical, True)
+                End Try
             End If
         Loop Until slTemp Is Nothing
 

@@ -226,7 +226,7 @@ Friend NotInheritable Class MineGame
         Next
 
         ' Shifts the recent positions one slot along to make room at index 0.
-        Array.Copy(TB1, 0, TB1, 1, 5)
+        Array.Copy(TB1, 0, TB1, 1, 8)
         TB1(0).X = newx
         TB1(0).Y = newy
 
@@ -782,10 +782,8 @@ Friend NotInheritable Class MineGame
                 Game._torchTimer = CInt(IIf(State, 1500, -1))
 
             Case TileType.Lampa
-                If State Then
-                    If ShowMessage Then
-                        Settings.AddMessage(CStr(IIf(State, StringResolver.GetString(258557356), StringResolver.GetString(258556999))), Brushes.White, True)
-                    End If
+                If ShowMessage Then
+                    Settings.AddMessage(CStr(IIf(State, StringResolver.GetString(258557356), StringResolver.GetString(258556999))), Brushes.White, True)
                 End If
                 _lampOn = State
                 Game._visibility += CInt(IIf(State, 20, -20))

@@ -333,11 +333,11 @@ Public Class JobTests
         Dim baseFile As String = GameFile(258562973)
         Dim languageFile As String = Application.StartupPath & StringResolver.GetString(258562669) & "sk" & StringResolver.GetString(258562591)
         Try
-            IO.File.WriteAllLines(baseFile, {"' base", "001 Hello", "002 World"})
+            IO.File.WriteAllLines(baseFile, {"' base", "001 Hello", "002 World", "002 Again"})
             IO.File.WriteAllLines(languageFile, {"001 Ahoj", "002 Svet"})
             Dim application As Object = Activator.CreateInstance(GetType(GameWindow).Assembly.GetType("My.MyApplication"))
             Dim startup As New ApplicationServices.StartupEventArgs(New ObjectModel.ReadOnlyCollection(Of String)({"sk"}))
-            application.GetType().GetMethod("OnStartup", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(application, {startup})
+            Assert.Equal(1, CountBoxes(Sub() application.GetType().GetMethod("OnStartup", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(application, {startup})))
             Assert.Equal("sk", Localization.CurrentLanguage)
             Assert.Equal("Svet", Localization.Translate("World"))
             Assert.NotEqual(0, CountBoxes(Sub() Localization.Translate("Missing")))
