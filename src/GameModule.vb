@@ -3,9 +3,9 @@ Imports System.Text
 Friend Module GameModule
 
   Friend Game As MineGame
-  Friend Settings As HudOverlay
-  Friend Player As BoardRenderer 'fukcie/preprava
-  Friend MessageService As GameScreen2 'dialogy a vseobecne fukcie
+  Friend Hud As HudOverlay
+  Friend Board As BoardRenderer 'fukcie/preprava
+  Friend Screens As ScreenController 'dialogy a vseobecne fukcie
 
   Friend FontCollection As New Drawing.Text.PrivateFontCollection 'zaregistrovane fonty
   Private FontMemory As IntPtr
@@ -23,14 +23,14 @@ Friend Module GameModule
     Session.Initialize(owner, 1008, 820)
     CurrentScreen = Localization.Screen.Logo
 
-    Player = New BoardRenderer
-    Player.LoadImages()
+    Board = New BoardRenderer
+    Board.LoadImages()
 
     Game = New MineGame
     Game.InitializeScene()
 
-    MessageService = New GameScreen2
-    Settings = New HudOverlay
+    Screens = New ScreenController
+    Hud = New HudOverlay
   End Sub
 
 
@@ -40,9 +40,9 @@ Friend Module GameModule
   ''' </summary>
   Friend Sub Shutdown()
     Game = Nothing
-    Settings = Nothing
-    MessageService = Nothing
-    Player = Nothing
+    Hud = Nothing
+    Screens = Nothing
+    Board = Nothing
     Runtime.InteropServices.Marshal.FreeCoTaskMem(FontMemory)
     End
   End Sub
@@ -97,7 +97,7 @@ Friend Module GameModule
       ._dynamiteCount = 0
     End With
 
-    Player._offset = 0
+    Board._offset = 0
 
     TileMap = Assets.DefaultMap
 
@@ -193,7 +193,7 @@ Friend Module GameModule
 
       Return True
     Catch ex As Exception
-      MessageService.ShowDialog(ex.Message, Translate(StringResolver.GetString(258563537)), MsgBoxStyle.Critical)
+      Screens.ShowDialog(ex.Message, Translate(StringResolver.GetString(258563537)), MsgBoxStyle.Critical)
     End Try
   End Function
 
@@ -234,13 +234,13 @@ Friend Module GameModule
       ' A first field above 1 rejects the file. A non-numeric one throws and is reported by the
       ' Catch block.
       If CInt(sa(0)) > 1 Then 'co nahadzali uzivatelia?
-        MessageService.ShowDialog(String.Format(Translate("4715"), StringResolver.GetString(258563457)) & vbNewLine & Translate("4748"), Translate("1592"), MsgBoxStyle.Exclamation)
+        Screens.ShowDialog(String.Format(Translate("4715"), StringResolver.GetString(258563457)) & vbNewLine & Translate("4748"), Translate("1592"), MsgBoxStyle.Exclamation)
         Return False
       End If
 
       With Game
         ' Cleared before MoveTo so the player does not continue a walk from the previous position.
-        Player._offset = 0 'zrusim "chodenie"
+        Board._offset = 0 'zrusim "chodenie"
         .MoveTo(CInt(sa(2)), CInt(sa(3)))
         ._platinumCount = CInt(sa(4))
         ._goldCount = CInt(sa(5))
@@ -275,7 +275,7 @@ Friend Module GameModule
 
       Return True
     Catch ex As Exception
-      MessageService.ShowDialog(ex.Message, Translate("1592"), MsgBoxStyle.Critical)
+      Screens.ShowDialog(ex.Message, Translate("1592"), MsgBoxStyle.Critical)
     End Try
   End Function
 
@@ -322,7 +322,7 @@ Friend Module GameModule
 
       Return True
     Catch ex As Exception
-      MessageService.ShowDialog(ex.Message, Translate(StringResolver.GetString(258563173)), MsgBoxStyle.Critical)
+      Screens.ShowDialog(ex.Message, Translate(StringResolver.GetString(258563173)), MsgBoxStyle.Critical)
     End Try
   End Function
 
@@ -355,7 +355,7 @@ Friend Module GameModule
 
       Return True
     Catch ex As Exception
-      MessageService.ShowDialog(ex.Message, Translate(StringResolver.GetString(258563077)), MsgBoxStyle.Critical)
+      Screens.ShowDialog(ex.Message, Translate(StringResolver.GetString(258563077)), MsgBoxStyle.Critical)
     End Try
   End Function
 
@@ -394,7 +394,7 @@ Friend Module GameModule
         ItemTable(i)._isHidden = True
 
         SaveHighScores()
-        MessageService.ShowDialog(Translate("1746"), Translate("2483"), MsgBoxStyle.Information)
+        Screens.ShowDialog(Translate("1746"), Translate("2483"), MsgBoxStyle.Information)
 
         Return True
       End If

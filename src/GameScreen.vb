@@ -95,7 +95,7 @@ Friend NotInheritable Class GameScreen
         source.Y = (glyph \ 10) * 36
         source.Width = 24
         source.Height = 36
-        Me._graphics.DrawImage(CType(GameModule.Player._tiles, System.Drawing.Image), x, y, source, System.Drawing.GraphicsUnit.Pixel)
+        Me._graphics.DrawImage(CType(GameModule.Board._tiles, System.Drawing.Image), x, y, source, System.Drawing.GraphicsUnit.Pixel)
     End Sub
     ''' <summary>
     ''' Static locals keep the counts between calls. The first call usually opens a window and

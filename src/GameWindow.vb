@@ -16,7 +16,7 @@ Friend NotInheritable Class GameWindow
             ' Keys.Return and Keys.Enter have the same value, so Enter also closes the message
             ' here.
             If e.KeyCode = Keys.Escape Or e.KeyCode = Keys.Return Or e.KeyCode = Keys.Space Then
-                GameModule.MessageService.ConfirmDialog()
+                GameModule.Screens.ConfirmDialog()
             End If
             Return
         End If
@@ -34,16 +34,16 @@ Friend NotInheritable Class GameWindow
                     Case Keys.Escape
                         Localization.CurrentScreen = Localization.Screen.MainMenu
                     Case Keys.Space
-                        GameModule.MessageService.ApplyMiniGameResult()
+                        GameModule.Screens.ApplyMiniGameResult()
                     Case Keys.Up
                         If e.Control Then
-                            GameModule.MessageService.SetPendingDelta(-1)
+                            GameModule.Screens.SetPendingDelta(-1)
                         Else
                             GameModule.Game.MovePlayer(0, -1)
                         End If
                     Case Keys.Down
                         If e.Control Then
-                            GameModule.MessageService.SetPendingDelta(1)
+                            GameModule.Screens.SetPendingDelta(1)
                         Else
                             GameModule.Game.MovePlayer(0, 1)
                         End If
@@ -96,11 +96,11 @@ Friend NotInheritable Class GameWindow
             Case Localization.Screen.MainMenu
                 Select Case e.KeyCode
                     Case Keys.Up
-                        GameModule.MessageService.MoveSelection(False)
+                        GameModule.Screens.MoveSelection(False)
                     Case Keys.Down
-                        GameModule.MessageService.MoveSelection(True)
+                        GameModule.Screens.MoveSelection(True)
                     Case Keys.Enter
-                        GameModule.MessageService.ActivateSelectedItem()
+                        GameModule.Screens.ActivateSelectedItem()
                     Case Keys.Escape
                         ' Escape returns to the game only when DefaultDifficulty equals
                         ' Playing. Otherwise it opens the quit menu.
@@ -113,34 +113,34 @@ Friend NotInheritable Class GameWindow
             Case Localization.Screen.MenuQuit
                 Select Case e.KeyCode
                     Case Keys.Left
-                        GameModule.MessageService.MoveSelection(False)
+                        GameModule.Screens.MoveSelection(False)
                     Case Keys.Right
-                        GameModule.MessageService.MoveSelection(True)
+                        GameModule.Screens.MoveSelection(True)
                     Case Keys.Enter
-                        GameModule.MessageService.ActivateSelectedItem()
+                        GameModule.Screens.ActivateSelectedItem()
                     Case Keys.Escape
                         Localization.CurrentScreen = Localization.Screen.MainMenu
                 End Select
             Case Localization.Screen.Banka, Localization.Screen.Bar, Localization.Screen.Nemocnica, Localization.Screen.Obchod
                 Select Case e.KeyCode
                     Case Keys.Up
-                        GameModule.MessageService.MoveSelection(False)
+                        GameModule.Screens.MoveSelection(False)
                     Case Keys.Down
-                        GameModule.MessageService.MoveSelection(True)
+                        GameModule.Screens.MoveSelection(True)
                     Case Keys.Enter
-                        GameModule.MessageService.ActivateSelectedItem()
+                        GameModule.Screens.ActivateSelectedItem()
                     Case Keys.Escape
                         ' The notice depends on which of the four screens was open, so
                         ' CurrentScreen must still hold it until the switch to Game below.
                         GameModule.PlaySound(Localization.SoundEffect.DoorClose, False)
                         If Localization.CurrentScreen = Localization.Screen.Obchod Then
-                            GameModule.Settings.AddMessage(StringResolver.GetString(258572189), Brushes.White, True)
+                            GameModule.Hud.AddMessage(StringResolver.GetString(258572189), Brushes.White, True)
                         ElseIf Localization.CurrentScreen = Localization.Screen.Banka Then
-                            GameModule.Settings.AddMessage(StringResolver.GetString(258572222), Brushes.White, True)
+                            GameModule.Hud.AddMessage(StringResolver.GetString(258572222), Brushes.White, True)
                         ElseIf Localization.CurrentScreen = Localization.Screen.Nemocnica Then
-                            GameModule.Settings.AddMessage(StringResolver.GetString(258571847), Brushes.White, True)
+                            GameModule.Hud.AddMessage(StringResolver.GetString(258571847), Brushes.White, True)
                         ElseIf Localization.CurrentScreen = Localization.Screen.Bar Then
-                            GameModule.Settings.AddMessage(StringResolver.GetString(258571882), Brushes.White, True)
+                            GameModule.Hud.AddMessage(StringResolver.GetString(258571882), Brushes.White, True)
                         End If
                         Localization.CurrentScreen = Localization.Screen.Game
                 End Select
@@ -158,7 +158,7 @@ Friend NotInheritable Class GameWindow
     ''' </summary>
     Private Sub RunGameLoop()
         Do While Not Me._stopRequested
-            GameModule.MessageService.RunFrame()
+            GameModule.Screens.RunFrame()
         Loop
     End Sub
     Private Sub GameWindow_FormClosing(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosingEventArgs) Handles Me.FormClosing

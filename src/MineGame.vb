@@ -79,7 +79,7 @@ Friend NotInheritable Class MineGame
 
     Friend Sub GetPosition(ByRef gx As Integer, ByRef gy As Integer)
         gx = _playerX
-        gy = _playerY - GameModule.Player._offset
+        gy = _playerY - GameModule.Board._offset
     End Sub
 
     Friend Sub MovePlayer(ByVal DX As Integer, ByVal DY As Integer)
@@ -109,9 +109,9 @@ Friend NotInheritable Class MineGame
 
         ' Rows 1 and 18 of the view trigger a scroll of 5 rows up or down.
         If Height = 1 Then
-            MessageService.SetPendingDelta(-5)
+            Screens.SetPendingDelta(-5)
         ElseIf Height + 2 = 20 Then
-            MessageService.SetPendingDelta(5)
+            Screens.SetPendingDelta(5)
         End If
 
         ' Column 42 and beyond lies outside the 42-wide grid and is treated like an impassable
@@ -125,7 +125,7 @@ Friend NotInheritable Class MineGame
         Select Case DigItem
             Case TileType.Ramik, TileType.Null
                 PlaySound(SoundEffect.NedaSa, False)
-                Settings.AddMessage(StringResolver.GetString(258562059), Brushes.Pink, True)
+                Hud.AddMessage(StringResolver.GetString(258562059), Brushes.Pink, True)
             Case TileType.Dirt, TileType.QuestionMark, TileType.Nieco
                 If DigZem(DigItem, NewX, NewY) = True Then MoveTo(NewX, NewY)
             Case TileType.Sopecny, TileType.Pieskovec, TileType.Platina, TileType.Zlato, TileType.Striebro, TileType.Pumpa, TileType.Stvorlistok, TileType.Diamant, TileType.Prsten
@@ -138,11 +138,11 @@ Friend NotInheritable Class MineGame
                         SetTile(NewX, NewY, TileType.Empty)
                     Else
                         PlaySound(SoundEffect.Chime, False)
-                        Settings.AddMessage(StringResolver.GetString(258562085), Brushes.Tomato, True)
+                        Hud.AddMessage(StringResolver.GetString(258562085), Brushes.Tomato, True)
                     End If
                 Else
                     PlaySound(SoundEffect.Chime, False)
-                    Settings.AddMessage(StringResolver.GetString(258562269), Brushes.DimGray, True)
+                    Hud.AddMessage(StringResolver.GetString(258562269), Brushes.DimGray, True)
                 End If
             Case TileType.Voda
                 ' Without _hasWater the tile stays and the player loses 2 health.
@@ -153,11 +153,11 @@ Friend NotInheritable Class MineGame
                         SetTile(NewX, NewY, TileType.Empty)
                         RevealNeighbors(NewX, NewY)
                     Else
-                        Settings.AddMessage(StringResolver.GetString(258562303), Brushes.Tomato, True)
+                        Hud.AddMessage(StringResolver.GetString(258562303), Brushes.Tomato, True)
                     End If
                 Else
                     PlaySound(SoundEffect.Voda, False)
-                    Settings.AddMessage(String.Format(Translate(StringResolver.GetString(258562198)), -2), Brushes.DodgerBlue, False)
+                    Hud.AddMessage(String.Format(Translate(StringResolver.GetString(258562198)), -2), Brushes.DodgerBlue, False)
                     _health -= 2
                 End If
             Case TileType.Pramen
@@ -177,7 +177,7 @@ Friend NotInheritable Class MineGame
                     If UseElevator(DY) = True Then MoveTo(NewX, NewY)
                 Else
                     PlaySound(SoundEffect.NedaSa, False)
-                    Settings.AddMessage(StringResolver.GetString(258562232), Brushes.White, True)
+                    Hud.AddMessage(StringResolver.GetString(258562232), Brushes.White, True)
                 End If
             Case TileType.StrechaLeft, TileType.Strecha, TileType.StrechaRight, TileType.Obloha
                 ' Roof and sky tiles allow only sideways moves.
@@ -186,14 +186,14 @@ Friend NotInheritable Class MineGame
                     MoveTo(NewX, NewY)
                 Else
                     PlaySound(SoundEffect.NedaSa, False)
-                    Settings.AddMessage(StringResolver.GetString(258557784), Brushes.PaleTurquoise, True)
+                    Hud.AddMessage(StringResolver.GetString(258557784), Brushes.PaleTurquoise, True)
                 End If
             Case TileType.Podlaha
                 PlaySound(SoundEffect.NedaSa, False)
-                Settings.AddMessage(StringResolver.GetString(258557812), Brushes.Green, True)
+                Hud.AddMessage(StringResolver.GetString(258557812), Brushes.Green, True)
             Case TileType.Kaktus
                 PlaySound(SoundEffect.Ouch, False)
-                Settings.AddMessage(StringResolver.GetString(258557714), Brushes.Red, True)
+                Hud.AddMessage(StringResolver.GetString(258557714), Brushes.Red, True)
                 _health -= 1
             Case Else
                 LogAndShowMessage(String.Format(StringResolver.GetString(258557726), DigItem.ToString), MsgBoxStyle.Critical, True)
@@ -291,17 +291,17 @@ Friend NotInheritable Class MineGame
 
             Case TileType.Striebro
                 ii = Session.NextRandom(1, 8)
-                Settings.AddMessage(String.Format(Translate(StringResolver.GetString(258557735)), ii), Brushes.White, False)
+                Hud.AddMessage(String.Format(Translate(StringResolver.GetString(258557735)), ii), Brushes.White, False)
                 _silverCount += ii
 
             Case TileType.Zlato
                 ii = Session.NextRandom(1, 7)
-                Settings.AddMessage(String.Format(Translate(StringResolver.GetString(258557893)), ii), Brushes.Gold, False)
+                Hud.AddMessage(String.Format(Translate(StringResolver.GetString(258557893)), ii), Brushes.Gold, False)
                 _goldCount += ii
 
             Case TileType.Platina
                 ii = Session.NextRandom(1, 6)
-                Settings.AddMessage(String.Format(Translate(StringResolver.GetString(258557921)), ii), Brushes.LightBlue, False)
+                Hud.AddMessage(String.Format(Translate(StringResolver.GetString(258557921)), ii), Brushes.LightBlue, False)
                 _platinumCount += ii
 
             Case TileType.Pumpa, TileType.Stvorlistok, TileType.Diamant, TileType.Prsten
@@ -528,12 +528,12 @@ Friend NotInheritable Class MineGame
         Select Case Item
             Case TileType.Pieskovec
                 NewHeight = 0.5
-                Settings.AddMessage(StringResolver.GetString(258557865), Brushes.SandyBrown, True)
+                Hud.AddMessage(StringResolver.GetString(258557865), Brushes.SandyBrown, True)
             Case TileType.Dirt
                 NewHeight = 1
             Case TileType.Sopecny
                 NewHeight = 1.5
-                Settings.AddMessage(StringResolver.GetString(258557510), Brushes.SaddleBrown, True)
+                Hud.AddMessage(StringResolver.GetString(258557510), Brushes.SaddleBrown, True)
             Case TileType.Rope
                 Return 150
             Case TileType.Voda
@@ -585,13 +585,13 @@ Friend NotInheritable Class MineGame
                 PlaySound(SoundEffect.Pramen, False)
                 maxy = Session.NextRandom(1, 10)
                 Height = Session.NextRandom(1, 3) * maxy
-                Settings.AddMessage(String.Format(Translate(StringResolver.GetString(258557547)), 0 - Height), Brushes.DeepSkyBlue, False)
+                Hud.AddMessage(String.Format(Translate(StringResolver.GetString(258557547)), 0 - Height), Brushes.DeepSkyBlue, False)
                 ' Disabled is True when the player holds the chosen item, so a flood takes away
                 ' one owned item without a message. For Dynamit and Diamant only one unit is
                 ' removed.
                 i2 = ChooseTool(disabled, BaseItem)
                 If disabled Then
-                    Settings.AddMessage(String.Format(Translate(StringResolver.GetString(258557454)), BaseItem), Brushes.Red, False)
+                    Hud.AddMessage(String.Format(Translate(StringResolver.GetString(258557454)), BaseItem), Brushes.Red, False)
                     SetItemState(i2, False, False)
                 End If
                 ' The flood covers columns PosX - maxy to PosX + maxy and rows PosY to PosY +
@@ -622,19 +622,19 @@ Friend NotInheritable Class MineGame
                             ' .5, and CInt rounds to even, so 4 loses 2 but 6 loses 4.
                             Height = CInt(_platinumCount / 2 + 0.5)
                             _platinumCount -= Height
-                            Settings.AddMessage(String.Format(Translate(StringResolver.GetString(258557651)), 0 - Height), Brushes.Tomato, False)
+                            Hud.AddMessage(String.Format(Translate(StringResolver.GetString(258557651)), 0 - Height), Brushes.Tomato, False)
                         End If
                     Case 2
                         If _goldCount > 0 Then
                             Height = CInt(_goldCount / 2 + 0.5)
                             _goldCount -= Height
-                            Settings.AddMessage(String.Format(Translate(StringResolver.GetString(258557683)), 0 - Height), Brushes.Tomato, False)
+                            Hud.AddMessage(String.Format(Translate(StringResolver.GetString(258557683)), 0 - Height), Brushes.Tomato, False)
                         End If
                     Case 3
                         If _silverCount > 0 Then
                             Height = CInt(_silverCount / 2 + 0.5)
                             _silverCount -= Height
-                            Settings.AddMessage(String.Format(Translate(StringResolver.GetString(258557679)), 0 - Height), Brushes.Tomato, False)
+                            Hud.AddMessage(String.Format(Translate(StringResolver.GetString(258557679)), 0 - Height), Brushes.Tomato, False)
                         End If
                 End Select
 
@@ -642,7 +642,7 @@ Friend NotInheritable Class MineGame
                 ' is overwritten on the next line.
                 maxy = Session.NextRandom(1, 2)
                 Height = Session.NextRandom(1, 9) * maxy
-                Settings.AddMessage(String.Format(Translate(StringResolver.GetString(258557581)), 0 - Height), Brushes.Red, False)
+                Hud.AddMessage(String.Format(Translate(StringResolver.GetString(258557581)), 0 - Height), Brushes.Red, False)
                 e = maxy * 2
                 x = PosX - maxy
                 y = PosY - maxy
@@ -709,7 +709,7 @@ Friend NotInheritable Class MineGame
                     Height = Session.NextRandom(2, 16)
                 End If
                 If Height <> 0 Then _
-                Settings.AddMessage(String.Format(Translate(StringResolver.GetString(258557271)), 0 - Height), Brushes.Red, False)
+                Hud.AddMessage(String.Format(Translate(StringResolver.GetString(258557271)), 0 - Height), Brushes.Red, False)
         End Select
 
         _health -= Height
@@ -722,14 +722,14 @@ Friend NotInheritable Class MineGame
             Exit Sub
         End If
         If _dynamiteCount = 0 Then
-            Settings.AddMessage(StringResolver.GetString(258557303), Brushes.White, True)
+            Hud.AddMessage(StringResolver.GetString(258557303), Brushes.White, True)
         Else
             If _torchOn = False Then
-                Settings.AddMessage(StringResolver.GetString(258557294), Brushes.White, True)
+                Hud.AddMessage(StringResolver.GetString(258557294), Brushes.White, True)
             Else
                 ' Dynamite cannot be placed on the surface row 3 or in the elevator column 41.
                 If IsOnGround() = True Or _playerX = 41 Then
-                    Settings.AddMessage(StringResolver.GetString(258557190), Brushes.White, True)
+                    Hud.AddMessage(StringResolver.GetString(258557190), Brushes.White, True)
                 Else
                     ' The charge is placed under the player, and Fuse_Complete later sets it off
                     ' at these coordinates.
@@ -746,7 +746,7 @@ Friend NotInheritable Class MineGame
             Case TileType.Lopata
                 If ShowMessage Then
                     If State Then
-                        Settings.AddMessage(StringResolver.GetString(258557216), Brushes.White, True)
+                        Hud.AddMessage(StringResolver.GetString(258557216), Brushes.White, True)
                     End If
                 End If
                 _hasShovel = State
@@ -754,7 +754,7 @@ Friend NotInheritable Class MineGame
             Case TileType.Krompac
                 If ShowMessage Then
                     If State Then
-                        Settings.AddMessage(StringResolver.GetString(258557407), Brushes.White, True)
+                        Hud.AddMessage(StringResolver.GetString(258557407), Brushes.White, True)
                     End If
                 End If
                 _hasPickaxe = State
@@ -762,14 +762,14 @@ Friend NotInheritable Class MineGame
             Case TileType.Vrtak
                 If ShowMessage Then
                     If State Then
-                        Settings.AddMessage(StringResolver.GetString(258557432), Brushes.White, True)
+                        Hud.AddMessage(StringResolver.GetString(258557432), Brushes.White, True)
                     End If
                 End If
                 _hasDrill = State
 
             Case TileType.Fakla
                 If ShowMessage Then
-                    Settings.AddMessage(CStr(IIf(State, StringResolver.GetString(258557332), StringResolver.GetString(258557360))), Brushes.White, True)
+                    Hud.AddMessage(CStr(IIf(State, StringResolver.GetString(258557332), StringResolver.GetString(258557360))), Brushes.White, True)
                 End If
                 _torchOn = State
                 ' Visibility changes on every call, not only when the state changes, so on and off
@@ -783,7 +783,7 @@ Friend NotInheritable Class MineGame
 
             Case TileType.Lampa
                 If ShowMessage Then
-                    Settings.AddMessage(CStr(IIf(State, StringResolver.GetString(258557356), StringResolver.GetString(258556999))), Brushes.White, True)
+                    Hud.AddMessage(CStr(IIf(State, StringResolver.GetString(258557356), StringResolver.GetString(258556999))), Brushes.White, True)
                 End If
                 _lampOn = State
                 Game._visibility += CInt(IIf(State, 20, -20))
@@ -795,7 +795,7 @@ Friend NotInheritable Class MineGame
             Case TileType.Vedro
                 If ShowMessage Then
                     If State Then
-                        Settings.AddMessage(StringResolver.GetString(258557025), Brushes.White, True)
+                        Hud.AddMessage(StringResolver.GetString(258557025), Brushes.White, True)
                     End If
                 End If
                 _hasBucket = State
@@ -803,7 +803,7 @@ Friend NotInheritable Class MineGame
             Case TileType.Pumpa
                 If ShowMessage Then
                     If State Then
-                        Settings.AddMessage(StringResolver.GetString(258556955), Brushes.DeepSkyBlue, True)
+                        Hud.AddMessage(StringResolver.GetString(258556955), Brushes.DeepSkyBlue, True)
                     End If
                 End If
                 _hasPump = State
@@ -811,7 +811,7 @@ Friend NotInheritable Class MineGame
             Case TileType.Stvorlistok
                 If ShowMessage Then
                     If State Then
-                        Settings.AddMessage(StringResolver.GetString(258556985), Brushes.LawnGreen, True)
+                        Hud.AddMessage(StringResolver.GetString(258556985), Brushes.LawnGreen, True)
                     End If
                 End If
                 _hasClover = State
@@ -823,7 +823,7 @@ Friend NotInheritable Class MineGame
             Case TileType.Dynamit
                 If State Then
                     If ShowMessage Then
-                        Settings.AddMessage(StringResolver.GetString(258557136), Brushes.OrangeRed, True)
+                        Hud.AddMessage(StringResolver.GetString(258557136), Brushes.OrangeRed, True)
                     End If
                     _dynamiteCount += 1
                 ElseIf _dynamiteCount > 0 Then
@@ -833,7 +833,7 @@ Friend NotInheritable Class MineGame
             Case TileType.Diamant
                 If State Then
                     If ShowMessage Then
-                        Settings.AddMessage(StringResolver.GetString(258557168), Brushes.LightCyan, True)
+                        Hud.AddMessage(StringResolver.GetString(258557168), Brushes.LightCyan, True)
                     End If
                     _diamondCount += 1
                 ElseIf _diamondCount > 0 Then
@@ -842,13 +842,13 @@ Friend NotInheritable Class MineGame
 
             Case TileType.Primak
                 If ShowMessage And State Then
-                    Settings.AddMessage(StringResolver.GetString(258557162), Brushes.LightYellow, True)
+                    Hud.AddMessage(StringResolver.GetString(258557162), Brushes.LightYellow, True)
                 End If
                 _hasHammer = State
 
             Case TileType.Prsten
                 If ShowMessage And State Then
-                    Settings.AddMessage(StringResolver.GetString(258557084), Brushes.LightGoldenrodYellow, True)
+                    Hud.AddMessage(StringResolver.GetString(258557084), Brushes.LightGoldenrodYellow, True)
                 End If
                 _hasRing = State
         End Select
@@ -920,7 +920,7 @@ Friend NotInheritable Class MineGame
             Case TileType.DvereSalon
                 ' Entering the bar requires 5000, but nothing is charged here.
                 If _money < 5000 Then
-                    Settings.AddMessage(StringResolver.GetString(258556890), Brushes.White, True)
+                    Hud.AddMessage(StringResolver.GetString(258556890), Brushes.White, True)
                     Exit Sub
                 Else
                     CurrentScreen = Localization.Screen.Bar
@@ -934,11 +934,11 @@ Friend NotInheritable Class MineGame
 
             Case TileType.Zachod
                 PlaySound(SoundEffect.Splash, False)
-                Settings.AddMessage(StringResolver.GetString(258556918), Brushes.Brown, True)
+                Hud.AddMessage(StringResolver.GetString(258556918), Brushes.Brown, True)
                 Exit Sub
 
             Case Else
-                Settings.AddMessage(StringResolver.GetString(258556825), Brushes.Red, True)
+                Hud.AddMessage(StringResolver.GetString(258556825), Brushes.Red, True)
                 Exit Sub
         End Select
 
@@ -950,7 +950,7 @@ Friend NotInheritable Class MineGame
         ' Height is the row change. A target below _topFloor is refused and returns False.
         If _topFloor < _playerY + Height Then
             PlaySound(SoundEffect.NedaSa, False)
-            Settings.AddMessage(StringResolver.GetString(258556850), Brushes.White, True)
+            Hud.AddMessage(StringResolver.GetString(258556850), Brushes.White, True)
             Exit Function
         End If
 
@@ -1011,7 +1011,7 @@ Friend NotInheritable Class MineGame
                     UseElevator(GoY)
                     MoveTo(_playerX, _topFloor)
                     ' Places the camera so the player sits on row 5 of the view.
-                    GameModule.Player._offset = _playerY - 5
+                    GameModule.Board._offset = _playerY - 5
                 Else
                     PlaySound(SoundEffect.WalkOut, False)
                     MoveTo(41, 3)
@@ -1025,14 +1025,14 @@ Friend NotInheritable Class MineGame
                     GoY = _playerY - 3
                     UseElevator(-GoY)
                     MoveTo(41, 3)
-                    GameModule.Player._offset = 0
+                    GameModule.Board._offset = 0
                 Else
                     If Not _playerY = _topFloor Then
                         PlaySound(SoundEffect.Elevator, False)
                         GoY = _topFloor - _playerY
                         UseElevator(GoY)
                         MoveTo(_playerX, _topFloor)
-                        GameModule.Player._offset = _playerY - 5
+                        GameModule.Board._offset = _playerY - 5
                     End If
                 End If
             End If

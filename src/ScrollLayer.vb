@@ -44,7 +44,7 @@ Public NotInheritable Class ScrollLayer
     Friend Sub MoveUpAndDraw()
         Dim location As System.Drawing.Point
         location = Me._position
-        location.Y -= GameModule.Player._offset * 36
+        location.Y -= GameModule.Board._offset * 36
         If location.Y < &H2D0 Then
             Me.DrawAt(location)
         End If

@@ -34,7 +34,7 @@ Friend Module Driver
 
     Friend Sub Frame()
         Threading.Thread.Sleep(70)
-        GameModule.MessageService.RunFrame()
+        GameModule.Screens.RunFrame()
     End Sub
 
     Friend Function Tile(ByVal x As Integer, ByVal y As Integer) As TileType

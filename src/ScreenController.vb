@@ -1,4 +1,4 @@
-Partial Friend NotInheritable Class GameScreen2
+Partial Friend NotInheritable Class ScreenController
     'data
     Private vv_logo As System.Drawing.Bitmap
     Private vv_logo_poloha As Point
@@ -312,10 +312,10 @@ Partial Friend NotInheritable Class GameScreen2
     End Sub
     Private Sub vd_plus_vynuluj()
         'vynuluje plus zaznam zo spracovania steberka
-        If vd_mys_plus <> 0 Then GameModule.Player._offset += vd_mys_plus
+        If vd_mys_plus <> 0 Then GameModule.Board._offset += vd_mys_plus
         ' The pending delta is added once and then cleared. The clamp to 0..106 runs on every game
         ' frame, so changes from ApplyMiniGameResult are also clamped at the next DrawGame.
-        If GameModule.Player._offset < 0 Then GameModule.Player._offset = 0 Else If GameModule.Player._offset > 106 Then GameModule.Player._offset = 106
+        If GameModule.Board._offset < 0 Then GameModule.Board._offset = 0 Else If GameModule.Board._offset > 106 Then GameModule.Board._offset = 106
         vd_mys_plus = 0
     End Sub
     Friend Sub ApplyMiniGameResult()
@@ -326,9 +326,9 @@ Partial Friend NotInheritable Class GameScreen2
         If y < target Then
             ' Both branches add y - 10 to _offset. For example, y = 7 gives -3 and y = 14 gives
             ' +4.
-            GameModule.Player._offset -= (target - y)
+            GameModule.Board._offset -= (target - y)
         Else
-            GameModule.Player._offset += (y - target)
+            GameModule.Board._offset += (y - target)
         End If
     End Sub
     Friend Sub SetPendingDelta(ByVal delta As Integer)
@@ -337,9 +337,9 @@ Partial Friend NotInheritable Class GameScreen2
     Private Sub DrawGame()
         ' Applied before rendering, so this frame already shows the new offset.
         vd_plus_vynuluj()
-        GameModule.Player.Render()
+        GameModule.Board.Render()
         GameModule.Game.Refresh()
-        GameModule.Settings.DrawStats()
+        GameModule.Hud.DrawStats()
     End Sub
     '=========================
     'banka
@@ -390,7 +390,7 @@ Partial Friend NotInheritable Class GameScreen2
         rect.Y += lineHeight
         If DrawMenuItem(Localization.MenuAction.SellDiam, brush, rect) Then Exit Sub
         Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258555904)), currentFont, brush, rect, vh_msgBox_stred)
-        GameModule.Settings.DrawStats()
+        GameModule.Hud.DrawStats()
     End Sub
     Private Sub GeneratePrices()
         Dim basePrice As Integer = Localization.Session.NextRandom(45, 54)
@@ -434,7 +434,7 @@ Partial Friend NotInheritable Class GameScreen2
         rect.Y += lineHeight
         If DrawMenuItem(Localization.MenuAction.BarCondom, brush, rect) Then Exit Sub
         Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258559907)) & CStr(5) & Localization.AppTitle, currentFont, brush, rect, vh_msgBox_stred)
-        GameModule.Settings.DrawStats()
+        GameModule.Hud.DrawStats()
     End Sub
     '=========================
     'obchod
@@ -490,7 +490,7 @@ Partial Friend NotInheritable Class GameScreen2
             CStr((GameModule.Game._topFloor - 4) * Localization.SaveSlot) & Localization.SaveFile, _
             CStr(10 * Localization.SaveSlot) & Localization.SaveFile, _
             CStr(100) & Localization.AppTitle), currentFont, brush, rect, vh_msgBox_stred)
-        GameModule.Settings.DrawStats()
+        GameModule.Hud.DrawStats()
     End Sub
     '=========================
     'nemocnica
@@ -529,7 +529,7 @@ Partial Friend NotInheritable Class GameScreen2
         rect.Y += lineHeight
         If DrawMenuItem(Localization.MenuAction.NemOper, brush, rect) Then Exit Sub
         Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258558845)) & CStr(300) & Localization.AppTitle, currentFont, brush, rect, vh_msgBox_stred)
-        GameModule.Settings.DrawStats()
+        GameModule.Hud.DrawStats()
     End Sub
     '=========================
     'menu
@@ -670,7 +670,7 @@ Partial Friend NotInheritable Class GameScreen2
             Case Localization.MenuAction.NewGame
                 GameModule.PlaySound(Localization.SoundEffect.MenuClick, False)
                 GameModule.ResetLevel()
-                GameModule.Settings.AddMessage(StringResolver.GetString(258558333), Brushes.Khaki, True)
+                GameModule.Hud.AddMessage(StringResolver.GetString(258558333), Brushes.Khaki, True)
                 Localization.CurrentScreen = Localization.Screen.Game
             Case Localization.MenuAction.Save
                 ' Save works only while the status is Playing and the player is on the ground. If
@@ -679,18 +679,18 @@ Partial Friend NotInheritable Class GameScreen2
                 If GameModule.Game.IsOnGround() Then
                     If GameModule.SaveGame() Then
                         GameModule.PlaySound(Localization.SoundEffect.MenuClick, False)
-                        GameModule.Settings.AddMessage(StringResolver.GetString(258558229), Brushes.Khaki, True)
+                        GameModule.Hud.AddMessage(StringResolver.GetString(258558229), Brushes.Khaki, True)
                         Localization.CurrentScreen = Localization.Screen.Game
                     End If
                 Else
                     GameModule.PlaySound(Localization.SoundEffect.NedaSa, False)
-                    GameModule.Settings.AddMessage(StringResolver.GetString(258558215), Brushes.OrangeRed, True)
+                    GameModule.Hud.AddMessage(StringResolver.GetString(258558215), Brushes.OrangeRed, True)
                     Localization.CurrentScreen = Localization.Screen.Game
                 End If
             Case Localization.MenuAction.Load
                 If GameModule.LoadGame() Then
                     GameModule.PlaySound(Localization.SoundEffect.MenuClick, False)
-                    GameModule.Settings.AddMessage(StringResolver.GetString(258558253), Brushes.Khaki, True)
+                    GameModule.Hud.AddMessage(StringResolver.GetString(258558253), Brushes.Khaki, True)
                     Localization.CurrentScreen = Localization.Screen.Game
                 Else
                     GameModule.PlaySound(Localization.SoundEffect.NedaSa, False)
@@ -768,31 +768,31 @@ Partial Friend NotInheritable Class GameScreen2
             amount = GameModule.Game._platinumCount * platinumPrice
             GameModule.Game._platinumCount = 0
             If action <> Localization.MenuAction.SellAll Then
-                GameModule.Settings.AddMessage(String.Format(Localization.Translate(StringResolver.GetString(258558447)), amount, Localization.AppTitle), Brushes.LightBlue, False)
+                GameModule.Hud.AddMessage(String.Format(Localization.Translate(StringResolver.GetString(258558447)), amount, Localization.AppTitle), Brushes.LightBlue, False)
             End If
         End If
         If action = Localization.MenuAction.SellAU Or action = Localization.MenuAction.SellAll Then
             amount += GameModule.Game._goldCount * goldPrice
             GameModule.Game._goldCount = 0
             If action <> Localization.MenuAction.SellAll Then
-                GameModule.Settings.AddMessage(String.Format(Localization.Translate(StringResolver.GetString(258558387)), amount, Localization.AppTitle), Brushes.Gold, False)
+                GameModule.Hud.AddMessage(String.Format(Localization.Translate(StringResolver.GetString(258558387)), amount, Localization.AppTitle), Brushes.Gold, False)
             End If
         End If
         If action = Localization.MenuAction.SellAG Or action = Localization.MenuAction.SellAll Then
             amount += GameModule.Game._silverCount * silverPrice
             GameModule.Game._silverCount = 0
             If action <> Localization.MenuAction.SellAll Then
-                GameModule.Settings.AddMessage(String.Format(Localization.Translate(StringResolver.GetString(258558038)), amount, Localization.AppTitle), Brushes.White, False)
+                GameModule.Hud.AddMessage(String.Format(Localization.Translate(StringResolver.GetString(258558038)), amount, Localization.AppTitle), Brushes.White, False)
             End If
         End If
         If action = Localization.MenuAction.SellAll Then
-            GameModule.Settings.AddMessage(String.Format(Localization.Translate(StringResolver.GetString(258558076)), amount, Localization.AppTitle), Brushes.Beige, False)
+            GameModule.Hud.AddMessage(String.Format(Localization.Translate(StringResolver.GetString(258558076)), amount, Localization.AppTitle), Brushes.Beige, False)
         End If
         If action = Localization.MenuAction.SellDiam Then
             ' Each diamond pays a fixed 1000, no matter what the bank prices are.
             amount = GameModule.Game._diamondCount * 1000
             GameModule.Game._diamondCount = 0
-            GameModule.Settings.AddMessage(String.Format(Localization.Translate(StringResolver.GetString(258557983)), amount, Localization.AppTitle), Brushes.LightCyan, False)
+            GameModule.Hud.AddMessage(String.Format(Localization.Translate(StringResolver.GetString(258557983)), amount, Localization.AppTitle), Brushes.LightCyan, False)
         End If
         If action = Localization.MenuAction.BuyLopata Then
             amount = -100
@@ -831,11 +831,11 @@ Partial Friend NotInheritable Class GameScreen2
             ' At health 10 or less, both full care and the day stay are refused with a message.
             ' amount stays 0, so no money is taken and no sound plays.
             If GameModule.Game._health <= 10 Then
-                GameModule.Settings.AddMessage(StringResolver.GetString(258558006), Brushes.White, True)
+                GameModule.Hud.AddMessage(StringResolver.GetString(258558006), Brushes.White, True)
             ElseIf action = Localization.MenuAction.HospitalDay Then
                 amount = -100
                 GameModule.Game._health += Localization.Session.NextRandom(2, 14)
-                GameModule.Settings.AddMessage(StringResolver.GetString(258558163), Brushes.White, True)
+                GameModule.Hud.AddMessage(StringResolver.GetString(258558163), Brushes.White, True)
             Else
                 newHealth = Localization.Session.NextRandom(97, 101)
                 ' The charge is 10 per point of health gained. For example, health 60 raised to 99
@@ -843,13 +843,13 @@ Partial Friend NotInheritable Class GameScreen2
                 ' is 400 for health 60.
                 amount -= (newHealth - GameModule.Game._health) * 10
                 GameModule.Game._health = newHealth
-                GameModule.Settings.AddMessage(StringResolver.GetString(258558159), Brushes.White, True)
+                GameModule.Hud.AddMessage(StringResolver.GetString(258558159), Brushes.White, True)
             End If
         End If
         If action = Localization.MenuAction.NemOper Then
             amount = -300
             GameModule.Game._health += 15
-            GameModule.Settings.AddMessage(StringResolver.GetString(258558187), Brushes.White, True)
+            GameModule.Hud.AddMessage(StringResolver.GetString(258558187), Brushes.White, True)
         End If
         If action = Localization.MenuAction.BarMimi Then
             ' BarMimi leaves amount at 0, so it never costs money. Below 10000 it is refused.
@@ -857,13 +857,13 @@ Partial Friend NotInheritable Class GameScreen2
             ' drops by 2 (not below 0) and health rises by 2, capped at 115.
             If GameModule.Game._money < 10000 Then
                 GameModule.PlaySound(Localization.SoundEffect.No, False)
-                GameModule.Settings.AddMessage(StringResolver.GetString(258558088), Brushes.White, True)
+                GameModule.Hud.AddMessage(StringResolver.GetString(258558088), Brushes.White, True)
             ElseIf GameModule.Game._money > 20000 And GameModule.Game._hasRing Then
                 GameModule.PlaySound(Localization.SoundEffect.NasielNieco, False)
-                GameModule.MessageService.ShowDialog(Localization.Translate(StringResolver.GetString(258558117)), Localization.Translate(StringResolver.GetString(258570054)), MsgBoxStyle.Information, Localization.GameStatus.Won)
+                GameModule.Screens.ShowDialog(Localization.Translate(StringResolver.GetString(258558117)), Localization.Translate(StringResolver.GetString(258570054)), MsgBoxStyle.Information, Localization.GameStatus.Won)
             Else
                 GameModule.PlaySound(Localization.SoundEffect.Hi, False)
-                GameModule.Settings.AddMessage(StringResolver.GetString(258570085), Brushes.White, True)
+                GameModule.Hud.AddMessage(StringResolver.GetString(258570085), Brushes.White, True)
                 GameModule.Game._visibility -= 2
                 If GameModule.Game._visibility < 0 Then
                     GameModule.Game._visibility = 0
@@ -876,12 +876,12 @@ Partial Friend NotInheritable Class GameScreen2
         End If
         If action = Localization.MenuAction.BarPivo Then
             amount = -2
-            GameModule.Settings.AddMessage(StringResolver.GetString(258569995), Brushes.White, True)
+            GameModule.Hud.AddMessage(StringResolver.GetString(258569995), Brushes.White, True)
             TellRumour()
         End If
         If action = Localization.MenuAction.BarMaso Then
             amount = -10
-            GameModule.Settings.AddMessage(StringResolver.GetString(258570039), Brushes.White, True)
+            GameModule.Hud.AddMessage(StringResolver.GetString(258570039), Brushes.White, True)
         End If
         If action = Localization.MenuAction.BarCondom Then
             amount = -5
@@ -893,12 +893,12 @@ Partial Friend NotInheritable Class GameScreen2
             ' is cleared; without it, health drops by 20.
             If GameModule.Game._hasHammer Then
                 GameModule.Game._health += 1
-                GameModule.Settings.AddMessage(StringResolver.GetString(258570021), Brushes.GreenYellow, True)
+                GameModule.Hud.AddMessage(StringResolver.GetString(258570021), Brushes.GreenYellow, True)
                 GameModule.Game.SetItemState(Localization.TileType.Primak, False, False)
                 TellRumour()
             Else
                 GameModule.Game._health -= 20
-                GameModule.Settings.AddMessage(StringResolver.GetString(258570194), Brushes.LightCoral, True)
+                GameModule.Hud.AddMessage(StringResolver.GetString(258570194), Brushes.LightCoral, True)
             End If
         End If
         ' Money changes only here, once per action, after every branch has set amount. Negative
@@ -930,7 +930,7 @@ Partial Friend NotInheritable Class GameScreen2
             ' The first rumour also sets _hasCompass.
             GameModule.Game._hasCompass = True
         End If
-        GameModule.Settings.AddMessage(Localization.Translate(StringResolver.GetString(258568365)) & Localization.Translate(rumours(index)), Brushes.Coral, False)
+        GameModule.Hud.AddMessage(Localization.Translate(StringResolver.GetString(258568365)) & Localization.Translate(rumours(index)), Brushes.Coral, False)
     End Sub
     Private Function IsItemEnabled(ByVal action As Localization.MenuAction) As Boolean
         Select Case action
