@@ -121,7 +121,7 @@ Friend Module GameModule
       SpriteMap(i) = ItemKind.Hracia
     Next
 
-    DefaultDifficulty = GameStatus.Playing
+    Status = GameStatus.Playing
 
   End Sub
 
@@ -189,7 +189,7 @@ Friend Module GameModule
       ' The map block starts right after the status block. In the 100-byte example above it begins
       ' at offset 112.
       map_b.CopyTo(all_b, 12 + size_start_s + 1)
-      If WriteBytesFile(System.Windows.Forms.Application.StartupPath & "\" & SavePath & ".map", all_b) = False Then Return False
+      If WriteBytesFile(System.Windows.Forms.Application.StartupPath & "\" & PlayerName & ".map", all_b) = False Then Return False
 
       Return True
     Catch ex As Exception
@@ -200,7 +200,7 @@ Friend Module GameModule
   Friend Function LoadGame() As Boolean
 
     Dim all_b() As Byte = Nothing
-    Dim path As String = System.Windows.Forms.Application.StartupPath & "\" & SavePath & ".map"
+    Dim path As String = System.Windows.Forms.Application.StartupPath & "\" & PlayerName & ".map"
     Dim start_b() As Byte
     Dim map_b() As Byte
     Dim size_start, size_map As Integer
@@ -271,7 +271,7 @@ Friend Module GameModule
       ' This must come after TileMap is replaced, because it sizes SpriteMap from the new map and
       ' reveals cells from it.
       RebuildSpriteMap() 'tu sa deje aj suradnica, takze som tam dal toto, ze chodenie sa spravi na zaklade start tu sa len nacita
-      DefaultDifficulty = GameStatus.Playing
+      Status = GameStatus.Playing
 
       Return True
     Catch ex As Exception
@@ -311,13 +311,13 @@ Friend Module GameModule
       sa = Split(s, vbNewLine)
 
       size = UBound(sa) - 1
-      ReDim ItemTable(size)
+      ReDim HighScores(size)
 
       For i = 0 To size
         sa0 = Split(sa(i), StringResolver.GetString(258563334))
-        ItemTable(i)._id = CInt(sa0(0))
-        ItemTable(i)._name = sa0(1)
-        ItemTable(i)._isAvailable = CBool(IIf(sa0(2) = "1", True, False))
+        HighScores(i)._score = CInt(sa0(0))
+        HighScores(i)._name = sa0(1)
+        HighScores(i)._isWinner = CBool(IIf(sa0(2) = "1", True, False))
       Next
 
       Return True
@@ -337,11 +337,11 @@ Friend Module GameModule
     Dim dlzka_a_b() As Byte = {77, 73, 83, 67}
 
     Try
-      size = UBound(ItemTable)
+      size = UBound(HighScores)
       For i = 0 To size
-        s &= ItemTable(i)._id & StringResolver.GetString(258563334) &
-             ItemTable(i)._name & StringResolver.GetString(258563334) &
-             IIf(ItemTable(i)._isAvailable, "1", "0") & vbNewLine
+        s &= HighScores(i)._score & StringResolver.GetString(258563334) &
+             HighScores(i)._name & StringResolver.GetString(258563334) &
+             IIf(HighScores(i)._isWinner, "1", "0") & vbNewLine
       Next
 
       top_b = GzipCompress(System.Text.Encoding.ASCII.GetBytes(s))
@@ -364,34 +364,34 @@ Friend Module GameModule
     Dim i As Integer
     Dim j As Integer
 
-    ' LoadHighScores fills ItemTable on first use. On later calls the previous highlight is
+    ' LoadHighScores fills HighScores on first use. On later calls the previous highlight is
     ' cleared instead.
-    If ItemTable Is Nothing Then
+    If HighScores Is Nothing Then
       If LoadHighScores() = False Then Return False
     Else
-      For i = 0 To UBound(ItemTable)
-        ItemTable(i)._isHidden = False
+      For i = 0 To UBound(HighScores)
+        HighScores(i)._isNew = False
       Next
     End If
 
-    ' The table is kept in descending order of _id. Strict greater-than means a tie leaves the
+    ' The table is kept in descending order of _score. Strict greater-than means a tie leaves the
     ' existing entry above the new one.
-    For i = 0 To UBound(ItemTable)
-      If Game._money > ItemTable(i)._id Then
+    For i = 0 To UBound(HighScores)
+      If Game._money > HighScores(i)._score Then
         ' Shifts the lower rows down by one and overwrites the last row, so the table keeps its
         ' length and the lowest score drops out.
-        For j = UBound(ItemTable) To i + 1 Step -1
-          ItemTable(j)._id = ItemTable(j - 1)._id
-          ItemTable(j)._name = ItemTable(j - 1)._name
-          ItemTable(j)._isAvailable = ItemTable(j - 1)._isAvailable
+        For j = UBound(HighScores) To i + 1 Step -1
+          HighScores(j)._score = HighScores(j - 1)._score
+          HighScores(j)._name = HighScores(j - 1)._name
+          HighScores(j)._isWinner = HighScores(j - 1)._isWinner
         Next
-        ItemTable(i)._id = Game._money
-        ItemTable(i)._name = SavePath
+        HighScores(i)._score = Game._money
+        HighScores(i)._name = PlayerName
         ' And evaluates both operands. The flag is set only when money exceeds 20000 and the ring
         ' is held.
-        ItemTable(i)._isAvailable = Game._money > 20000 And Game._hasRing
-        ' Marks only the new row, since all other rows had _isHidden cleared above.
-        ItemTable(i)._isHidden = True
+        HighScores(i)._isWinner = Game._money > 20000 And Game._hasRing
+        ' Marks only the new row, since all other rows had _isNew cleared above.
+        HighScores(i)._isNew = True
 
         SaveHighScores()
         Screens.ShowDialog(Translate("1746"), Translate("2483"), MsgBoxStyle.Information)
@@ -453,12 +453,12 @@ Friend Module GameModule
     ' Order matters: health below zero wins over low money, and both win over a status already set
     ' to Won.
     If Game._health < 0 Then
-      DefaultDifficulty = GameStatus.Died
+      Status = GameStatus.Died
       CurrentScreen = Localization.Screen.Koniec
-    ElseIf Game._money < InitialOffset Then
-      DefaultDifficulty = GameStatus.Retired
+    ElseIf Game._money < DebtLimit Then
+      Status = GameStatus.Retired
       CurrentScreen = Localization.Screen.Koniec
-    ElseIf DefaultDifficulty = GameStatus.Won Then
+    ElseIf Status = GameStatus.Won Then
       CurrentScreen = Localization.Screen.Koniec
     End If
 
@@ -490,7 +490,7 @@ Friend Module GameModule
   Friend Sub PlaySound(ByVal effect As SoundEffect, Optional ByVal sopec As Boolean = False)
     Dim rnd As Integer = -1
 
-    If Localization.Player = GameMode.NoSound Then Exit Sub
+    If Localization.Mode = GameMode.NoSound Then Exit Sub
 
     Static walkLeft As Boolean
     Static x As Integer
@@ -515,7 +515,7 @@ Friend Module GameModule
       Case SoundEffect.DigDirt
         ' In Rychlo mode this returns before the statics are updated, so the previous sound's
         ' delay still applies to the next call.
-        If Localization.Player = GameMode.Rychlo Then Exit Sub 'rychlo ho nerobim, kopanie kampane/custom je takmer zabite a utoci control, kvoli nemu to nerobim
+        If Localization.Mode = GameMode.Rychlo Then Exit Sub 'rychlo ho nerobim, kopanie kampane/custom je takmer zabite a utoci control, kvoli nemu to nerobim
         rnd = Session.NextRandom(2)
         Select Case rnd
           Case 1 : Session.CreateSoundFromBuffer(Assets.DigDirtSound1, 0)
@@ -560,10 +560,10 @@ Friend Module GameModule
       Case SoundEffect.DoorOpen : Session.CreateSoundFromBuffer(Assets.DoorOpenSound, 0)
       Case SoundEffect.DoorClose : Session.CreateSoundFromBuffer(Assets.DoorCloseSound, 0)
       Case SoundEffect.Elevator
-        If Localization.Player = GameMode.Rychlo Then Exit Sub
+        If Localization.Mode = GameMode.Rychlo Then Exit Sub
         Session.CreateSoundFromBuffer(Assets.ElevatorSound, 0)
       Case SoundEffect.Walk
-        If Localization.Player = GameMode.Rychlo Then Exit Sub
+        If Localization.Mode = GameMode.Rychlo Then Exit Sub
         rnd = Session.NextRandom(3)
         Select Case rnd
           Case 0 : Session.CreateSoundFromBuffer(Assets.WalkSound1, 0)
@@ -572,7 +572,7 @@ Friend Module GameModule
           Case Else : Session.CreateSoundFromBuffer(Assets.WalkSound4, 0)
         End Select
       Case SoundEffect.WalkOut
-        If Localization.Player = GameMode.Rychlo Then Exit Sub
+        If Localization.Mode = GameMode.Rychlo Then Exit Sub
         If walkLeft Then
           rnd = 0
           Session.CreateSoundFromBuffer(Assets.WalkOutSound1, 0)

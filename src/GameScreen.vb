@@ -41,7 +41,7 @@ Friend NotInheritable Class GameScreen
         Me._graphics = System.Drawing.Graphics.FromImage(CType(Me._buffer, System.Drawing.Image))
         Me._graphics.TextRenderingHint = System.Drawing.Text.TextRenderingHint.AntiAlias
         Me.SetFont(StringResolver.GetString(258562391), 14, System.Drawing.FontStyle.Regular)
-        If Localization.Player <> GameMode.NoSound Then
+        If Localization.Mode <> GameMode.NoSound Then
             Me.InitializeSound()
         End If
     End Sub
@@ -175,7 +175,7 @@ Friend NotInheritable Class GameScreen
         End If
         If version < requiredVersion Then
             Localization.LogAndShowMessage(String.Format(StringResolver.GetString(258562371), version.ToString(StringResolver.GetString(258562354)), requiredVersion.ToString(StringResolver.GetString(258562354))), MsgBoxStyle.Exclamation, True)
-            Localization.Player = GameMode.NoSound
+            Localization.Mode = GameMode.NoSound
             Return False
         End If
         result = Me._soundSystem.GetNumDrivers(driverCount)
@@ -184,7 +184,7 @@ Friend NotInheritable Class GameScreen
         End If
         If driverCount = &H0I Then
             Localization.LogAndShowMessage((Localization.Translate(StringResolver.GetString(258562362)) + StringResolver.GetString(258563470)) + Localization.Translate(StringResolver.GetString(258562498)), MsgBoxStyle.Exclamation, True)
-            Localization.Player = GameMode.NoSound
+            Localization.Mode = GameMode.NoSound
             Return False
         End If
         ' The first argument is the maximum number of channels, so at most 2 sounds play at once.
@@ -228,7 +228,7 @@ Friend NotInheritable Class GameScreen
         Localization.LogAndShowMessage(Localization.Translate(StringResolver.GetString(258562449)) + CStr(result), MsgBoxStyle.Critical, Not disableSound)
         If disableSound Then
             Localization.LogAndShowMessage((Localization.Translate(StringResolver.GetString(258562437)) + StringResolver.GetString(258563470)) + Localization.Translate(StringResolver.GetString(258562498)), MsgBoxStyle.Exclamation, True)
-            Localization.Player = GameMode.NoSound
+            Localization.Mode = GameMode.NoSound
         End If
         Return True
     End Function

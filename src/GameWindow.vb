@@ -8,11 +8,11 @@ Friend NotInheritable Class GameWindow
     End Sub
 
     ''' <summary>
-    ''' Keys are routed by the current screen. While Localization.IsInitialized is True, only
+    ''' Keys are routed by the current screen. While Localization.DialogOpen is True, only
     ''' Escape, Return and Space act, and they close the message. Every other key is dropped.
     ''' </summary>
     Private Sub GameWindow_KeyDown(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs) Handles Me.KeyDown
-        If Localization.IsInitialized Then
+        If Localization.DialogOpen Then
             ' Keys.Return and Keys.Enter have the same value, so Enter also closes the message
             ' here.
             If e.KeyCode = Keys.Escape Or e.KeyCode = Keys.Return Or e.KeyCode = Keys.Space Then
@@ -102,9 +102,9 @@ Friend NotInheritable Class GameWindow
                     Case Keys.Enter
                         GameModule.Screens.ActivateSelectedItem()
                     Case Keys.Escape
-                        ' Escape returns to the game only when DefaultDifficulty equals
+                        ' Escape returns to the game only when Status equals
                         ' Playing. Otherwise it opens the quit menu.
-                        If Localization.DefaultDifficulty = Localization.GameStatus.Playing Then
+                        If Localization.Status = Localization.GameStatus.Playing Then
                             Localization.CurrentScreen = Localization.Screen.Game
                         Else
                             Localization.CurrentScreen = Localization.Screen.MenuQuit

@@ -84,7 +84,7 @@ Public NotInheritable Class HudOverlay
             Localization.Session.DrawGlyph(TileType.Stvorlistok, col6, row2)
         End If
         ' Debug mode outlines only the four corner slots to show the grid's extent.
-        If Localization.UseFallback Then
+        If Localization.DebugMode Then
             Localization.Session.GetGraphics().DrawRectangle(Pens.Red, col1, row1, 24, 36)
             Localization.Session.GetGraphics().DrawRectangle(Pens.Red, col1, row2, 24, 36)
             Localization.Session.GetGraphics().DrawRectangle(Pens.Red, col6, row1, 24, 36)
@@ -124,7 +124,7 @@ Public NotInheritable Class HudOverlay
             r1.Width = line1_Left
             Localization.Session.GetGraphics().DrawString(_messages(3).Text, _textFont, _messages(3).Fill, CType(r1, RectangleF), _format)
         End If
-        If Localization.UseFallback Then
+        If Localization.DebugMode Then
             r1.Y = lz1_m_Top
             r1.Width = line_Widths - 10
             Localization.Session.GetGraphics().DrawRectangle(Pens.Red, r1)
@@ -140,7 +140,7 @@ Public NotInheritable Class HudOverlay
         Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258562469)) + CStr(GameModule.Game._platinumCount), _textFont, Brushes.LightBlue, CSng(line_Widths), lz1_m_Top, _format)
         Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258562478)) + CStr(GameModule.Game._goldCount), _textFont, Brushes.Gold, CSng(line_Widths), lz2_m_Top, _format)
         Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258562139)) + CStr(GameModule.Game._silverCount), _textFont, Brushes.White, CSng(line_Widths), lz3_m_Top, _format)
-        If Localization.UseFallback Then
+        If Localization.DebugMode Then
             ' Debug boxes are lineHeight squares marking only where each figure starts, not its
             ' full width.
             Localization.Session.GetGraphics().DrawRectangle(Pens.Red, line_Widths, lz1_m_Top, _lineHeight, _lineHeight)
@@ -161,14 +161,14 @@ Public NotInheritable Class HudOverlay
             End If
         End If
         Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258562116)) + CStr(GameModule.Game._health) + StringResolver.GetString(258562165), _textFont, hitBrush, CSng(line1_Width), lz1_m_Top, _format)
-        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258562173)) + Format(GameModule.Game._money, StringResolver.GetString(258562155)) + Localization.AppTitle, _textFont, Brushes.ForestGreen, CSng(line1_Width), lz2_m_Top, _format)
-        ' Levels up to 4 show 0. For example, level 7 shows 3 times Localization.SaveSlot.
+        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258562173)) + Format(GameModule.Game._money, StringResolver.GetString(258562155)) + Localization.Currency, _textFont, Brushes.ForestGreen, CSng(line1_Width), lz2_m_Top, _format)
+        ' Levels up to 4 show 0. For example, level 7 shows 3 times Localization.FloorDepth.
         Dim lvl As Integer = 0
         If GameModule.Game._playerY > 4 Then
             lvl = GameModule.Game._playerY - 4
         End If
-        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258562077)) + CStr(lvl * Localization.SaveSlot) + Localization.SaveFile, _textFont, Brushes.Sienna, CSng(line1_Width), lz3_m_Top, _format)
-        If Localization.UseFallback Then
+        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258562077)) + CStr(lvl * Localization.FloorDepth) + Localization.DepthUnit, _textFont, Brushes.Sienna, CSng(line1_Width), lz3_m_Top, _format)
+        If Localization.DebugMode Then
             Localization.Session.GetGraphics().DrawRectangle(Pens.Red, line1_Width, lz1_m_Top, _lineHeight, _lineHeight)
             Localization.Session.GetGraphics().DrawRectangle(Pens.Red, line1_Width, lz2_m_Top, _lineHeight, _lineHeight)
             Localization.Session.GetGraphics().DrawRectangle(Pens.Red, line1_Width, lz3_m_Top, _lineHeight, _lineHeight)

@@ -21,21 +21,21 @@ Partial Friend Module Localization
 
     Friend CurrentLanguage As String
     Friend LanguageSource As String
-    Friend UseFallback As Boolean
+    Friend DebugMode As Boolean
     Friend Session As GameScreen
     Friend CurrentScreen As Screen
     Friend TileMap() As TileType
     Friend SpriteMap() As ItemKind
-    Friend SaveFile As String
-    Friend SaveSlot As Integer
-    Friend SavePath As String
-    Friend Player As GameMode
-    Friend ItemTable() As ItemEntry
+    Friend DepthUnit As String
+    Friend FloorDepth As Integer
+    Friend PlayerName As String
+    Friend Mode As GameMode
+    Friend HighScores() As ItemEntry
     Friend HasTranslations As Boolean
-    Friend IsInitialized As Boolean
-    Friend DefaultDifficulty As GameStatus = GameStatus.None
-    Friend AppTitle As String = StringResolver.GetString(258562840)
-    Friend InitialOffset As Integer = -100
+    Friend DialogOpen As Boolean
+    Friend Status As GameStatus = GameStatus.None
+    Friend Currency As String = StringResolver.GetString(258562840)
+    Friend DebtLimit As Integer = -100
     Private gSuMapPrefix As New Dictionary(Of String, String)
     Private gSuMapError As New Dictionary(Of String, String)
 
@@ -185,10 +185,10 @@ Partial Friend Module Localization
     End Enum
 
     Friend Structure ItemEntry
-        Friend _id As Integer
+        Friend _score As Integer
         Friend _name As String
-        Friend _isAvailable As Boolean
-        Friend _isHidden As Boolean
+        Friend _isWinner As Boolean
+        Friend _isNew As Boolean
     End Structure
 
     Friend Function GzipCompress(ByVal data As Byte()) As Byte()

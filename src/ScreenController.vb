@@ -151,14 +151,14 @@ Partial Friend NotInheritable Class ScreenController
                 Case Else
                     Localization.LogAndShowMessage(String.Format(StringResolver.GetString(258556526), Localization.CurrentScreen.ToString), MsgBoxStyle.Critical, True)
             End Select
-            If Localization.UseFallback Then
+            If Localization.DebugMode Then
                 Localization.Session.GetGraphics().DrawString( _
                     StringResolver.GetString(258556473) & CStr(vk_fps_tieni_ms), vf_font_menu_vetsie, _
                     Brushes.Yellow, 10, 10)
             End If
-            ' The panel is drawn last so it covers the screen, and only while IsInitialized is
+            ' The panel is drawn last so it covers the screen, and only while DialogOpen is
             ' True.
-            If Localization.IsInitialized Then vk_msgbox_vykresli()
+            If Localization.DialogOpen Then vk_msgbox_vykresli()
             Localization.Session.RefreshImage()
             ' Pending window messages are processed between frames.
             Application.DoEvents()
@@ -229,7 +229,7 @@ Partial Friend NotInheritable Class ScreenController
         End If
         ' The flag is set only after every layout field is computed, so the panel is never drawn
         ' half laid out. It also stops menu hit-testing in DrawMenuItem.
-        Localization.IsInitialized = True
+        Localization.DialogOpen = True
     End Sub
     Private Sub vk_msgbox_vykresli()
         'vykresli msgbox modalneho zobrazenia
@@ -286,10 +286,10 @@ Partial Friend NotInheritable Class ScreenController
     End Sub
     Friend Sub ConfirmDialog()
         'vykona ho ak bude ok
-        Localization.IsInitialized = False
+        Localization.DialogOpen = False
         If vf_msgbox_stav <> Localization.GameStatus.None Then
             'ak je vysledok pouzity
-            Localization.DefaultDifficulty = vf_msgbox_stav
+            Localization.Status = vf_msgbox_stav
             GameModule.CheckGameState()
         End If
         'dam zvuk
@@ -350,8 +350,8 @@ Partial Friend NotInheritable Class ScreenController
         ' Sales use the same values.
         GeneratePrices()
         If GameModule.Game._money > 0 Then
-            ' With money of zero or less, InitialOffset keeps its previous value.
-            Localization.InitialOffset = -Localization.Session.NextRandom(1, 100)
+            ' With money of zero or less, DebtLimit keeps its previous value.
+            Localization.DebtLimit = -Localization.Session.NextRandom(1, 100)
         End If
     End Sub
     Private Sub DrawBank()
@@ -424,16 +424,16 @@ Partial Friend NotInheritable Class ScreenController
         Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258559943)), currentFont, brush, rect, vh_msgBox_stred)
         rect.Y += lineHeight
         If DrawMenuItem(Localization.MenuAction.BarPivo, brush, rect) Then Exit Sub
-        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258559998)) & CStr(2) & Localization.AppTitle, currentFont, brush, rect, vh_msgBox_stred)
+        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258559998)) & CStr(2) & Localization.Currency, currentFont, brush, rect, vh_msgBox_stred)
         rect.Y += lineHeight
         If DrawMenuItem(Localization.MenuAction.BarNoc, brush, rect) Then Exit Sub
-        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258559895)) & CStr(50) & Localization.AppTitle, currentFont, brush, rect, vh_msgBox_stred)
+        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258559895)) & CStr(50) & Localization.Currency, currentFont, brush, rect, vh_msgBox_stred)
         rect.Y += lineHeight
         If DrawMenuItem(Localization.MenuAction.BarMaso, brush, rect) Then Exit Sub
-        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258559886)) & CStr(10) & Localization.AppTitle, currentFont, brush, rect, vh_msgBox_stred)
+        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258559886)) & CStr(10) & Localization.Currency, currentFont, brush, rect, vh_msgBox_stred)
         rect.Y += lineHeight
         If DrawMenuItem(Localization.MenuAction.BarCondom, brush, rect) Then Exit Sub
-        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258559907)) & CStr(5) & Localization.AppTitle, currentFont, brush, rect, vh_msgBox_stred)
+        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258559907)) & CStr(5) & Localization.Currency, currentFont, brush, rect, vh_msgBox_stred)
         GameModule.Hud.DrawStats()
     End Sub
     '=========================
@@ -459,37 +459,37 @@ Partial Friend NotInheritable Class ScreenController
         rect.Y += CInt(lineHeight * 1.5)
         If DrawMenuItem(Localization.MenuAction.BuyLopata, brush, rect) Then Exit Sub
         Localization.Session.DrawGlyph(37, iconX, rect.Y)
-        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258559730)) & CStr(100) & Localization.AppTitle, currentFont, brush, rect, vh_msgBox_stred)
+        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258559730)) & CStr(100) & Localization.Currency, currentFont, brush, rect, vh_msgBox_stred)
         rect.Y += lineHeight
         If DrawMenuItem(Localization.MenuAction.BuyKrompac, brush, rect) Then Exit Sub
         Localization.Session.DrawGlyph(36, iconX, rect.Y)
-        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258559720)) & CStr(150) & Localization.AppTitle, currentFont, brush, rect, vh_msgBox_stred)
+        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258559720)) & CStr(150) & Localization.Currency, currentFont, brush, rect, vh_msgBox_stred)
         rect.Y += lineHeight
         If DrawMenuItem(Localization.MenuAction.BuyVrtak, brush, rect) Then Exit Sub
         Localization.Session.DrawGlyph(38, iconX, rect.Y)
-        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258559644)) & CStr(250) & Localization.AppTitle, currentFont, brush, rect, vh_msgBox_stred)
+        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258559644)) & CStr(250) & Localization.Currency, currentFont, brush, rect, vh_msgBox_stred)
         rect.Y += lineHeight
         If DrawMenuItem(Localization.MenuAction.BuyFakla, brush, rect) Then Exit Sub
         Localization.Session.DrawGlyph(39, iconX, rect.Y)
-        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258559667)) & CStr(100) & Localization.AppTitle, currentFont, brush, rect, vh_msgBox_stred)
+        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258559667)) & CStr(100) & Localization.Currency, currentFont, brush, rect, vh_msgBox_stred)
         rect.Y += lineHeight
         If DrawMenuItem(Localization.MenuAction.BuyLampa, brush, rect) Then Exit Sub
         Localization.Session.DrawGlyph(40, iconX, rect.Y)
-        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258559654)) & CStr(300) & Localization.AppTitle, currentFont, brush, rect, vh_msgBox_stred)
+        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258559654)) & CStr(300) & Localization.Currency, currentFont, brush, rect, vh_msgBox_stred)
         rect.Y += lineHeight
         If DrawMenuItem(Localization.MenuAction.BuyVedro, brush, rect) Then Exit Sub
         Localization.Session.DrawGlyph(41, iconX, rect.Y)
-        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258559327)) & CStr(200) & Localization.AppTitle, currentFont, brush, rect, vh_msgBox_stred)
+        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258559327)) & CStr(200) & Localization.Currency, currentFont, brush, rect, vh_msgBox_stred)
         rect.Y += lineHeight
         If DrawMenuItem(Localization.MenuAction.BuyDynamit, brush, rect) Then Exit Sub
         Localization.Session.DrawGlyph(44, iconX, rect.Y)
-        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258559349)) & CStr(300) & Localization.AppTitle, currentFont, brush, rect, vh_msgBox_stred)
+        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258559349)) & CStr(300) & Localization.Currency, currentFont, brush, rect, vh_msgBox_stred)
         rect.Y += lineHeight
         If DrawMenuItem(Localization.MenuAction.BuyElevator, brush, rect) Then Exit Sub
         Localization.Session.GetGraphics().DrawString(String.Format(Localization.Translate(StringResolver.GetString(258559341)), _
-            CStr((GameModule.Game._topFloor - 4) * Localization.SaveSlot) & Localization.SaveFile, _
-            CStr(10 * Localization.SaveSlot) & Localization.SaveFile, _
-            CStr(100) & Localization.AppTitle), currentFont, brush, rect, vh_msgBox_stred)
+            CStr((GameModule.Game._topFloor - 4) * Localization.FloorDepth) & Localization.DepthUnit, _
+            CStr(10 * Localization.FloorDepth) & Localization.DepthUnit, _
+            CStr(100) & Localization.Currency), currentFont, brush, rect, vh_msgBox_stred)
         GameModule.Hud.DrawStats()
     End Sub
     '=========================
@@ -519,7 +519,7 @@ Partial Friend NotInheritable Class ScreenController
         healPrice = Math.Round(CDbl(IIf(GameModule.Game._health >= 97, 0, (100 - GameModule.Game._health) / 10)), 1)
         Localization.Session.GetGraphics().DrawString(String.Format(Localization.Translate(StringResolver.GetString(258559193)), healPrice.ToString()), currentFont, Brushes.White, rect, vh_msgBox_stred)
         rect.Y += lineHeight
-        Localization.Session.GetGraphics().DrawString(String.Format(Localization.Translate(StringResolver.GetString(258559215)), CStr(100) & Localization.AppTitle), currentFont, Brushes.White, rect, vh_msgBox_stred)
+        Localization.Session.GetGraphics().DrawString(String.Format(Localization.Translate(StringResolver.GetString(258559215)), CStr(100) & Localization.Currency), currentFont, Brushes.White, rect, vh_msgBox_stred)
         rect.Y += CInt(lineHeight * 1.5)
         If DrawMenuItem(Localization.MenuAction.NemUplne, brush, rect) Then Exit Sub
         Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258559137)), currentFont, brush, rect, vh_msgBox_stred)
@@ -528,7 +528,7 @@ Partial Friend NotInheritable Class ScreenController
         Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258558814)), currentFont, brush, rect, vh_msgBox_stred)
         rect.Y += lineHeight
         If DrawMenuItem(Localization.MenuAction.NemOper, brush, rect) Then Exit Sub
-        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258558845)) & CStr(300) & Localization.AppTitle, currentFont, brush, rect, vh_msgBox_stred)
+        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258558845)) & CStr(300) & Localization.Currency, currentFont, brush, rect, vh_msgBox_stred)
         GameModule.Hud.DrawStats()
     End Sub
     '=========================
@@ -539,7 +539,7 @@ Partial Friend NotInheritable Class ScreenController
         menuTop = 210
         ' The save file is checked only when the main or quit menu is entered. Load is enabled
         ' only if the file existed at that moment.
-        saveExists = System.IO.File.Exists(Application.StartupPath & StringResolver.GetString(258563342) & Localization.SavePath & StringResolver.GetString(258563361))
+        saveExists = System.IO.File.Exists(Application.StartupPath & StringResolver.GetString(258563342) & Localization.PlayerName & StringResolver.GetString(258563361))
     End Sub
     Private Sub DrawMainMenu()
         Dim brush As Brush = Nothing
@@ -592,36 +592,36 @@ Partial Friend NotInheritable Class ScreenController
     '=========================
     Friend Sub EnterTopScore()
         currentFont = vf_font_menu_vetsie
-        If Localization.ItemTable Is Nothing Then
+        If Localization.HighScores Is Nothing Then
             GameModule.LoadHighScores()
         End If
     End Sub
     Private Sub DrawTopScore()
-        If Localization.ItemTable Is Nothing Then Exit Sub
+        If Localization.HighScores Is Nothing Then Exit Sub
         Dim index As Integer
         Dim brush As Brush
         Dim text As String
         Dim rectScore As Rectangle
-        Dim lastIndex As Integer = UBound(Localization.ItemTable)
+        Dim lastIndex As Integer = UBound(Localization.HighScores)
         rectScore = New Rectangle(0, 50, 1008, currentFont.Height)
         Localization.Session.GetGraphics().DrawString(StringResolver.GetString(258563457) & Localization.Translate(StringResolver.GetString(258558897)), ve_font_nadpis, brushEnabled, rectScore, vh_msgBox_stred)
         rectScore = New Rectangle(20, 150, 150, currentFont.Height)
         Dim rectName As New Rectangle(200, 150, 600, currentFont.Height)
         Dim rectFlag As New Rectangle(800, 150, 200, currentFont.Height)
         For index = 0 To lastIndex
-            ' A row with _isHidden set is drawn in Tomato instead of its scoreBrushes colour.
-            If Localization.ItemTable(index)._isHidden Then
+            ' A row with _isNew set is drawn in Tomato instead of its scoreBrushes colour.
+            If Localization.HighScores(index)._isNew Then
                 brush = Brushes.Tomato
             Else
                 brush = scoreBrushes(index)
             End If
             ' The score is padded to 6 characters and drawn right-aligned in its column.
-            text = Localization.ItemTable(index)._id.ToString(StringResolver.GetString(258558889)).PadLeft(6)
+            text = Localization.HighScores(index)._score.ToString(StringResolver.GetString(258558889)).PadLeft(6)
             Localization.Session.GetGraphics().DrawString(text, currentFont, brush, rectScore, formatRight)
-            Localization.Session.GetGraphics().DrawString(Localization.ItemTable(index)._name, currentFont, brush, rectName, formatLeft)
-            text = IIf(Localization.ItemTable(index)._isAvailable, Localization.Translate(StringResolver.GetString(258558544)), String.Empty).ToString()
+            Localization.Session.GetGraphics().DrawString(Localization.HighScores(index)._name, currentFont, brush, rectName, formatLeft)
+            text = IIf(Localization.HighScores(index)._isWinner, Localization.Translate(StringResolver.GetString(258558544)), String.Empty).ToString()
             Localization.Session.GetGraphics().DrawString(text, currentFont, brush, rectFlag, formatLeft)
-            If Localization.UseFallback Then
+            If Localization.DebugMode Then
                 Localization.Session.GetGraphics().DrawRectangle(Pens.Red, rectScore)
                 Localization.Session.GetGraphics().DrawRectangle(Pens.Red, rectName)
                 Localization.Session.GetGraphics().DrawRectangle(Pens.Red, rectFlag)
@@ -637,7 +637,7 @@ Partial Friend NotInheritable Class ScreenController
     '=========================
     Friend Sub EnterEnding()
         currentFont = vf_font_menu_vetsie
-        If Localization.DefaultDifficulty = Localization.GameStatus.Won Then
+        If Localization.Status = Localization.GameStatus.Won Then
             GameModule.PlaySound(Localization.SoundEffect.Vyhral, True)
         End If
     End Sub
@@ -645,14 +645,14 @@ Partial Friend NotInheritable Class ScreenController
         ' Starts one font size above the vertical centre. With the 32 px font that is 378. The
         ' Retired text starts 64 px higher and then steps down by 48 and 96.
         Dim rect As New Rectangle(0, CInt(820 / 2 - currentFont.Size), 1008, currentFont.Height)
-        Select Case Localization.DefaultDifficulty
+        Select Case Localization.Status
             Case Localization.GameStatus.Retired
                 rect.Y -= CInt(2 * currentFont.Size)
                 Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258558531)), currentFont, Brushes.White, rect, vh_msgBox_stred)
                 rect.Y += CInt(1.5 * currentFont.Size)
                 Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258558560)), currentFont, Brushes.White, rect, vh_msgBox_stred)
                 rect.Y += CInt(3 * currentFont.Size)
-                Localization.Session.GetGraphics().DrawString(String.Format(Localization.Translate(StringResolver.GetString(258558506)), GameModule.Game._health, CStr(GameModule.Game._money) & Localization.AppTitle), currentFont, Brushes.Gray, rect, vh_msgBox_stred)
+                Localization.Session.GetGraphics().DrawString(String.Format(Localization.Translate(StringResolver.GetString(258558506)), GameModule.Game._health, CStr(GameModule.Game._money) & Localization.Currency), currentFont, Brushes.Gray, rect, vh_msgBox_stred)
             Case Localization.GameStatus.Died
                 Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258558712)), currentFont, Brushes.White, rect, vh_msgBox_stred)
             Case Localization.GameStatus.Won
@@ -727,7 +727,7 @@ Partial Friend NotInheritable Class ScreenController
         brush = GetItemBrush(action)
         ' While the message panel is open, items are still coloured but never hit-tested. This
         ' keeps clicks from passing through the panel.
-        If Localization.IsInitialized Then Return False
+        If Localization.DialogOpen Then Return False
         ' Hover selects only items drawn with brushEnabled, which are enabled and not yet
         ' selected. A click runs only an item that is already selected and enabled, and it fires
         ' on the release frame (now None, before Left). Disabled items react to neither.
@@ -768,31 +768,31 @@ Partial Friend NotInheritable Class ScreenController
             amount = GameModule.Game._platinumCount * platinumPrice
             GameModule.Game._platinumCount = 0
             If action <> Localization.MenuAction.SellAll Then
-                GameModule.Hud.AddMessage(String.Format(Localization.Translate(StringResolver.GetString(258558447)), amount, Localization.AppTitle), Brushes.LightBlue, False)
+                GameModule.Hud.AddMessage(String.Format(Localization.Translate(StringResolver.GetString(258558447)), amount, Localization.Currency), Brushes.LightBlue, False)
             End If
         End If
         If action = Localization.MenuAction.SellAU Or action = Localization.MenuAction.SellAll Then
             amount += GameModule.Game._goldCount * goldPrice
             GameModule.Game._goldCount = 0
             If action <> Localization.MenuAction.SellAll Then
-                GameModule.Hud.AddMessage(String.Format(Localization.Translate(StringResolver.GetString(258558387)), amount, Localization.AppTitle), Brushes.Gold, False)
+                GameModule.Hud.AddMessage(String.Format(Localization.Translate(StringResolver.GetString(258558387)), amount, Localization.Currency), Brushes.Gold, False)
             End If
         End If
         If action = Localization.MenuAction.SellAG Or action = Localization.MenuAction.SellAll Then
             amount += GameModule.Game._silverCount * silverPrice
             GameModule.Game._silverCount = 0
             If action <> Localization.MenuAction.SellAll Then
-                GameModule.Hud.AddMessage(String.Format(Localization.Translate(StringResolver.GetString(258558038)), amount, Localization.AppTitle), Brushes.White, False)
+                GameModule.Hud.AddMessage(String.Format(Localization.Translate(StringResolver.GetString(258558038)), amount, Localization.Currency), Brushes.White, False)
             End If
         End If
         If action = Localization.MenuAction.SellAll Then
-            GameModule.Hud.AddMessage(String.Format(Localization.Translate(StringResolver.GetString(258558076)), amount, Localization.AppTitle), Brushes.Beige, False)
+            GameModule.Hud.AddMessage(String.Format(Localization.Translate(StringResolver.GetString(258558076)), amount, Localization.Currency), Brushes.Beige, False)
         End If
         If action = Localization.MenuAction.SellDiam Then
             ' Each diamond pays a fixed 1000, no matter what the bank prices are.
             amount = GameModule.Game._diamondCount * 1000
             GameModule.Game._diamondCount = 0
-            GameModule.Hud.AddMessage(String.Format(Localization.Translate(StringResolver.GetString(258557983)), amount, Localization.AppTitle), Brushes.LightCyan, False)
+            GameModule.Hud.AddMessage(String.Format(Localization.Translate(StringResolver.GetString(258557983)), amount, Localization.Currency), Brushes.LightCyan, False)
         End If
         If action = Localization.MenuAction.BuyLopata Then
             amount = -100
@@ -999,8 +999,8 @@ Partial Friend NotInheritable Class ScreenController
             Case Localization.MenuAction.Load
                 Return saveExists
             Case Localization.MenuAction.Save
-                ' Save is enabled only while DefaultDifficulty is Playing.
-                Return Localization.DefaultDifficulty = Localization.GameStatus.Playing
+                ' Save is enabled only while Status is Playing.
+                Return Localization.Status = Localization.GameStatus.Playing
             ' An action with no rule is reported and treated as disabled.
             Case Else
                 Localization.LogAndShowMessage(String.Format(StringResolver.GetString(258572123), action.ToString), MsgBoxStyle.Critical, True)

@@ -10,11 +10,11 @@ Friend Module Driver
     Friend Window As Form
 
     Friend Sub StartGame()
-        Localization.Player = GameMode.NoSound
-        Localization.DefaultDifficulty = GameStatus.None
-        Localization.IsInitialized = False
-        Localization.ItemTable = Nothing
-        Localization.InitialOffset = -100
+        Localization.Mode = GameMode.NoSound
+        Localization.Status = GameStatus.None
+        Localization.DialogOpen = False
+        Localization.HighScores = Nothing
+        Localization.DebtLimit = -100
         Window = New GameWindow
         GameModule.Initialize(Window)
     End Sub
@@ -42,7 +42,7 @@ Friend Module Driver
     End Function
 
     Friend ReadOnly LogFile As String = IO.Path.GetDirectoryName(GetType(GameWindow).Assembly.Location) & StringResolver.GetString(258562849) & "App" & StringResolver.GetString(258562857)
-    Friend ReadOnly SaveFile As String = Application.StartupPath & "\" & Localization.SavePath & ".map"
+    Friend ReadOnly SaveFile As String = Application.StartupPath & "\" & Localization.PlayerName & ".map"
 
     ''' <summary>
     ''' Deletes what the game wrote: the log, the save and the high-score table.

@@ -45,7 +45,7 @@ Public Class JobTests
         Assert.Equal(Localization.Screen.MenuQuit, Localization.CurrentScreen)
         Press(Keys.Escape)
         Assert.Equal(Localization.Screen.MainMenu, Localization.CurrentScreen)
-        Localization.DefaultDifficulty = GameStatus.Playing
+        Localization.Status = GameStatus.Playing
         Press(Keys.Escape)
         Assert.Equal(Localization.Screen.Game, Localization.CurrentScreen)
     End Sub
@@ -54,7 +54,7 @@ Public Class JobTests
     Public Sub NewGameStartsFreshOnTheSurface()
         NewGame()
         Assert.Equal(Localization.Screen.Game, Localization.CurrentScreen)
-        Assert.Equal(GameStatus.Playing, Localization.DefaultDifficulty)
+        Assert.Equal(GameStatus.Playing, Localization.Status)
         Assert.Equal(1500, GameModule.Game._money)
         Assert.Equal(100, GameModule.Game._health)
         Assert.Equal(36, GameModule.Game._playerX)
@@ -256,12 +256,12 @@ Public Class JobTests
         GameModule.Game._health = -1
         Press(Keys.A)
         Assert.Equal(Localization.Screen.Koniec, Localization.CurrentScreen)
-        Assert.Equal(GameStatus.Died, Localization.DefaultDifficulty)
+        Assert.Equal(GameStatus.Died, Localization.Status)
 
         NewGame()
         GameModule.Game._money = -101
         Press(Keys.A)
-        Assert.Equal(GameStatus.Retired, Localization.DefaultDifficulty)
+        Assert.Equal(GameStatus.Retired, Localization.Status)
 
         NewGame()
         GameModule.Game._money = 25000
@@ -270,21 +270,21 @@ Public Class JobTests
         Press(Keys.Enter)
         Frame()
         Press(Keys.Enter)
-        Assert.True(Localization.IsInitialized)
+        Assert.True(Localization.DialogOpen)
         Press(Keys.Enter)
         Assert.Equal(Localization.Screen.Koniec, Localization.CurrentScreen)
-        Assert.Equal(GameStatus.Won, Localization.DefaultDifficulty)
+        Assert.Equal(GameStatus.Won, Localization.Status)
         Frame()
         Press(Keys.Escape)
         Press(Keys.Escape)
         Assert.Equal(Localization.Screen.TopScore, Localization.CurrentScreen)
         Frame()
-        Localization.ItemTable = Nothing
+        Localization.HighScores = Nothing
         GameModule.LoadHighScores()
-        Assert.Equal(13, Localization.ItemTable.Length)
-        Assert.Equal(25000, Localization.ItemTable(0)._id)
-        Assert.True(Localization.ItemTable(0)._isAvailable)
-        Assert.Equal(13000, Localization.ItemTable(1)._id)
+        Assert.Equal(13, Localization.HighScores.Length)
+        Assert.Equal(25000, Localization.HighScores(0)._score)
+        Assert.True(Localization.HighScores(0)._isWinner)
+        Assert.Equal(13000, Localization.HighScores(1)._score)
     End Sub
 
     <Fact>
@@ -295,9 +295,9 @@ Public Class JobTests
             GameModule.Screens.ShowDialog("a", "b", MsgBoxStyle.Information)
             Frame()
             Press(Keys.Down)
-            Assert.True(Localization.IsInitialized)
+            Assert.True(Localization.DialogOpen)
             Press(key)
-            Assert.False(Localization.IsInitialized)
+            Assert.False(Localization.DialogOpen)
         Next
         Assert.Equal(Localization.Screen.MainMenu, Localization.CurrentScreen)
         GameModule.Screens.ShowDialog("a", "b", MsgBoxStyle.Information, GameStatus.Won)

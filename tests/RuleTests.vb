@@ -211,17 +211,17 @@ Public Class RuleTests
     Public Sub HighScoresStayInOrderAndTiesGoBelow()
         StartGame()
         Dim scores() As Integer = {300, 200, 100}
-        Localization.ItemTable = Array.ConvertAll(scores, Function(score) New ItemEntry With {._id = score})
+        Localization.HighScores = Array.ConvertAll(scores, Function(score) New ItemEntry With {._score = score})
         GameModule.Game._money = 50
         Assert.False(GameModule.TryAddHighScore())
         GameModule.Game._money = 200
         Assert.True(GameModule.TryAddHighScore())
-        Assert.Equal({300, 200, 200}, Array.ConvertAll(Localization.ItemTable, Function(row) row._id))
-        Assert.True(Localization.ItemTable(2)._isHidden)
+        Assert.Equal({300, 200, 200}, Array.ConvertAll(Localization.HighScores, Function(row) row._score))
+        Assert.True(Localization.HighScores(2)._isNew)
         GameModule.Game._money = 400
         Assert.True(GameModule.TryAddHighScore())
-        Assert.Equal({400, 300, 200}, Array.ConvertAll(Localization.ItemTable, Function(row) row._id))
-        Assert.Equal({True, False, False}, Array.ConvertAll(Localization.ItemTable, Function(row) row._isHidden))
+        Assert.Equal({400, 300, 200}, Array.ConvertAll(Localization.HighScores, Function(row) row._score))
+        Assert.Equal({True, False, False}, Array.ConvertAll(Localization.HighScores, Function(row) row._isNew))
     End Sub
 
     <Fact>
@@ -230,7 +230,7 @@ Public Class RuleTests
         GameModule.Game._health = -1
         GameModule.Game._money = -1000
         GameModule.CheckGameState()
-        Assert.Equal(GameStatus.Died, Localization.DefaultDifficulty)
+        Assert.Equal(GameStatus.Died, Localization.Status)
     End Sub
 
     <Fact>
