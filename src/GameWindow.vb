@@ -34,7 +34,7 @@ Friend NotInheritable Class GameWindow
                     Case Keys.Escape
                         Localization.CurrentScreen = Localization.Screen.MainMenu
                     Case Keys.Space
-                        GameModule.Screens.ApplyMiniGameResult()
+                        GameModule.Screens.CenterView()
                     Case Keys.Up
                         If e.Control Then
                             GameModule.Screens.SetPendingDelta(-1)

@@ -1,13 +1,13 @@
 Partial Friend NotInheritable Class ScreenController
     'data
-    Private vv_logo As System.Drawing.Bitmap
-    Private vv_logo_poloha As Point
-    Private vd_mys_plus As Integer
+    Private logo As System.Drawing.Bitmap
+    Private logoPosition As Point
+    Private pendingDelta As Integer
     'poloha
-    Private vd_mys_poloha As Point
-    Private vd_mys_stav As System.Windows.Forms.MouseButtons
-    Private vd_mys_posledny_stav As System.Windows.Forms.MouseButtons
-    Private vx_stranka As Localization.Screen = Localization.Screen.Obchod
+    Private mousePosition As Point
+    Private mouseState As System.Windows.Forms.MouseButtons
+    Private lastMouseState As System.Windows.Forms.MouseButtons
+    Private shownScreen As Localization.Screen = Localization.Screen.Obchod
     ''' <summary>
     ''' scoreBrushes gives the colour for each high-score row by row index. It has 13 entries.
     ''' </summary>
@@ -15,22 +15,22 @@ Partial Friend NotInheritable Class ScreenController
         Brushes.BlanchedAlmond, Brushes.PapayaWhip, Brushes.Cornsilk, Brushes.LightYellow, Brushes.Ivory, _
         Brushes.Snow, Brushes.Snow, Brushes.Snow, Brushes.Snow}
     'panel message
-    Private vd_msgbox_sirka_center As Integer
-    Private vj_msgBox_vyska_center As Integer
-    Private vl_msgbox_sirka As Integer
-    Private vm_msgbox_vyska As Integer
-    Private vn_msgBox_osloveni_posun As Integer
-    Private vo_msgBox_osloveni_vyska As Integer
-    Private vp_msgBox_text_posun As Integer
-    Private vq_msgBox_text_vyska As Integer
-    Private vr_msgBox_moznost_posun As Integer
-    Private vs_msgBox_moznost_vyska As Integer
-    Private vd_msgbox_text As String
-    Private vd_msgbox_osloveni As String
-    Private vd_msgbox_typ As MsgBoxStyle
-    Private vg_font_menu_mensie As Font
-    Private ve_msgbox_stin As Brush
-    Private vf_msgbox_stav As Localization.GameStatus
+    Private dialogLeft As Integer
+    Private dialogTop As Integer
+    Private dialogWidth As Integer
+    Private dialogHeight As Integer
+    Private captionTop As Integer
+    Private captionHeight As Integer
+    Private textTop As Integer
+    Private textHeight As Integer
+    Private buttonTop As Integer
+    Private buttonHeight As Integer
+    Private dialogText As String
+    Private dialogCaption As String
+    Private dialogStyle As MsgBoxStyle
+    Private smallFont As Font
+    Private captionBrush As Brush
+    Private dialogOutcome As Localization.GameStatus
     'menu
     Private mainMenuItems As Localization.MenuAction() = {Localization.MenuAction.NewGame, Localization.MenuAction.Load, _
         Localization.MenuAction.Save, Localization.MenuAction.Score, Localization.MenuAction.Quit}
@@ -63,9 +63,9 @@ Partial Friend NotInheritable Class ScreenController
     Private platinumPrice As Integer
     'statické
     Private currentFont As Font
-    Private ve_font_nadpis As Font
-    Private vf_font_menu_vetsie As Font
-    Private vh_msgBox_stred As StringFormat
+    Private titleFont As Font
+    Private menuFont As Font
+    Private formatCenter As StringFormat
     Private formatLeft As StringFormat
     Private formatRight As StringFormat
     Private lineHeight As Integer
@@ -73,10 +73,10 @@ Partial Friend NotInheritable Class ScreenController
     Private saveExists As Boolean
 
     Friend Sub New()
-        vh_msgBox_stred = New StringFormat()
-        vh_msgBox_stred.Alignment = StringAlignment.Center
+        formatCenter = New StringFormat()
+        formatCenter.Alignment = StringAlignment.Center
         ' NoClip lets text draw past its layout rectangle instead of being cut off.
-        vh_msgBox_stred.FormatFlags = StringFormatFlags.NoClip
+        formatCenter.FormatFlags = StringFormatFlags.NoClip
         formatLeft = New StringFormat()
         formatLeft.Alignment = StringAlignment.Near
         formatLeft.FormatFlags = StringFormatFlags.NoClip
@@ -85,17 +85,17 @@ Partial Friend NotInheritable Class ScreenController
         formatRight.FormatFlags = StringFormatFlags.NoClip
         ' Fonts are sized in pixels, so the layout on the 1008 × 820 surface does not depend on
         ' screen DPI.
-        ve_font_nadpis = New Font(GameModule.FontCollection.Families(0), 50, FontStyle.Regular, GraphicsUnit.Pixel)
-        vf_font_menu_vetsie = New Font(GameModule.FontCollection.Families(0), 32, FontStyle.Regular, GraphicsUnit.Pixel)
-        vg_font_menu_mensie = New Font(GameModule.FontCollection.Families(0), 18, FontStyle.Regular, GraphicsUnit.Pixel)
+        titleFont = New Font(GameModule.FontCollection.Families(0), 50, FontStyle.Regular, GraphicsUnit.Pixel)
+        menuFont = New Font(GameModule.FontCollection.Families(0), 32, FontStyle.Regular, GraphicsUnit.Pixel)
+        smallFont = New Font(GameModule.FontCollection.Families(0), 18, FontStyle.Regular, GraphicsUnit.Pixel)
         ' Menu rows are 1.5 × the height of the 32 px font. A Height of 37 gives CInt(55.5), which
         ' rounds to 56.
-        lineHeight = CInt(vf_font_menu_vetsie.Height * 1.5)
+        lineHeight = CInt(menuFont.Height * 1.5)
     End Sub
     'logika
     Private Sub CheckScreenChange()
         'spracujem zmenu
-        If vx_stranka = Localization.CurrentScreen Then Exit Sub
+        If shownScreen = Localization.CurrentScreen Then Exit Sub
         Select Case Localization.CurrentScreen
             Case Localization.Screen.Logo : EnterLogo()
             ' MainMenu and MenuQuit share one Enter step, so moving between them rereads
@@ -113,23 +113,23 @@ Partial Friend NotInheritable Class ScreenController
         End Select
         ' This is recorded even for an unknown screen, so its error is reported once rather than
         ' on every frame.
-        vx_stranka = Localization.CurrentScreen
+        shownScreen = Localization.CurrentScreen
     End Sub
     Friend Sub RunFrame()
         'hlavne vstupy/vystupy
-        Dim vk_fps_tieni_ms As Integer
+        Dim fps As Integer
 
-        Dim vk_ms As Integer
-        vk_ms = Environment.TickCount
+        Dim tick As Integer
+        tick = Environment.TickCount
         ' Static keeps the last frame time across calls. Starting at 0 lets the first call draw at
         ' once.
-        Static vh_fps_tieni_ms As Integer = 0
+        Static lastFrame As Integer = 0
         ' Frames run only when more than 66 ms have passed since the last one, which is at most
         ' about 15 per second. Calls in between just sleep 1 ms. The time passed is taken modulo
         ' 2^32, so it stays right when the tick count is negative or wraps.
-        If ((CLng(vk_ms) - vh_fps_tieni_ms) And &HFFFFFFFFL) > 66 Then
-            vh_fps_tieni_ms = vk_ms
-            vk_fps_tieni_ms = Localization.Session.GetFramesPerSecond()
+        If ((CLng(tick) - lastFrame) And &HFFFFFFFFL) > 66 Then
+            lastFrame = tick
+            fps = Localization.Session.GetFramesPerSecond()
             ' Mouse state is read before the screen change and drawing, so this frame's hit tests
             ' and click detection use fresh input.
             UpdateMouse(Localization.Session.MouseLocation, Localization.Session.LastMouseButtons)
@@ -153,12 +153,12 @@ Partial Friend NotInheritable Class ScreenController
             End Select
             If Localization.DebugMode Then
                 Localization.Session.GetGraphics().DrawString( _
-                    StringResolver.GetString(258556473) & CStr(vk_fps_tieni_ms), vf_font_menu_vetsie, _
+                    StringResolver.GetString(258556473) & CStr(fps), menuFont, _
                     Brushes.Yellow, 10, 10)
             End If
             ' The panel is drawn last so it covers the screen, and only while DialogOpen is
             ' True.
-            If Localization.DialogOpen Then vk_msgbox_vykresli()
+            If Localization.DialogOpen Then DrawDialog()
             Localization.Session.RefreshImage()
             ' Pending window messages are processed between frames.
             Application.DoEvents()
@@ -169,156 +169,156 @@ Partial Friend NotInheritable Class ScreenController
     '========================
     'msbBox logika
     '========================
-    Friend Sub ShowDialog(ByVal vk_text As String, ByVal vk_osloveni As String, _
-    ByVal vk_typ As MsgBoxStyle, Optional ByVal vk_vysledok_ak_typ As Localization.GameStatus = Localization.GameStatus.None)
+    Friend Sub ShowDialog(ByVal text As String, ByVal caption As String, _
+    ByVal style As MsgBoxStyle, Optional ByVal outcome As Localization.GameStatus = Localization.GameStatus.None)
         'zobrazí MsgBox panel ako vstup do nasej hry
-        vd_msgbox_text = vk_text
-        vd_msgbox_osloveni = vk_osloveni
-        vd_msgbox_typ = vk_typ
-        If vk_typ = MsgBoxStyle.Critical Then
-            ve_msgbox_stin = Brushes.Tomato
-        ElseIf vk_typ = MsgBoxStyle.Exclamation Then
-            ve_msgbox_stin = Brushes.Gold
+        dialogText = text
+        dialogCaption = caption
+        dialogStyle = style
+        If style = MsgBoxStyle.Critical Then
+            captionBrush = Brushes.Tomato
+        ElseIf style = MsgBoxStyle.Exclamation Then
+            captionBrush = Brushes.Gold
         Else
-            ve_msgbox_stin = Brushes.LightSkyBlue
+            captionBrush = Brushes.LightSkyBlue
         End If
-        vf_msgbox_stav = vk_vysledok_ak_typ
+        dialogOutcome = outcome
         'pocita size
-        Dim vk_text_radky() As String
-        vk_text_radky = Split(vk_text, StringResolver.GetString(258563470))
-        Dim vk_radky_pocet As Integer = vk_text_radky.Length
+        Dim lines() As String
+        lines = Split(text, StringResolver.GetString(258563470))
+        Dim lineCount As Integer = lines.Length
         'velkost
-        Dim vk_sirka_pixels As Integer
-        For vk_index As Integer = 0 To UBound(vk_text_radky)
-            Dim vk_size As SizeF
-            vk_size = Localization.Session.GetGraphics().MeasureString(vk_text_radky(vk_index), vg_font_menu_mensie)
-            If vk_size.Width > vk_sirka_pixels Then vk_sirka_pixels = CInt(vk_size.Width)
+        Dim widest As Integer
+        For index As Integer = 0 To UBound(lines)
+            Dim size As SizeF
+            size = Localization.Session.GetGraphics().MeasureString(lines(index), smallFont)
+            If size.Width > widest Then widest = CInt(size.Width)
         Next
         'rozmer panelu pre text
-        vl_msgbox_sirka = vk_sirka_pixels + 60
+        dialogWidth = widest + 60
         ' In VB the = comparison treats Nothing as equal to String.Empty. So with no addressee,
         ' its row takes no space.
-        If vd_msgbox_osloveni = String.Empty Then
-            vn_msgBox_osloveni_posun = 0 : vo_msgBox_osloveni_vyska = 0
+        If dialogCaption = String.Empty Then
+            captionTop = 0 : captionHeight = 0
         Else
-            vn_msgBox_osloveni_posun = 10 : vo_msgBox_osloveni_vyska = vg_font_menu_mensie.Height
+            captionTop = 10 : captionHeight = smallFont.Height
         End If
-        vp_msgBox_text_posun = vn_msgBox_osloveni_posun + vo_msgBox_osloveni_vyska + 20
+        textTop = captionTop + captionHeight + 20
         ' Panel layout is measured from the panel top. With an addressee it runs: addressee at 10,
         ' its height H, a 20 gap, n text lines of H each, a 30 gap, a button 1.5H tall, then a 15
         ' bottom margin. For example, H = 20 and n = 2 give text at 50, the button at 120 and a
         ' total height of 165.
-        vq_msgBox_text_vyska = vk_radky_pocet * vg_font_menu_mensie.Height
-        vr_msgBox_moznost_posun = vp_msgBox_text_posun + vq_msgBox_text_vyska + 30
-        vs_msgBox_moznost_vyska = CInt(vg_font_menu_mensie.Height * 1.5)
+        textHeight = lineCount * smallFont.Height
+        buttonTop = textTop + textHeight + 30
+        buttonHeight = CInt(smallFont.Height * 1.5)
         'celkovy rozmer panelu
-        vm_msgbox_vyska = vr_msgBox_moznost_posun + vs_msgBox_moznost_vyska + 15
+        dialogHeight = buttonTop + buttonHeight + 15
         'stred obrazovky
-        vd_msgbox_sirka_center = CInt((1008 - vl_msgbox_sirka) / 2)
-        vj_msgBox_vyska_center = CInt((820 - vm_msgbox_vyska) / 2)
+        dialogLeft = CInt((1008 - dialogWidth) / 2)
+        dialogTop = CInt((820 - dialogHeight) / 2)
         'obsah
-        vn_msgBox_osloveni_posun = vn_msgBox_osloveni_posun + vj_msgBox_vyska_center
-        vp_msgBox_text_posun = vp_msgBox_text_posun + vj_msgBox_vyska_center
-        vr_msgBox_moznost_posun = vr_msgBox_moznost_posun + vj_msgBox_vyska_center
+        captionTop = captionTop + dialogTop
+        textTop = textTop + dialogTop
+        buttonTop = buttonTop + dialogTop
 
         ' Critical and Exclamation messages also go to LogAndShowMessage. Other styles are only
         ' shown in the panel.
-        If vd_msgbox_typ = MsgBoxStyle.Critical Or vd_msgbox_typ = MsgBoxStyle.Exclamation Then
+        If dialogStyle = MsgBoxStyle.Critical Or dialogStyle = MsgBoxStyle.Exclamation Then
             'nepotrebuje result
-            Localization.LogAndShowMessage(vk_text, vd_msgbox_typ, False)
+            Localization.LogAndShowMessage(text, dialogStyle, False)
         End If
         ' The flag is set only after every layout field is computed, so the panel is never drawn
         ' half laid out. It also stops menu hit-testing in DrawMenuItem.
         Localization.DialogOpen = True
     End Sub
-    Private Sub vk_msgbox_vykresli()
+    Private Sub DrawDialog()
         'vykresli msgbox modalneho zobrazenia
 
-        Using vk_tien As New SolidBrush(Color.FromArgb(200, Color.Black)), vk_pozadie As New SolidBrush(Color.FromArgb(60, 60, 60))
-            Localization.Session.GetGraphics().FillRectangle(vk_tien, _
+        Using shade As New SolidBrush(Color.FromArgb(200, Color.Black)), background As New SolidBrush(Color.FromArgb(60, 60, 60))
+            Localization.Session.GetGraphics().FillRectangle(shade, _
                 0, 0, 1008, 820)
             Localization.Session.GetGraphics().FillRectangle( _
-                vk_pozadie, vd_msgbox_sirka_center, _
-                vj_msgBox_vyska_center, vl_msgbox_sirka, vm_msgbox_vyska)
+                background, dialogLeft, _
+                dialogTop, dialogWidth, dialogHeight)
         End Using
         Localization.Session.GetGraphics().DrawRectangle( _
-            Pens.Gold, vd_msgbox_sirka_center, vj_msgBox_vyska_center, vl_msgbox_sirka, vm_msgbox_vyska)
+            Pens.Gold, dialogLeft, dialogTop, dialogWidth, dialogHeight)
 
         'osloveni ak existuje
-        Dim vk_rectangle As Rectangle
-        If vd_msgbox_osloveni = String.Empty Then
+        Dim rect As Rectangle
+        If dialogCaption = String.Empty Then
         Else
-            vk_rectangle = New Rectangle( _
-                vd_msgbox_sirka_center, vn_msgBox_osloveni_posun, vl_msgbox_sirka, vg_font_menu_mensie.Height)
+            rect = New Rectangle( _
+                dialogLeft, captionTop, dialogWidth, smallFont.Height)
             Localization.Session.GetGraphics().DrawString( _
-                vd_msgbox_osloveni, vg_font_menu_mensie, ve_msgbox_stin, vk_rectangle, vh_msgBox_stred)
+                dialogCaption, smallFont, captionBrush, rect, formatCenter)
         End If
 
         'text
-        vk_rectangle = New Rectangle( _
-            vd_msgbox_sirka_center, vp_msgBox_text_posun, vl_msgbox_sirka, vq_msgBox_text_vyska)
+        rect = New Rectangle( _
+            dialogLeft, textTop, dialogWidth, textHeight)
         Localization.Session.GetGraphics().DrawString( _
-            vd_msgbox_text, vg_font_menu_mensie, Brushes.White, vk_rectangle, vh_msgBox_stred)
+            dialogText, smallFont, Brushes.White, rect, formatCenter)
 
         'button vysledok
-        vk_rectangle = New Rectangle( _
-            CInt(vd_msgbox_sirka_center + (vl_msgbox_sirka - 100) / 2), vr_msgBox_moznost_posun, _
-            100, vs_msgBox_moznost_vyska)
+        rect = New Rectangle( _
+            CInt(dialogLeft + (dialogWidth - 100) / 2), buttonTop, _
+            100, buttonHeight)
 
-        If vk_rectangle.Contains(vd_mys_poloha) Then
+        If rect.Contains(mousePosition) Then
             Localization.Session.GetGraphics().FillRectangle( _
-                Pens.LightGray.Brush, vk_rectangle)
+                Pens.LightGray.Brush, rect)
 
             ' Confirms on release over the button, the same click rule the menus use.
-            If vd_mys_stav = MouseButtons.None Then _
-                If vd_mys_posledny_stav = MouseButtons.Left Then ConfirmDialog()
+            If mouseState = MouseButtons.None Then _
+                If lastMouseState = MouseButtons.Left Then ConfirmDialog()
 
         Else
             Localization.Session.GetGraphics().FillRectangle( _
-                Pens.DarkGray.Brush, vk_rectangle)
+                Pens.DarkGray.Brush, rect)
         End If
-        Localization.Session.GetGraphics().DrawRectangle(Pens.White, vk_rectangle)
+        Localization.Session.GetGraphics().DrawRectangle(Pens.White, rect)
         ' Centres the label vertically in the button. A button 30 tall and a font 20 tall shift it
         ' down by 5.
-        vk_rectangle.Y = vk_rectangle.Y + CInt((vs_msgBox_moznost_vyska / 2) - (vg_font_menu_mensie.Height / 2))
+        rect.Y = rect.Y + CInt((buttonHeight / 2) - (smallFont.Height / 2))
         Localization.Session.GetGraphics().DrawString( _
-            Localization.Translate(StringResolver.GetString(258561842)), vg_font_menu_mensie, Brushes.Black, vk_rectangle, vh_msgBox_stred)
+            Localization.Translate(StringResolver.GetString(258561842)), smallFont, Brushes.Black, rect, formatCenter)
     End Sub
     Friend Sub ConfirmDialog()
         'vykona ho ak bude ok
         Localization.DialogOpen = False
-        If vf_msgbox_stav <> Localization.GameStatus.None Then
+        If dialogOutcome <> Localization.GameStatus.None Then
             'ak je vysledok pouzity
-            Localization.Status = vf_msgbox_stav
+            Localization.Status = dialogOutcome
             GameModule.CheckGameState()
         End If
         'dam zvuk
         GameModule.PlaySound(Localization.SoundEffect.MenuClick, False)
     End Sub
-    Friend Sub UpdateMouse(ByVal mys As Point, ByVal mys_tlacidla As MouseButtons)
-        vd_mys_poloha = mys
+    Friend Sub UpdateMouse(ByVal position As Point, ByVal buttons As MouseButtons)
+        mousePosition = position
         ' The previous button state must be saved before it is overwritten. A click is recognised
         ' everywhere as previous = Left and current = None. Both buttons held together do not
         ' equal Left, so that does not count as a click.
-        vd_mys_posledny_stav = vd_mys_stav
-        vd_mys_stav = mys_tlacidla
-        If vd_mys_posledny_stav = MouseButtons.Left Then
-            If vd_mys_stav = MouseButtons.None Then
+        lastMouseState = mouseState
+        mouseState = buttons
+        If lastMouseState = MouseButtons.Left Then
+            If mouseState = MouseButtons.None Then
                 Select Case Localization.CurrentScreen
                     Case Localization.Screen.Logo : Localization.CurrentScreen = Localization.Screen.MainMenu
                 End Select
             End If
         End If
     End Sub
-    Private Sub vd_plus_vynuluj()
+    Private Sub ApplyPendingDelta()
         'vynuluje plus zaznam zo spracovania steberka
-        If vd_mys_plus <> 0 Then GameModule.Board._offset += vd_mys_plus
+        If pendingDelta <> 0 Then GameModule.Board._offset += pendingDelta
         ' The pending delta is added once and then cleared. The clamp to 0..106 runs on every game
-        ' frame, so changes from ApplyMiniGameResult are also clamped at the next DrawGame.
+        ' frame, so changes from CenterView are also clamped at the next DrawGame.
         If GameModule.Board._offset < 0 Then GameModule.Board._offset = 0 Else If GameModule.Board._offset > 106 Then GameModule.Board._offset = 106
-        vd_mys_plus = 0
+        pendingDelta = 0
     End Sub
-    Friend Sub ApplyMiniGameResult()
+    Friend Sub CenterView()
         Dim target As Integer = 10
         Dim x As Integer
         Dim y As Integer
@@ -332,11 +332,11 @@ Partial Friend NotInheritable Class ScreenController
         End If
     End Sub
     Friend Sub SetPendingDelta(ByVal delta As Integer)
-        vd_mys_plus = delta
+        pendingDelta = delta
     End Sub
     Private Sub DrawGame()
         ' Applied before rendering, so this frame already shows the new offset.
-        vd_plus_vynuluj()
+        ApplyPendingDelta()
         GameModule.Board.Render()
         GameModule.Game.Refresh()
         GameModule.Hud.DrawStats()
@@ -345,7 +345,7 @@ Partial Friend NotInheritable Class ScreenController
     'banka
     '=========================
     Friend Sub EnterBank()
-        currentFont = vf_font_menu_vetsie
+        currentFont = menuFont
         ' Prices are drawn once per bank visit and stay fixed while the bank screen is shown.
         ' Sales use the same values.
         GeneratePrices()
@@ -357,39 +357,39 @@ Partial Friend NotInheritable Class ScreenController
     Private Sub DrawBank()
         Dim brush As Brush = Nothing
         Dim rect As New Rectangle(0, 20, 1008, currentFont.Height)
-        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258556453)), currentFont, Brushes.PaleGoldenrod, rect, vh_msgBox_stred)
+        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258556453)), currentFont, Brushes.PaleGoldenrod, rect, formatCenter)
         rect.Y += 50
-        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258556636)), currentFont, Brushes.DarkGoldenrod, rect, vh_msgBox_stred)
+        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258556636)), currentFont, Brushes.DarkGoldenrod, rect, formatCenter)
         rect.Y += 30
-        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258556546)), currentFont, Brushes.DarkGoldenrod, rect, vh_msgBox_stred)
+        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258556546)), currentFont, Brushes.DarkGoldenrod, rect, formatCenter)
         rect.Y += CInt(lineHeight * 1.5)
-        Localization.Session.GetGraphics().DrawString(String.Format(Localization.Translate(StringResolver.GetString(258556236)), platinumPrice, goldPrice, silverPrice), currentFont, Brushes.White, rect, vh_msgBox_stred)
+        Localization.Session.GetGraphics().DrawString(String.Format(Localization.Translate(StringResolver.GetString(258556236)), platinumPrice, goldPrice, silverPrice), currentFont, Brushes.White, rect, formatCenter)
         rect.Y += lineHeight
         Localization.Session.GetGraphics().DrawString(String.Format(Localization.Translate(StringResolver.GetString(258556173)), _
             GameModule.Game._platinumCount, GameModule.Game._goldCount, GameModule.Game._silverCount, GameModule.Game._diamondCount), _
-            currentFont, Brushes.White, rect, vh_msgBox_stred)
+            currentFont, Brushes.White, rect, formatCenter)
         rect.Y += lineHeight
         Localization.Session.GetGraphics().DrawString(String.Format(Localization.Translate(StringResolver.GetString(258556406)), _
             platinumPrice * GameModule.Game._platinumCount, goldPrice * GameModule.Game._goldCount, silverPrice * GameModule.Game._silverCount), _
-            currentFont, Brushes.White, rect, vh_msgBox_stred)
+            currentFont, Brushes.White, rect, formatCenter)
         rect.Y += CInt(lineHeight * 1.5)
         ' DrawMenuItem returns True only after it has run the item's action. The rest of this
         ' frame is skipped because that action may have changed money, counts or the current
         ' screen.
         If DrawMenuItem(Localization.MenuAction.SellAll, brush, rect) Then Exit Sub
-        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258556338)), currentFont, brush, rect, vh_msgBox_stred)
+        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258556338)), currentFont, brush, rect, formatCenter)
         rect.Y += lineHeight
         If DrawMenuItem(Localization.MenuAction.SellPT, brush, rect) Then Exit Sub
-        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258555985)), currentFont, brush, rect, vh_msgBox_stred)
+        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258555985)), currentFont, brush, rect, formatCenter)
         rect.Y += lineHeight
         If DrawMenuItem(Localization.MenuAction.SellAU, brush, rect) Then Exit Sub
-        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258555980)), currentFont, brush, rect, vh_msgBox_stred)
+        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258555980)), currentFont, brush, rect, formatCenter)
         rect.Y += lineHeight
         If DrawMenuItem(Localization.MenuAction.SellAG, brush, rect) Then Exit Sub
-        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258556007)), currentFont, brush, rect, vh_msgBox_stred)
+        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258556007)), currentFont, brush, rect, formatCenter)
         rect.Y += lineHeight
         If DrawMenuItem(Localization.MenuAction.SellDiam, brush, rect) Then Exit Sub
-        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258555904)), currentFont, brush, rect, vh_msgBox_stred)
+        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258555904)), currentFont, brush, rect, formatCenter)
         GameModule.Hud.DrawStats()
     End Sub
     Private Sub GeneratePrices()
@@ -405,42 +405,42 @@ Partial Friend NotInheritable Class ScreenController
     'bar
     '=========================
     Private Sub EnterBar()
-        currentFont = vf_font_menu_vetsie
+        currentFont = menuFont
     End Sub
     Private Sub DrawBar()
         Dim brush As Brush = Nothing
         Dim rect As New Rectangle(0, 20, 1008, currentFont.Height)
-        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258555967)), currentFont, Brushes.PaleGoldenrod, rect, vh_msgBox_stred)
+        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258555967)), currentFont, Brushes.PaleGoldenrod, rect, formatCenter)
         rect.Y += 50
-        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258556125)), currentFont, Brushes.DarkGoldenrod, rect, vh_msgBox_stred)
+        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258556125)), currentFont, Brushes.DarkGoldenrod, rect, formatCenter)
         rect.Y += 30
-        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258556063)), currentFont, Brushes.DarkGoldenrod, rect, vh_msgBox_stred)
+        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258556063)), currentFont, Brushes.DarkGoldenrod, rect, formatCenter)
         rect.Y += 30
-        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258559809)), currentFont, Brushes.DarkGoldenrod, rect, vh_msgBox_stred)
+        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258559809)), currentFont, Brushes.DarkGoldenrod, rect, formatCenter)
         rect.Y += lineHeight * 2
-        Localization.Session.GetGraphics().DrawString(Localization.Translate(CStr(IIf(GameModule.Game._health < 50, StringResolver.GetString(258559844), StringResolver.GetString(258559799)))), currentFont, Brushes.White, rect, vh_msgBox_stred)
+        Localization.Session.GetGraphics().DrawString(Localization.Translate(CStr(IIf(GameModule.Game._health < 50, StringResolver.GetString(258559844), StringResolver.GetString(258559799)))), currentFont, Brushes.White, rect, formatCenter)
         rect.Y += CInt(lineHeight * 1.5)
         If DrawMenuItem(Localization.MenuAction.BarMimi, brush, rect) Then Exit Sub
-        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258559943)), currentFont, brush, rect, vh_msgBox_stred)
+        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258559943)), currentFont, brush, rect, formatCenter)
         rect.Y += lineHeight
         If DrawMenuItem(Localization.MenuAction.BarPivo, brush, rect) Then Exit Sub
-        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258559998)) & CStr(2) & Localization.Currency, currentFont, brush, rect, vh_msgBox_stred)
+        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258559998)) & CStr(2) & Localization.Currency, currentFont, brush, rect, formatCenter)
         rect.Y += lineHeight
         If DrawMenuItem(Localization.MenuAction.BarNoc, brush, rect) Then Exit Sub
-        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258559895)) & CStr(50) & Localization.Currency, currentFont, brush, rect, vh_msgBox_stred)
+        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258559895)) & CStr(50) & Localization.Currency, currentFont, brush, rect, formatCenter)
         rect.Y += lineHeight
         If DrawMenuItem(Localization.MenuAction.BarMaso, brush, rect) Then Exit Sub
-        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258559886)) & CStr(10) & Localization.Currency, currentFont, brush, rect, vh_msgBox_stred)
+        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258559886)) & CStr(10) & Localization.Currency, currentFont, brush, rect, formatCenter)
         rect.Y += lineHeight
         If DrawMenuItem(Localization.MenuAction.BarCondom, brush, rect) Then Exit Sub
-        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258559907)) & CStr(5) & Localization.Currency, currentFont, brush, rect, vh_msgBox_stred)
+        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258559907)) & CStr(5) & Localization.Currency, currentFont, brush, rect, formatCenter)
         GameModule.Hud.DrawStats()
     End Sub
     '=========================
     'obchod
     '=========================
     Private Sub EnterShop()
-        currentFont = vf_font_menu_vetsie
+        currentFont = menuFont
     End Sub
     ''' <summary>
     ''' Prices drawn here must match the amounts charged in ExecuteAction and the minimums checked
@@ -450,92 +450,92 @@ Partial Friend NotInheritable Class ScreenController
         Dim brush As Brush = Nothing
         Dim iconX As Integer
         Dim rect As New Rectangle(0, 20, 1008, currentFont.Height)
-        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258559578)), currentFont, Brushes.PaleGoldenrod, rect, vh_msgBox_stred)
+        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258559578)), currentFont, Brushes.PaleGoldenrod, rect, formatCenter)
         rect.Y += 50
-        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258559566)), currentFont, Brushes.DarkGoldenrod, rect, vh_msgBox_stred)
+        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258559566)), currentFont, Brushes.DarkGoldenrod, rect, formatCenter)
         rect.Y += 30
-        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258559540)), currentFont, Brushes.DarkGoldenrod, rect, vh_msgBox_stred)
+        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258559540)), currentFont, Brushes.DarkGoldenrod, rect, formatCenter)
         iconX = 200
         rect.Y += CInt(lineHeight * 1.5)
         If DrawMenuItem(Localization.MenuAction.BuyLopata, brush, rect) Then Exit Sub
         Localization.Session.DrawGlyph(37, iconX, rect.Y)
-        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258559730)) & CStr(100) & Localization.Currency, currentFont, brush, rect, vh_msgBox_stred)
+        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258559730)) & CStr(100) & Localization.Currency, currentFont, brush, rect, formatCenter)
         rect.Y += lineHeight
         If DrawMenuItem(Localization.MenuAction.BuyKrompac, brush, rect) Then Exit Sub
         Localization.Session.DrawGlyph(36, iconX, rect.Y)
-        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258559720)) & CStr(150) & Localization.Currency, currentFont, brush, rect, vh_msgBox_stred)
+        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258559720)) & CStr(150) & Localization.Currency, currentFont, brush, rect, formatCenter)
         rect.Y += lineHeight
         If DrawMenuItem(Localization.MenuAction.BuyVrtak, brush, rect) Then Exit Sub
         Localization.Session.DrawGlyph(38, iconX, rect.Y)
-        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258559644)) & CStr(250) & Localization.Currency, currentFont, brush, rect, vh_msgBox_stred)
+        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258559644)) & CStr(250) & Localization.Currency, currentFont, brush, rect, formatCenter)
         rect.Y += lineHeight
         If DrawMenuItem(Localization.MenuAction.BuyFakla, brush, rect) Then Exit Sub
         Localization.Session.DrawGlyph(39, iconX, rect.Y)
-        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258559667)) & CStr(100) & Localization.Currency, currentFont, brush, rect, vh_msgBox_stred)
+        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258559667)) & CStr(100) & Localization.Currency, currentFont, brush, rect, formatCenter)
         rect.Y += lineHeight
         If DrawMenuItem(Localization.MenuAction.BuyLampa, brush, rect) Then Exit Sub
         Localization.Session.DrawGlyph(40, iconX, rect.Y)
-        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258559654)) & CStr(300) & Localization.Currency, currentFont, brush, rect, vh_msgBox_stred)
+        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258559654)) & CStr(300) & Localization.Currency, currentFont, brush, rect, formatCenter)
         rect.Y += lineHeight
         If DrawMenuItem(Localization.MenuAction.BuyVedro, brush, rect) Then Exit Sub
         Localization.Session.DrawGlyph(41, iconX, rect.Y)
-        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258559327)) & CStr(200) & Localization.Currency, currentFont, brush, rect, vh_msgBox_stred)
+        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258559327)) & CStr(200) & Localization.Currency, currentFont, brush, rect, formatCenter)
         rect.Y += lineHeight
         If DrawMenuItem(Localization.MenuAction.BuyDynamit, brush, rect) Then Exit Sub
         Localization.Session.DrawGlyph(44, iconX, rect.Y)
-        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258559349)) & CStr(300) & Localization.Currency, currentFont, brush, rect, vh_msgBox_stred)
+        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258559349)) & CStr(300) & Localization.Currency, currentFont, brush, rect, formatCenter)
         rect.Y += lineHeight
         If DrawMenuItem(Localization.MenuAction.BuyElevator, brush, rect) Then Exit Sub
         Localization.Session.GetGraphics().DrawString(String.Format(Localization.Translate(StringResolver.GetString(258559341)), _
             CStr((GameModule.Game._topFloor - 4) * Localization.FloorDepth) & Localization.DepthUnit, _
             CStr(10 * Localization.FloorDepth) & Localization.DepthUnit, _
-            CStr(100) & Localization.Currency), currentFont, brush, rect, vh_msgBox_stred)
+            CStr(100) & Localization.Currency), currentFont, brush, rect, formatCenter)
         GameModule.Hud.DrawStats()
     End Sub
     '=========================
     'nemocnica
     '=========================
     Private Sub EnterHospital()
-        currentFont = vf_font_menu_vetsie
+        currentFont = menuFont
     End Sub
     Private Sub DrawHospital()
         Dim healPrice As Double
         Dim brush As Brush = Nothing
         Dim rect As New Rectangle(0, 20, 1008, currentFont.Height)
-        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258559288)), currentFont, Brushes.PaleGoldenrod, rect, vh_msgBox_stred)
+        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258559288)), currentFont, Brushes.PaleGoldenrod, rect, formatCenter)
         rect.Y += 50
-        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258559451)), currentFont, Brushes.DarkGoldenrod, rect, vh_msgBox_stred)
+        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258559451)), currentFont, Brushes.DarkGoldenrod, rect, formatCenter)
         rect.Y += 30
-        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258559389)), currentFont, Brushes.DarkGoldenrod, rect, vh_msgBox_stred)
+        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258559389)), currentFont, Brushes.DarkGoldenrod, rect, formatCenter)
         rect.Y += 30
-        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258559070)), currentFont, Brushes.DarkGoldenrod, rect, vh_msgBox_stred)
+        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258559070)), currentFont, Brushes.DarkGoldenrod, rect, formatCenter)
         rect.Y += CInt(lineHeight * 1.5)
         ' The text switches at health 10, the same limit at which ExecuteAction refuses full care
         ' and the day stay.
-        Localization.Session.GetGraphics().DrawString(Localization.Translate(CStr(IIf(GameModule.Game._health > 10, StringResolver.GetString(258559078), StringResolver.GetString(258558989)))), currentFont, Brushes.White, rect, vh_msgBox_stred)
+        Localization.Session.GetGraphics().DrawString(Localization.Translate(CStr(IIf(GameModule.Game._health > 10, StringResolver.GetString(258559078), StringResolver.GetString(258558989)))), currentFont, Brushes.White, rect, formatCenter)
         rect.Y += lineHeight
         ' Shows (100 - health) / 10 to one decimal place, or 0 at health 97 and above. For
         ' example, health 62 shows 3.8.
         healPrice = Math.Round(CDbl(IIf(GameModule.Game._health >= 97, 0, (100 - GameModule.Game._health) / 10)), 1)
-        Localization.Session.GetGraphics().DrawString(String.Format(Localization.Translate(StringResolver.GetString(258559193)), healPrice.ToString()), currentFont, Brushes.White, rect, vh_msgBox_stred)
+        Localization.Session.GetGraphics().DrawString(String.Format(Localization.Translate(StringResolver.GetString(258559193)), healPrice.ToString()), currentFont, Brushes.White, rect, formatCenter)
         rect.Y += lineHeight
-        Localization.Session.GetGraphics().DrawString(String.Format(Localization.Translate(StringResolver.GetString(258559215)), CStr(100) & Localization.Currency), currentFont, Brushes.White, rect, vh_msgBox_stred)
+        Localization.Session.GetGraphics().DrawString(String.Format(Localization.Translate(StringResolver.GetString(258559215)), CStr(100) & Localization.Currency), currentFont, Brushes.White, rect, formatCenter)
         rect.Y += CInt(lineHeight * 1.5)
         If DrawMenuItem(Localization.MenuAction.NemUplne, brush, rect) Then Exit Sub
-        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258559137)), currentFont, brush, rect, vh_msgBox_stred)
+        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258559137)), currentFont, brush, rect, formatCenter)
         rect.Y += lineHeight
         If DrawMenuItem(Localization.MenuAction.HospitalDay, brush, rect) Then Exit Sub
-        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258558814)), currentFont, brush, rect, vh_msgBox_stred)
+        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258558814)), currentFont, brush, rect, formatCenter)
         rect.Y += lineHeight
         If DrawMenuItem(Localization.MenuAction.NemOper, brush, rect) Then Exit Sub
-        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258558845)) & CStr(300) & Localization.Currency, currentFont, brush, rect, vh_msgBox_stred)
+        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258558845)) & CStr(300) & Localization.Currency, currentFont, brush, rect, formatCenter)
         GameModule.Hud.DrawStats()
     End Sub
     '=========================
     'menu
     '=========================
     Private Sub EnterMainMenu()
-        currentFont = ve_font_nadpis
+        currentFont = titleFont
         menuTop = 210
         ' The save file is checked only when the main or quit menu is entered. Load is enabled
         ' only if the file existed at that moment.
@@ -545,19 +545,19 @@ Partial Friend NotInheritable Class ScreenController
         Dim brush As Brush = Nothing
         Dim rect As New Rectangle(0, menuTop, 1008, currentFont.Height)
         If DrawMenuItem(Localization.MenuAction.NewGame, brush, rect) Then Exit Sub
-        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258558742)), currentFont, brush, rect, vh_msgBox_stred)
+        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258558742)), currentFont, brush, rect, formatCenter)
         rect.Y += 80
         If DrawMenuItem(Localization.MenuAction.Load, brush, rect) Then Exit Sub
-        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258558727)), currentFont, brush, rect, vh_msgBox_stred)
+        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258558727)), currentFont, brush, rect, formatCenter)
         rect.Y += 80
         If DrawMenuItem(Localization.MenuAction.Save, brush, rect) Then Exit Sub
-        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258558768)), currentFont, brush, rect, vh_msgBox_stred)
+        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258558768)), currentFont, brush, rect, formatCenter)
         rect.Y += 80
         If DrawMenuItem(Localization.MenuAction.Score, brush, rect) Then Exit Sub
-        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258558781)), currentFont, brush, rect, vh_msgBox_stred)
+        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258558781)), currentFont, brush, rect, formatCenter)
         rect.Y += 80
         If DrawMenuItem(Localization.MenuAction.Quit, brush, rect) Then Exit Sub
-        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258558764)), currentFont, brush, rect, vh_msgBox_stred)
+        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258558764)), currentFont, brush, rect, formatCenter)
     End Sub
     Private Sub DrawQuitMenu()
         Dim brush As Brush = Nothing
@@ -565,7 +565,7 @@ Partial Friend NotInheritable Class ScreenController
         ' The row is split at 504, the centre. Yes is right-aligned and ends 20 px left of the
         ' centre; No is left-aligned and starts 20 px right of it.
         Dim rect As New Rectangle(0, 330, 1008, currentFont.Height)
-        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258558937)), currentFont, brushEnabled, rect, vh_msgBox_stred)
+        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258558937)), currentFont, brushEnabled, rect, formatCenter)
         half = 504
         rect.Y += 80
         rect.Width = half - 20
@@ -577,21 +577,21 @@ Partial Friend NotInheritable Class ScreenController
         Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258558950)), currentFont, brush, rect, formatLeft)
     End Sub
     Private Sub EnterLogo()
-        vv_logo = Assets.Logo()
+        logo = Assets.Logo()
         ' Centred across the screen, and in the space above the text line at y 670.
-        vv_logo_poloha = New Point((1008 - vv_logo.Width) \ 2, (670 - vv_logo.Height) \ 2)
+        logoPosition = New Point((1008 - logo.Width) \ 2, (670 - logo.Height) \ 2)
     End Sub
     Private Sub DrawLogo()
-        Localization.Session.GetGraphics().DrawImage(vv_logo, vv_logo_poloha.X, vv_logo_poloha.Y, vv_logo.Width, vv_logo.Height)
-        currentFont = ve_font_nadpis
+        Localization.Session.GetGraphics().DrawImage(logo, logoPosition.X, logoPosition.Y, logo.Width, logo.Height)
+        currentFont = titleFont
         Dim rect As New Rectangle(0, 670, 1008, currentFont.Height)
-        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258558865)), currentFont, brushEnabled, rect, vh_msgBox_stred)
+        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258558865)), currentFont, brushEnabled, rect, formatCenter)
     End Sub
     '=========================
     'top score
     '=========================
     Friend Sub EnterTopScore()
-        currentFont = vf_font_menu_vetsie
+        currentFont = menuFont
         If Localization.HighScores Is Nothing Then
             GameModule.LoadHighScores()
         End If
@@ -604,7 +604,7 @@ Partial Friend NotInheritable Class ScreenController
         Dim rectScore As Rectangle
         Dim lastIndex As Integer = UBound(Localization.HighScores)
         rectScore = New Rectangle(0, 50, 1008, currentFont.Height)
-        Localization.Session.GetGraphics().DrawString(StringResolver.GetString(258563457) & Localization.Translate(StringResolver.GetString(258558897)), ve_font_nadpis, brushEnabled, rectScore, vh_msgBox_stred)
+        Localization.Session.GetGraphics().DrawString(StringResolver.GetString(258563457) & Localization.Translate(StringResolver.GetString(258558897)), titleFont, brushEnabled, rectScore, formatCenter)
         rectScore = New Rectangle(20, 150, 150, currentFont.Height)
         Dim rectName As New Rectangle(200, 150, 600, currentFont.Height)
         Dim rectFlag As New Rectangle(800, 150, 200, currentFont.Height)
@@ -636,7 +636,7 @@ Partial Friend NotInheritable Class ScreenController
     'koniec
     '=========================
     Friend Sub EnterEnding()
-        currentFont = vf_font_menu_vetsie
+        currentFont = menuFont
         If Localization.Status = Localization.GameStatus.Won Then
             GameModule.PlaySound(Localization.SoundEffect.Vyhral, True)
         End If
@@ -648,18 +648,18 @@ Partial Friend NotInheritable Class ScreenController
         Select Case Localization.Status
             Case Localization.GameStatus.Retired
                 rect.Y -= CInt(2 * currentFont.Size)
-                Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258558531)), currentFont, Brushes.White, rect, vh_msgBox_stred)
+                Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258558531)), currentFont, Brushes.White, rect, formatCenter)
                 rect.Y += CInt(1.5 * currentFont.Size)
-                Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258558560)), currentFont, Brushes.White, rect, vh_msgBox_stred)
+                Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258558560)), currentFont, Brushes.White, rect, formatCenter)
                 rect.Y += CInt(3 * currentFont.Size)
-                Localization.Session.GetGraphics().DrawString(String.Format(Localization.Translate(StringResolver.GetString(258558506)), GameModule.Game._health, CStr(GameModule.Game._money) & Localization.Currency), currentFont, Brushes.Gray, rect, vh_msgBox_stred)
+                Localization.Session.GetGraphics().DrawString(String.Format(Localization.Translate(StringResolver.GetString(258558506)), GameModule.Game._health, CStr(GameModule.Game._money) & Localization.Currency), currentFont, Brushes.Gray, rect, formatCenter)
             Case Localization.GameStatus.Died
-                Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258558712)), currentFont, Brushes.White, rect, vh_msgBox_stred)
+                Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258558712)), currentFont, Brushes.White, rect, formatCenter)
             Case Localization.GameStatus.Won
-                Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258558605)), currentFont, Brushes.White, rect, vh_msgBox_stred)
+                Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258558605)), currentFont, Brushes.White, rect, formatCenter)
         End Select
         rect.Y = 760
-        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258558295)), currentFont, Brushes.DodgerBlue, rect, vh_msgBox_stred)
+        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258558295)), currentFont, Brushes.DodgerBlue, rect, formatCenter)
     End Sub
     '=========================
     'vyber
@@ -731,15 +731,15 @@ Partial Friend NotInheritable Class ScreenController
         ' Hover selects only items drawn with brushEnabled, which are enabled and not yet
         ' selected. A click runs only an item that is already selected and enabled, and it fires
         ' on the release frame (now None, before Left). Disabled items react to neither.
-        If rect.Contains(vd_mys_poloha) Then
+        If rect.Contains(mousePosition) Then
             ' Brushes are compared by reference with Is, so brushEnabled and brushSelected must
             ' stay distinct objects.
             If brush Is brushEnabled Then
-                If lastHoverPoint <> vd_mys_poloha Then
-                    lastHoverPoint = vd_mys_poloha
+                If lastHoverPoint <> mousePosition Then
+                    lastHoverPoint = mousePosition
                     SelectItem(action)
                 End If
-            ElseIf brush Is brushSelected AndAlso (vd_mys_stav = MouseButtons.None And vd_mys_posledny_stav = MouseButtons.Left) Then
+            ElseIf brush Is brushSelected AndAlso (mouseState = MouseButtons.None And lastMouseState = MouseButtons.Left) Then
                 ActivateSelectedItem()
                 Return True
             End If
