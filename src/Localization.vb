@@ -36,8 +36,8 @@ Partial Friend Module Localization
     Friend Status As GameStatus = GameStatus.None
     Friend Currency As String = StringResolver.GetString(258562840)
     Friend DebtLimit As Integer = -100
-    Private gSuMapPrefix As New Dictionary(Of String, String)
-    Private gSuMapError As New Dictionary(Of String, String)
+    Private translations As New Dictionary(Of String, String)
+    Private reportedMissing As New Dictionary(Of String, String)
 
     Friend Enum MenuAction As Byte
         None = 0
@@ -288,107 +288,107 @@ Partial Friend Module Localization
     ''' blank or start with an apostrophe are skipped. The key is characters 1-3 and the text starts
     ''' at character 5.
     ''' </summary>
-    Friend Sub LoadTranslations(ByVal sLanguage As String)
-        Dim slTemp As String
-        Dim sMapPrefixTemp As New Dictionary(Of String, String)
+    Friend Sub LoadTranslations(ByVal language As String)
+        Dim line As String
+        Dim baseTexts As New Dictionary(Of String, String)
 
         ' Reset comes first, so every early exit leaves translation off and Translate returns its
         ' input unchanged.
         HasTranslations = False
-        gSuMapPrefix.Clear()
+        translations.Clear()
 
         'ak nemame ziadny prefix retazec nepokracujeme
-        If sLanguage = String.Empty Then
+        If language = String.Empty Then
             Exit Sub
         End If
 
-        Dim srSuFileSustrede As String = Application.StartupPath & StringResolver.GetString(258562973)
-        If Not IO.File.Exists(srSuFileSustrede) Then
+        Dim path As String = Application.StartupPath & StringResolver.GetString(258562973)
+        If Not IO.File.Exists(path) Then
             LogAndShowMessage(StringResolver.GetString(258563000), MsgBoxStyle.Critical, True)
             Exit Sub
         End If
 
-        Dim ssada As StreamReader = IO.File.OpenText(srSuFileSustrede)
+        Dim reader As StreamReader = IO.File.OpenText(path)
 
         'Read subor riadok po riadku
         Do
-            slTemp = ssada.ReadLine
+            line = reader.ReadLine
             'Kontrola ci je riadok prazdny alebo nie, ci moze byt prvy znak komentar
-            If (slTemp Is Nothing = False) AndAlso Microsoft.VisualBasic.Left(slTemp, 1) <> "'" AndAlso Trim(slTemp) <> String.Empty Then
+            If (line Is Nothing = False) AndAlso Microsoft.VisualBasic.Left(line, 1) <> "'" AndAlso Trim(line) <> String.Empty Then
                 Try
                     ' A repeated key in the base file makes Add throw. It is reported and skipped,
                     ' so the file is still closed below.
-                    sMapPrefixTemp.Add(Microsoft.VisualBasic.Left(slTemp, 3), Microsoft.VisualBasic.Mid(slTemp, 5))
+                    baseTexts.Add(Microsoft.VisualBasic.Left(line, 3), Microsoft.VisualBasic.Mid(line, 5))
                 Catch ex As Exception
                     LogAndShowMessage(ex.Message, MsgBoxStyle.Critical, True)
                 End Try
             End If
-        Loop Until slTemp Is Nothing
+        Loop Until line Is Nothing
 
         'Zatvorime subor
-        ssada.Close()
+        reader.Close()
 
-        srSuFileSustrede = Application.StartupPath & StringResolver.GetString(258562669) & sLanguage & StringResolver.GetString(258562591)
+        path = Application.StartupPath & StringResolver.GetString(258562669) & language & StringResolver.GetString(258562591)
 
-        If Not IO.File.Exists(srSuFileSustrede) Then
+        If Not IO.File.Exists(path) Then
             Exit Sub
         End If
 
-        ssada = IO.File.OpenText(srSuFileSustrede)
+        reader = IO.File.OpenText(path)
 
         Do
-            slTemp = ssada.ReadLine
+            line = reader.ReadLine
             'Kontrola ci je riadok prazdny alebo nie, ci moze byt prvy znak komentar
-            If (slTemp Is Nothing = False) AndAlso Microsoft.VisualBasic.Left(slTemp, 1) <> "'" AndAlso Trim(slTemp) <> String.Empty Then
+            If (line Is Nothing = False) AndAlso Microsoft.VisualBasic.Left(line, 1) <> "'" AndAlso Trim(line) <> String.Empty Then
                 'Vyhladanie kluca ktory som ziskal z Defaultnej looky
-                Dim srKey As String = Microsoft.VisualBasic.Left(slTemp, 3)
-                If sMapPrefixTemp.ContainsKey(srKey) Then
+                Dim key As String = Microsoft.VisualBasic.Left(line, 3)
+                If baseTexts.ContainsKey(key) Then
                     Try
                         ' Two keys with the same default text collide here. The second one is
                         ' reported and skipped.
-                        gSuMapPrefix.Add(sMapPrefixTemp(srKey), Microsoft.VisualBasic.Mid(slTemp, 5))
+                        translations.Add(baseTexts(key), Microsoft.VisualBasic.Mid(line, 5))
                     Catch ex As Exception
                         LogAndShowMessage(ex.Message, MsgBoxStyle.Critical, True)
                     End Try
                 Else
-                    LogAndShowMessage(String.Format("Nesync prekladovy subor na pozicii '{0}'", srKey), MsgBoxStyle.Exclamation, True)
+                    LogAndShowMessage(String.Format("Nesync prekladovy subor na pozicii '{0}'", key), MsgBoxStyle.Exclamation, True)
                 End If
             End If
-        Loop Until slTemp Is Nothing
+        Loop Until line Is Nothing
 
         'Zatvorime subor
-        ssada.Close()
+        reader.Close()
 
         'Este skontrolujeme ci su dlzky equal
-        If gSuMapPrefix.Count <> sMapPrefixTemp.Count Then
-            LogAndShowMessage(vbTab & "Chyba v prekladovom subore!" & vbTab & String.Format("Velkost mapy sustrede cielovej: {0}, velkost mapy prekladu: {1}, velkost mapy prekladu cielovej: {2}", sMapPrefixTemp.Count, sLanguage, gSuMapPrefix.Count), MsgBoxStyle.Exclamation, True)
+        If translations.Count <> baseTexts.Count Then
+            LogAndShowMessage(vbTab & "Chyba v prekladovom subore!" & vbTab & String.Format("Velkost mapy sustrede cielovej: {0}, velkost mapy prekladu: {1}, velkost mapy prekladu cielovej: {2}", baseTexts.Count, language, translations.Count), MsgBoxStyle.Exclamation, True)
         End If
         ' A partial load still turns translation on; entries that were not loaded fall back to the
         ' original text.
-        If gSuMapPrefix.Count > 0 Then HasTranslations = True
+        If translations.Count > 0 Then HasTranslations = True
     End Sub           'ReInicializacia LNG systemu
 
     ''' <summary>
-    ''' Each missing text is reported once, because gSuMapError remembers it and LoadTranslations
-    ''' does not clear it.
+    ''' Each missing text is reported once, because reportedMissing remembers it and
+    ''' LoadTranslations does not clear it.
     ''' </summary>
-    Friend Function Translate(ByVal sTextLanguage As String) As String
+    Friend Function Translate(ByVal text As String) As String
         If HasTranslations Then
-            If gSuMapPrefix.ContainsKey(sTextLanguage) Then
-                Return gSuMapPrefix.Item(sTextLanguage)
+            If translations.ContainsKey(text) Then
+                Return translations.Item(text)
             End If
 
-            If Not gSuMapError.ContainsKey(sTextLanguage) Then
-                gSuMapError.Add(sTextLanguage, String.Empty)
-                ' The key is added to gSuMapError before this nested Translate call, so a missing
-                ' format string recurses only one level and stops.
-                LogAndShowMessage(String.Format(Translate("Chybajuci prefix: {0}"), sTextLanguage) & StringResolver.GetString(258563470) & LanguageSource, MsgBoxStyle.Critical, True)
+            If Not reportedMissing.ContainsKey(text) Then
+                reportedMissing.Add(text, String.Empty)
+                ' The key is added to reportedMissing before this nested Translate call, so a
+                ' missing format string recurses only one level and stops.
+                LogAndShowMessage(String.Format(Translate("Chybajuci prefix: {0}"), text) & StringResolver.GetString(258563470) & LanguageSource, MsgBoxStyle.Critical, True)
             End If
 
-            Return sTextLanguage
+            Return text
         End If
 
-        Return sTextLanguage
+        Return text
     End Function
 
 End Module
