@@ -81,7 +81,7 @@ Friend Module GameModule
       ._visibility = 0
       ._torchTimer = -1
       ._lampTimer = -1
-      ._topFloor = 10
+      ._lowestFloor = 10
       ._hasPickaxe = False
       ._hasShovel = False
       ._hasDrill = False
@@ -150,7 +150,7 @@ Friend Module GameModule
                 ._money & StringResolver.GetString(258563334) &
                 ._health & StringResolver.GetString(258563334) &
                 ._visibility & StringResolver.GetString(258563334) &
-                ._topFloor & StringResolver.GetString(258563334) &
+                ._lowestFloor & StringResolver.GetString(258563334) &
                 ._torchTimer & StringResolver.GetString(258563334) &
                 ._lampTimer & StringResolver.GetString(258563334) &
                 IIf(._hasPickaxe, "1", "0") & StringResolver.GetString(258563334) &
@@ -248,7 +248,7 @@ Friend Module GameModule
         ._money = CInt(sa(7))
         ._health = CInt(sa(8))
         ._visibility = CInt(sa(9))
-        ._topFloor = CInt(sa(10))
+        ._lowestFloor = CInt(sa(10))
         ._torchTimer = CInt(sa(11))
         ._lampTimer = CInt(sa(12))
         ._hasPickaxe = CBool(IIf(sa(13) = "1", True, False))
@@ -632,10 +632,10 @@ Friend Module GameModule
       SpriteMap(i) = ItemKind.Hracia
     Next
 
-    ' Reset first, then every cell of the 126 by 42 map is passed to RevealNeighbors.
+    ' Reset first, then every cell of the 126 by 42 map is passed to UpdateNeighborEdges.
     For i = 0 To 125
       For j = 0 To 41
-        Game.RevealNeighbors(i, j)
+        Game.UpdateNeighborEdges(i, j)
       Next
     Next
   End Sub

@@ -24,12 +24,12 @@ Friend NotInheritable Class GameWindow
             Case Localization.Screen.Game
                 ' Keys are ignored while animating, not queued, and CheckGameState does not run
                 ' for them.
-                If GameModule.Game._unusedFlag Then
+                If GameModule.Game._digging Then
                     Return
                 End If
                 ' Shift state is stored before the key is handled, so the move or selection below
                 ' sees it.
-                GameModule.Game._hasWater = e.Shift
+                GameModule.Game._shiftHeld = e.Shift
                 Select Case e.KeyCode
                     Case Keys.Escape
                         Localization.CurrentScreen = Localization.Screen.MainMenu

@@ -3,12 +3,12 @@
 ''' shared tile grid.
 ''' </summary>
 Friend NotInheritable Class MineGame
-    Private Cap As ScrollLayer
+    Private Sprite As ScrollLayer
     Friend WithEvents TileEffect As TileTimer
     Friend WithEvents Fuse As TickNotifier
     Friend _playerX As Integer
     Friend _playerY As Integer
-    Friend _unusedFlag As Boolean
+    Friend _digging As Boolean
     Friend _money As Integer
     Friend _health As Integer
     Friend _visibility As Integer
@@ -44,16 +44,16 @@ Friend NotInheritable Class MineGame
       TileType.Stvorlistok, _
       TileType.Prsten _
       }
-    Friend _hasWater As Boolean
-    Friend _topFloor As Integer
+    Friend _shiftHeld As Boolean
+    Friend _lowestFloor As Integer
     Friend _facing As Direction = Direction.klucOtoc_Vlavo
 
     Public Sub New()
     End Sub
 
     Friend Sub InitializeScene()
-        Cap = New ScrollLayer
-        Cap.SetImage(Assets.PlayerImage)
+        Sprite = New ScrollLayer
+        Sprite.SetImage(Assets.PlayerImage)
         MoveTo(36, 3)
     End Sub
 
@@ -61,20 +61,20 @@ Friend NotInheritable Class MineGame
         If _facing <> newFacing Then
             ' The image is flipped in place, so _facing must always match its orientation. It
             ' starts as Left with the unflipped image.
-            Cap.GetImage.RotateFlip(System.Drawing.RotateFlipType.RotateNoneFlipX)
+            Sprite.GetImage.RotateFlip(System.Drawing.RotateFlipType.RotateNoneFlipX)
             _facing = newFacing
         End If
     End Sub
 
     Friend Sub Refresh()
-        Cap.MoveUpAndDraw()
+        Sprite.MoveUpAndDraw()
     End Sub
 
     Friend Sub MoveTo(ByVal Newx As Integer, ByVal NewY As Integer)
         _playerX = Newx
         _playerY = NewY
         ' Tiles are 24 by 36 pixels, so (36, 3) is drawn at (864, 108).
-        Cap.SetPosition(_playerX * 24, _playerY * 36)
+        Sprite.SetPosition(_playerX * 24, _playerY * 36)
     End Sub
 
     Friend Sub GetPosition(ByRef gx As Integer, ByRef gy As Integer)
@@ -86,12 +86,12 @@ Friend NotInheritable Class MineGame
         Dim NewX As Integer = _playerX + DX
         Dim NewY As Integer = _playerY + DY
         Dim DigItem As TileType
-        Dim Height As Integer
+        Dim viewRow As Integer
 
-        ' The literal 0 is passed ByRef, so VB passes a temporary and only Height is kept. After
-        ' adding DY, Height is the player's row inside the view after the move.
-        GetPosition(0, Height)
-        Height += DY
+        ' The literal 0 is passed ByRef, so VB passes a temporary and only viewRow is kept. After
+        ' adding DY, viewRow is the player's row inside the view after the move.
+        GetPosition(0, viewRow)
+        viewRow += DY
 
         ' The light timers count moves, including blocked ones. At 0 the light switches off and
         ' SetItemState sets the timer to -1, so the switch-off runs only once.
@@ -108,9 +108,9 @@ Friend NotInheritable Class MineGame
         End If
 
         ' Rows 1 and 18 of the view trigger a scroll of 5 rows up or down.
-        If Height = 1 Then
+        If viewRow = 1 Then
             Screens.SetPendingDelta(-5)
-        ElseIf Height + 2 = 20 Then
+        ElseIf viewRow + 2 = 20 Then
             Screens.SetPendingDelta(5)
         End If
 
@@ -119,7 +119,7 @@ Friend NotInheritable Class MineGame
         If NewX >= 42 Then
             DigItem = TileType.Null
         Else
-            DigItem = GetItem(NewX, NewY)
+            DigItem = GetTile(NewX, NewY)
         End If
 
         Select Case DigItem
@@ -127,14 +127,14 @@ Friend NotInheritable Class MineGame
                 PlaySound(SoundEffect.NedaSa, False)
                 Hud.AddMessage(StringResolver.GetString(258562059), Brushes.Pink, True)
             Case TileType.Dirt, TileType.QuestionMark, TileType.Nieco
-                If DigZem(DigItem, NewX, NewY) = True Then MoveTo(NewX, NewY)
+                If DigGround(DigItem, NewX, NewY) = True Then MoveTo(NewX, NewY)
             Case TileType.Sopecny, TileType.Pieskovec, TileType.Platina, TileType.Zlato, TileType.Striebro, TileType.Pumpa, TileType.Stvorlistok, TileType.Diamant, TileType.Prsten
                 CaughtTreasure(DigItem, NewX, NewY)
             Case TileType.Rope
-                If _hasWater Then
+                If _shiftHeld Then
                     If _hasDrill Then
                         PlaySound(SoundEffect.Drill, False)
-                        _money -= CalcHeight(DigItem)
+                        _money -= DigCost(DigItem)
                         SetTile(NewX, NewY, TileType.Empty)
                     Else
                         PlaySound(SoundEffect.Chime, False)
@@ -145,13 +145,13 @@ Friend NotInheritable Class MineGame
                     Hud.AddMessage(StringResolver.GetString(258562269), Brushes.DimGray, True)
                 End If
             Case TileType.Voda
-                ' Without _hasWater the tile stays and the player loses 2 health.
-                If _hasWater Then
+                ' Without _shiftHeld the tile stays and the player loses 2 health.
+                If _shiftHeld Then
                     If _hasBucket Then
                         PlaySound(SoundEffect.Pumpuj, False)
-                        _money -= CalcHeight(DigItem)
+                        _money -= DigCost(DigItem)
                         SetTile(NewX, NewY, TileType.Empty)
-                        RevealNeighbors(NewX, NewY)
+                        UpdateNeighborEdges(NewX, NewY)
                     Else
                         Hud.AddMessage(StringResolver.GetString(258562303), Brushes.Tomato, True)
                     End If
@@ -173,7 +173,7 @@ Friend NotInheritable Class MineGame
             Case TileType.Sachta, TileType.VytahSpodok, TileType.VytahTop, TileType.VytahTopVonku
                 ' The shaft can be entered only from the cabin tile, and DY is passed as the floor
                 ' change.
-                If GetItem(_playerX, _playerY) = TileType.Elevator Then
+                If GetTile(_playerX, _playerY) = TileType.Elevator Then
                     If UseElevator(DY) = True Then MoveTo(NewX, NewY)
                 Else
                     PlaySound(SoundEffect.NedaSa, False)
@@ -200,56 +200,57 @@ Friend NotInheritable Class MineGame
         End Select
 
         ' Runs after every move attempt, including blocked ones.
-        SetTombs(NewX, NewY)
+        RevealNearby(NewX, NewY)
     End Sub
 
-    Private Sub SetTombs(ByVal newx As Integer, ByVal newy As Integer)
-        Static TX As Point
-        Static TF As Boolean
-        Static TB1(8) As Point
-        Dim tmp As Point
+    Private Sub RevealNearby(ByVal newx As Integer, ByVal newy As Integer)
+        Static lastMarked As Point
+        Static justRevealed As Boolean
+        Static recent(8) As Point
+        Dim found As Point
         Dim x As Integer
 
-        ' TF skips the call right after a reveal, so two reveals never happen on consecutive
-        ' moves.
-        If TF Then
-            TF = False
+        ' justRevealed skips the call right after a reveal, so two reveals never happen on
+        ' consecutive moves.
+        If justRevealed Then
+            justRevealed = False
             Exit Sub
         End If
 
-        ' A position already among the recent ones in TB1 reveals nothing, so stepping back and
+        ' A position already among the recent ones reveals nothing, so stepping back and
         ' forth does not roll again.
         For x = 0 To 9 - 1
-            If TB1(x).X = newx AndAlso TB1(x).Y = newy Then
+            If recent(x).X = newx AndAlso recent(x).Y = newy Then
                 Exit Sub
             End If
         Next
 
         ' Shifts the recent positions one slot along to make room at index 0.
-        Array.Copy(TB1, 0, TB1, 1, 8)
-        TB1(0).X = newx
-        TB1(0).Y = newy
+        Array.Copy(recent, 0, recent, 1, 8)
+        recent(0).X = newx
+        recent(0).Y = newy
 
-        If SearchItem(TileType.Nieco, newx, newy, tmp) Then
-            If tmp.X <> -1 Then
-                TX.X = tmp.X
-                TX.Y = tmp.Y
-                SetTile(tmp.X, tmp.Y, TileType.QuestionMark)
-                TF = True
+        If SearchItem(TileType.Nieco, newx, newy, found) Then
+            If found.X <> -1 Then
+                lastMarked.X = found.X
+                lastMarked.Y = found.Y
+                SetTile(found.X, found.Y, TileType.QuestionMark)
+                justRevealed = True
             End If
-        ElseIf SearchItem(TileType.QuestionMark, newx, newy, tmp) Then
-            ' VB reads tmp.X = TX.X = False as (tmp.X = TX.X) = False. So this accepts any
-            ' QuestionMark whose position differs from TX, the one most recently made from Nieco.
-            If tmp.X <> -1 AndAlso ((tmp.X = TX.X = False) Or (tmp.Y = TX.Y = False)) Then
-                Dim i As TileType = GetNahodnyItem()
-                SetTile(tmp.X, tmp.Y, i)
-                RevealNeighbors(tmp.X, tmp.Y)
-                TF = True
+        ElseIf SearchItem(TileType.QuestionMark, newx, newy, found) Then
+            ' VB reads found.X = lastMarked.X = False as (found.X = lastMarked.X) = False. So this
+            ' accepts any QuestionMark whose position differs from lastMarked, the one most recently
+            ' made from Nieco.
+            If found.X <> -1 AndAlso ((found.X = lastMarked.X = False) Or (found.Y = lastMarked.Y = False)) Then
+                Dim i As TileType = GetRandomTile()
+                SetTile(found.X, found.Y, i)
+                UpdateNeighborEdges(found.X, found.Y)
+                justRevealed = True
             End If
         End If
     End Sub
 
-    Private Function SearchItem(ByVal i As TileType, ByVal x As Integer, ByVal y As Integer, ByRef Result As Point) As Boolean
+    Private Function SearchItem(ByVal wanted As TileType, ByVal x As Integer, ByVal y As Integer, ByRef Result As Point) As Boolean
         Dim dx, dy As Integer
         Dim item As TileType
         Dim r As Integer
@@ -260,16 +261,16 @@ Friend NotInheritable Class MineGame
         ' call considers only one tile.
         For dx = x - 1 To x + 1
             For dy = y - 1 To y + 1
-                If IsInAreal(dx, dy) Then
-                    item = GetItem(dx, dy)
+                If IsInArea(dx, dy) Then
+                    item = GetTile(dx, dy)
 
-                    If item = i Then
+                    If item = wanted Then
 
                         r = Session.NextRandom(1, 100)
 
                         ' _visibility works as a percent chance: at 30, a roll of 1 to 30 notices
                         ' the tile. A match that is not noticed still returns True with Result.X
-                        ' left at -1. SetTombs then does nothing and also skips its QuestionMark
+                        ' left at -1. RevealNearby then does nothing and also skips its QuestionMark
                         ' search.
                         If r <= _visibility Then
                             Result.X = dx
@@ -285,31 +286,31 @@ Friend NotInheritable Class MineGame
     End Function
 
     Private Sub CaughtTreasure(ByVal Item As TileType, ByVal x As Integer, ByVal y As Integer)
-        Dim ii As Integer
+        Dim amount As Integer
 
         Select Case Item
 
             Case TileType.Striebro
-                ii = Session.NextRandom(1, 8)
-                Hud.AddMessage(String.Format(Translate(StringResolver.GetString(258557735)), ii), Brushes.White, False)
-                _silverCount += ii
+                amount = Session.NextRandom(1, 8)
+                Hud.AddMessage(String.Format(Translate(StringResolver.GetString(258557735)), amount), Brushes.White, False)
+                _silverCount += amount
 
             Case TileType.Zlato
-                ii = Session.NextRandom(1, 7)
-                Hud.AddMessage(String.Format(Translate(StringResolver.GetString(258557893)), ii), Brushes.Gold, False)
-                _goldCount += ii
+                amount = Session.NextRandom(1, 7)
+                Hud.AddMessage(String.Format(Translate(StringResolver.GetString(258557893)), amount), Brushes.Gold, False)
+                _goldCount += amount
 
             Case TileType.Platina
-                ii = Session.NextRandom(1, 6)
-                Hud.AddMessage(String.Format(Translate(StringResolver.GetString(258557921)), ii), Brushes.LightBlue, False)
-                _platinumCount += ii
+                amount = Session.NextRandom(1, 6)
+                Hud.AddMessage(String.Format(Translate(StringResolver.GetString(258557921)), amount), Brushes.LightBlue, False)
+                _platinumCount += amount
 
             Case TileType.Pumpa, TileType.Stvorlistok, TileType.Diamant, TileType.Prsten
                 SetItemState(Item, True, True)
 
             ' These cost money and give nothing, but the tile is still cleared and entered.
             Case TileType.Sopecny, TileType.Pieskovec
-                _money -= CalcHeight(Item)
+                _money -= DigCost(Item)
 
             ' Unknown types are logged and leave both the tile and the player's position
             ' unchanged.
@@ -323,56 +324,56 @@ Friend NotInheritable Class MineGame
         MoveTo(x, y)
     End Sub
 
-    Private Function DigZem(ByVal DigItem As TileType, ByVal x As Integer, ByVal y As Integer) As Boolean
-        Dim DigItem2 As TileType
-        Dim SoundID As Boolean = True
+    Private Function DigGround(ByVal DigItem As TileType, ByVal x As Integer, ByVal y As Integer) As Boolean
+        Dim newTile As TileType
+        Dim playDigSound As Boolean = True
 
         ' Only plain Dirt returns True and lets the player move in. Nieco and QuestionMark become
         ' a random item that is left in place, and the player stays put.
         If DigItem = TileType.Dirt Then
-            _money -= CalcHeight(TileType.Dirt)
-            DigItem2 = TileType.Empty
-            DigZem = True
+            _money -= DigCost(TileType.Dirt)
+            newTile = TileType.Empty
+            DigGround = True
         Else
-            DigItem2 = GetNahodnyItem()
-            Select Case DigItem2
+            newTile = GetRandomTile()
+            Select Case newTile
                 Case TileType.Voda, TileType.Platina, TileType.Zlato, TileType.Striebro, TileType.Pumpa, TileType.Stvorlistok, TileType.Diamant
-                    _money -= CalcHeight(TileType.Dirt)
+                    _money -= DigCost(TileType.Dirt)
 
                 Case TileType.Rope
-                    _money -= CalcHeight(TileType.Dirt)
+                    _money -= DigCost(TileType.Dirt)
 
                 ' These are charged and collected later, when TileEffect_Complete calls
                 ' CaughtTreasure, not now.
                 Case TileType.Sopecny, TileType.Pieskovec
                     TileEffect = New TileTimer()
-                    TileEffect.Start(DigItem2, x, y)
+                    TileEffect.Start(newTile, x, y)
 
                 Case TileType.Pramen
-                    SoundID = False
+                    playDigSound = False
                     TriggerHazard(x, y, TileType.Voda)
 
                 Case TileType.Zaval
-                    SoundID = False
+                    playDigSound = False
                     TriggerHazard(x, y, TileType.Dirt)
             End Select
         End If
 
-        If SoundID Then PlaySound(SoundEffect.DigDirt, False)
+        If playDigSound Then PlaySound(SoundEffect.DigDirt, False)
 
         ' Pramen and Zaval are also written here after TriggerHazard. The hazard tile therefore
         ' stays and triggers again when entered through MovePlayer.
-        SetTile(x, y, DigItem2)
-        RevealNeighbors(x, y)
+        SetTile(x, y, newTile)
+        UpdateNeighborEdges(x, y)
 
-        Return DigZem
+        Return DigGround
     End Function
 
-    Friend Sub RevealNeighbors(ByVal PosX As Integer, ByVal PosY As Integer)
-        SetWaterTag(PosX - 1, PosY)
-        SetWaterTag(PosX, PosY - 1)
-        SetWaterTag(PosX + 1, PosY)
-        SetWaterTag(PosX, PosY + 1)
+    Friend Sub UpdateNeighborEdges(ByVal PosX As Integer, ByVal PosY As Integer)
+        UpdateEdgeMask(PosX - 1, PosY)
+        UpdateEdgeMask(PosX, PosY - 1)
+        UpdateEdgeMask(PosX + 1, PosY)
+        UpdateEdgeMask(PosX, PosY + 1)
     End Sub
 
     ''' <summary>
@@ -380,8 +381,8 @@ Friend NotInheritable Class MineGame
     ''' 9, which maps to LiquidCorner5. Only two adjacent sides, three sides or all four have a
     ''' shape. One side, opposite sides or none give Hracia.
     ''' </summary>
-    Private Function WaterTagToValue(ByVal Value As Integer) As ItemKind
-        Select Case Value
+    Private Function EdgeForMask(ByVal mask As Integer) As ItemKind
+        Select Case mask
             Case &H3S
                 Return ItemKind.LiquidCorner1
             Case &H6S
@@ -408,48 +409,48 @@ Friend NotInheritable Class MineGame
         End Select
     End Function
 
-    Private Sub SetWaterTag(ByVal x As Integer, ByVal y As Integer)
+    Private Sub UpdateEdgeMask(ByVal x As Integer, ByVal y As Integer)
         Dim item As TileType
-        Dim tagXX As Integer
-        Dim tagXY As ItemKind
+        Dim mask As Integer
+        Dim edge As ItemKind
 
-        If IsInAreal(x, y) = False Then Exit Sub
-        item = GetItem(x, y)
+        If IsInArea(x, y) = False Then Exit Sub
+        item = GetTile(x, y)
         ' Only tiles that can still be dug get an edge mask. Cells outside the grid count as
         ' closed sides.
         If IsDiggable(item) = False Then Exit Sub
 
-        If IsInAreal(x - 1, y) = True Then
-            item = GetItem(x - 1, y)
+        If IsInArea(x - 1, y) = True Then
+            item = GetTile(x - 1, y)
             If IsFreeForLiquid(item) Then
-                tagXX = 1
+                mask = 1
             End If
         End If
 
-        If IsInAreal(x, y - 1) = True Then
-            item = GetItem(x, y - 1)
+        If IsInArea(x, y - 1) = True Then
+            item = GetTile(x, y - 1)
             If IsFreeForLiquid(item) Then
-                tagXX = tagXX + &H2S
+                mask = mask + &H2S
             End If
         End If
 
-        If IsInAreal(x + 1, y) = True Then
-            item = GetItem(x + 1, y)
+        If IsInArea(x + 1, y) = True Then
+            item = GetTile(x + 1, y)
             If IsFreeForLiquid(item) Then
-                tagXX = tagXX + &H4S
+                mask = mask + &H4S
             End If
         End If
 
-        If IsInAreal(x, y + 1) = True Then
-            item = GetItem(x, y + 1)
+        If IsInArea(x, y + 1) = True Then
+            item = GetTile(x, y + 1)
             If IsFreeForLiquid(item) Then
-                tagXX = tagXX + &H8S
+                mask = mask + &H8S
             End If
         End If
 
-        tagXY = WaterTagToValue(tagXX)
+        edge = EdgeForMask(mask)
 
-        SetEdgeMask(x, y, tagXY)
+        SetEdgeMask(x, y, edge)
     End Sub
 
     Private Function IsFreeForLiquid(ByVal Item As TileType) As Boolean
@@ -488,7 +489,7 @@ Friend NotInheritable Class MineGame
         Return True
     End Function
 
-    Private Function GetNahodnyItem() As TileType
+    Private Function GetRandomTile() As TileType
         Dim i As Integer
 
         ' The offset 1 - (40 - x) - y equals x - 39 - y, so the roll shrinks further left and
@@ -521,18 +522,18 @@ Friend NotInheritable Class MineGame
     ''' Rope and Voda return fixed costs before any tool bonus is applied. Types not listed keep a
     ''' base of 0 and cost nothing. Pieskovec and Sopecny show their warning on every call.
     ''' </summary>
-    Private Function CalcHeight(ByRef Item As TileType) As Integer
-        Dim tmpint As Integer
-        Dim NewHeight As Double
+    Private Function DigCost(ByRef Item As TileType) As Integer
+        Dim tools As Integer
+        Dim baseCost As Double
 
         Select Case Item
             Case TileType.Pieskovec
-                NewHeight = 0.5
+                baseCost = 0.5
                 Hud.AddMessage(StringResolver.GetString(258557865), Brushes.SandyBrown, True)
             Case TileType.Dirt
-                NewHeight = 1
+                baseCost = 1
             Case TileType.Sopecny
-                NewHeight = 1.5
+                baseCost = 1.5
                 Hud.AddMessage(StringResolver.GetString(258557510), Brushes.SaddleBrown, True)
             Case TileType.Rope
                 Return 150
@@ -545,123 +546,124 @@ Friend NotInheritable Class MineGame
         End Select
 
         If _hasShovel = True Then
-            tmpint = 1
+            tools = 1
         End If
 
         If _hasPickaxe = True Then
-            tmpint += 1
+            tools += 1
         End If
 
         If _hasClover = True Then
-            tmpint += 1
+            tools += 1
         End If
 
-        If tmpint = 0 Then
-            NewHeight = NewHeight * 2
+        If tools = 0 Then
+            baseCost = baseCost * 2
         End If
 
         ' Cost is (10 - tools) times the base, and the base is doubled when no tools are held.
         ' Dirt costs 20 with no tools and 8 with shovel and pickaxe. Sopecny with all three is 7 *
         ' 1.5 = 10.5, which CInt rounds to even, giving 10.
-        Return CInt((10 - tmpint) * NewHeight)
+        Return CInt((10 - tools) * baseCost)
     End Function
 
     Friend Sub TriggerHazard(ByVal PosX As Integer, ByVal PosY As Integer, ByVal Item As TileType)
         Dim i As Integer
         Dim j As Integer
-        ' Height starts at 0, so any path that does not set it leaves _health unchanged at the
+        ' damage starts at 0, so any path that does not set it leaves _health unchanged at the
         ' end.
-        Dim Height As Integer = Nothing
-        Dim maxy As Integer
+        Dim damage As Integer = Nothing
+        Dim radius As Integer
         Dim x As Integer
         Dim y As Integer
-        Dim i2 As TileType
-        Dim e As Integer
-        Dim BaseItem As String = String.Empty
-        Dim disabled As Boolean
+        Dim tile As TileType
+        Dim span As Integer
+        Dim itemName As String = String.Empty
+        Dim owned As Boolean
 
         Select Case Item
             Case TileType.Voda
                 PlaySound(SoundEffect.Pramen, False)
-                maxy = Session.NextRandom(1, 10)
-                Height = Session.NextRandom(1, 3) * maxy
-                Hud.AddMessage(String.Format(Translate(StringResolver.GetString(258557547)), 0 - Height), Brushes.DeepSkyBlue, False)
-                ' Disabled is True when the player holds the chosen item, so a flood takes away
+                radius = Session.NextRandom(1, 10)
+                damage = Session.NextRandom(1, 3) * radius
+                Hud.AddMessage(String.Format(Translate(StringResolver.GetString(258557547)), 0 - damage), Brushes.DeepSkyBlue, False)
+                ' owned is True when the player holds the chosen item, so a flood takes away
                 ' one owned item without a message. For Dynamit and Diamant only one unit is
                 ' removed.
-                i2 = ChooseTool(disabled, BaseItem)
-                If disabled Then
-                    Hud.AddMessage(String.Format(Translate(StringResolver.GetString(258557454)), BaseItem), Brushes.Red, False)
-                    SetItemState(i2, False, False)
+                tile = ChooseTool(owned, itemName)
+                If owned Then
+                    Hud.AddMessage(String.Format(Translate(StringResolver.GetString(258557454)), itemName), Brushes.Red, False)
+                    SetItemState(tile, False, False)
                 End If
-                ' The flood covers columns PosX - maxy to PosX + maxy and rows PosY to PosY +
-                ' maxy, so it only spreads downward. With maxy 4 that is 9 columns by 5 rows. Only
-                ' Empty cells fill, but every cell in range gets its neighbours' edges recomputed.
-                e = maxy * 2
-                x = PosX - maxy
+                ' The flood covers columns PosX - radius to PosX + radius and rows PosY to PosY +
+                ' radius, so it only spreads downward. With radius 4 that is 9 columns by 5 rows.
+                ' Only Empty cells fill, but every cell in range gets its neighbours' edges
+                ' recomputed.
+                span = radius * 2
+                x = PosX - radius
                 y = PosY
-                For i = 0 To e
-                    For j = 0 To maxy
-                        If IsInAreal(x + i, y + j) Then
-                            If GetItem(x + i, y + j) = TileType.Empty Then
+                For i = 0 To span
+                    For j = 0 To radius
+                        If IsInArea(x + i, y + j) Then
+                            If GetTile(x + i, y + j) = TileType.Empty Then
                                 SetTile(x + i, y + j, TileType.Voda)
                             End If
-                            RevealNeighbors(x + i, y + j)
+                            UpdateNeighborEdges(x + i, y + j)
                         End If
                     Next
                 Next
 
             Case TileType.Dirt
                 PlaySound(SoundEffect.Zaval, False)
-                maxy = Session.NextRandom(1, 6)
-                Select Case maxy
+                radius = Session.NextRandom(1, 6)
+                Select Case radius
 
                     Case 1
                         If _platinumCount > 0 Then
                             ' Odd counts lose half rounded up: 7 gives 4.0. Even counts land on
                             ' .5, and CInt rounds to even, so 4 loses 2 but 6 loses 4.
-                            Height = CInt(_platinumCount / 2 + 0.5)
-                            _platinumCount -= Height
-                            Hud.AddMessage(String.Format(Translate(StringResolver.GetString(258557651)), 0 - Height), Brushes.Tomato, False)
+                            damage = CInt(_platinumCount / 2 + 0.5)
+                            _platinumCount -= damage
+                            Hud.AddMessage(String.Format(Translate(StringResolver.GetString(258557651)), 0 - damage), Brushes.Tomato, False)
                         End If
                     Case 2
                         If _goldCount > 0 Then
-                            Height = CInt(_goldCount / 2 + 0.5)
-                            _goldCount -= Height
-                            Hud.AddMessage(String.Format(Translate(StringResolver.GetString(258557683)), 0 - Height), Brushes.Tomato, False)
+                            damage = CInt(_goldCount / 2 + 0.5)
+                            _goldCount -= damage
+                            Hud.AddMessage(String.Format(Translate(StringResolver.GetString(258557683)), 0 - damage), Brushes.Tomato, False)
                         End If
                     Case 3
                         If _silverCount > 0 Then
-                            Height = CInt(_silverCount / 2 + 0.5)
-                            _silverCount -= Height
-                            Hud.AddMessage(String.Format(Translate(StringResolver.GetString(258557679)), 0 - Height), Brushes.Tomato, False)
+                            damage = CInt(_silverCount / 2 + 0.5)
+                            _silverCount -= damage
+                            Hud.AddMessage(String.Format(Translate(StringResolver.GetString(258557679)), 0 - damage), Brushes.Tomato, False)
                         End If
                 End Select
 
-                ' maxy is reused here. The metal loss above never reaches _health, because Height
+                ' radius is reused here. The metal loss above never reaches _health, because damage
                 ' is overwritten on the next line.
-                maxy = Session.NextRandom(1, 2)
-                Height = Session.NextRandom(1, 9) * maxy
-                Hud.AddMessage(String.Format(Translate(StringResolver.GetString(258557581)), 0 - Height), Brushes.Red, False)
-                e = maxy * 2
-                x = PosX - maxy
-                y = PosY - maxy
+                radius = Session.NextRandom(1, 2)
+                damage = Session.NextRandom(1, 9) * radius
+                Hud.AddMessage(String.Format(Translate(StringResolver.GetString(258557581)), 0 - damage), Brushes.Red, False)
+                span = radius * 2
+                x = PosX - radius
+                y = PosY - radius
 
-                For i = 0 To e
-                    For j = 0 To e
-                        If IsInAreal(x + i, y + j) Then
-                            If GetItem(x + i, y + j) = TileType.Empty Then
-                                ' maxy is reused as a one-in-four roll. The square's bounds were
-                                ' already fixed in e, x and y.
-                                maxy = Session.NextRandom(1, 4)
-                                If maxy = 1 Then
-                                    i2 = TileType.Nieco
+                For i = 0 To span
+                    For j = 0 To span
+                        If IsInArea(x + i, y + j) Then
+                            If GetTile(x + i, y + j) = TileType.Empty Then
+                                ' radius is reused as a one-in-four roll. The square's bounds were
+                                ' already fixed in span, x and y.
+                                radius = Session.NextRandom(1, 4)
+                                If radius = 1 Then
+                                    tile = TileType.Nieco
                                 Else
-                                    i2 = TileType.Dirt
+                                    tile = TileType.Dirt
                                 End If
-                                SetTile(x + i, y + j, i2)
+                                SetTile(x + i, y + j, tile)
                             End If
-                            RevealNeighbors(x + i, y + j)
+                            UpdateNeighborEdges(x + i, y + j)
                         End If
                     Next
                 Next
@@ -675,23 +677,23 @@ Friend NotInheritable Class MineGame
                 Else
                     SetTile(PosX, PosY, TileType.Zlato)
                 End If
-                maxy = Session.NextRandom(2, 5)
-                e = maxy * 2
-                x = PosX - maxy
-                y = PosY - maxy
-                For i = 0 To e
-                    For j = 0 To e
-                        If IsInAreal(x + i, y + j) Then
-                            i2 = GetItem(x + i, y + j)
+                radius = Session.NextRandom(2, 5)
+                span = radius * 2
+                x = PosX - radius
+                y = PosY - radius
+                For i = 0 To span
+                    For j = 0 To span
+                        If IsInArea(x + i, y + j) Then
+                            tile = GetTile(x + i, y + j)
                             ' Only Dirt and Nieco are affected; every other tile in the square
                             ' survives.
-                            Select Case i2
+                            Select Case tile
                                 Case TileType.Dirt
                                     SetTile(x + i, y + j, TileType.Empty)
                                 Case TileType.Nieco
                                     SetTile(x + i, y + j, TileType.QuestionMark)
                             End Select
-                            RevealNeighbors(x + i, y + j)
+                            UpdateNeighborEdges(x + i, y + j)
                         End If
                     Next
                 Next
@@ -699,20 +701,20 @@ Friend NotInheritable Class MineGame
                 SetItemState(TileType.Dynamit, False, False)
 
                 ' CInt rounds the straight-line distance: 4 across and 3 up gives 5, which means
-                ' 25 damage. Beyond 7, Height stays 0 and no message is shown.
+                ' 25 damage. Beyond 7, damage stays 0 and no message is shown.
                 i = CInt(Math.Sqrt(((_playerX - PosX) ^ 2) + ((_playerY - PosY) ^ 2)))
                 If i <= 3 Then
-                    Height = 50
+                    damage = 50
                 ElseIf i <= 5 Then
-                    Height = 25
+                    damage = 25
                 ElseIf i <= 7 Then
-                    Height = Session.NextRandom(2, 16)
+                    damage = Session.NextRandom(2, 16)
                 End If
-                If Height <> 0 Then _
-                Hud.AddMessage(String.Format(Translate(StringResolver.GetString(258557271)), 0 - Height), Brushes.Red, False)
+                If damage <> 0 Then _
+                Hud.AddMessage(String.Format(Translate(StringResolver.GetString(258557271)), 0 - damage), Brushes.Red, False)
         End Select
 
-        _health -= Height
+        _health -= damage
 
     End Sub
 
@@ -854,66 +856,66 @@ Friend NotInheritable Class MineGame
         End Select
     End Sub
 
-    Private Function ChooseTool(ByRef Disabled As Boolean, ByRef Text As String) As TileType
-        ' Twelve outcomes, one per item. Text names the item for the warning.
+    Private Function ChooseTool(ByRef owned As Boolean, ByRef name As String) As TileType
+        ' Twelve outcomes, one per item. name holds the item's name for the warning.
         Select Case Session.NextRandom(1, 12)
 
             Case 1
-                Text = Translate(StringResolver.GetString(258557095))
-                Disabled = _hasPickaxe
+                name = Translate(StringResolver.GetString(258557095))
+                owned = _hasPickaxe
                 Return TileType.Krompac
             Case 2
-                Text = Translate(StringResolver.GetString(258556752))
-                Disabled = _hasShovel
+                name = Translate(StringResolver.GetString(258556752))
+                owned = _hasShovel
                 Return TileType.Lopata
             Case 3
-                Text = Translate(StringResolver.GetString(258556767))
-                Disabled = _hasDrill
+                name = Translate(StringResolver.GetString(258556767))
+                owned = _hasDrill
                 Return TileType.Vrtak
             Case 4
-                Text = Translate(StringResolver.GetString(258556747))
-                Disabled = _torchOn
+                name = Translate(StringResolver.GetString(258556747))
+                owned = _torchOn
                 Return TileType.Fakla
             Case 5
-                Text = Translate(StringResolver.GetString(258556791))
-                Disabled = _lampOn
+                name = Translate(StringResolver.GetString(258556791))
+                owned = _lampOn
                 Return TileType.Lampa
             Case 6
-                Text = Translate(StringResolver.GetString(258556768))
-                Disabled = _hasBucket
+                name = Translate(StringResolver.GetString(258556768))
+                owned = _hasBucket
                 Return TileType.Vedro
             Case 7
-                Text = Translate(StringResolver.GetString(258556783))
-                Disabled = _hasPump
+                name = Translate(StringResolver.GetString(258556783))
+                owned = _hasPump
                 Return TileType.Pumpa
             Case 8
-                Text = Translate(StringResolver.GetString(258556696))
-                Disabled = _hasClover
+                name = Translate(StringResolver.GetString(258556696))
+                owned = _hasClover
                 Return TileType.Stvorlistok
             Case 9
-                Text = Translate(StringResolver.GetString(258556679))
-                Disabled = _dynamiteCount > 0
+                name = Translate(StringResolver.GetString(258556679))
+                owned = _dynamiteCount > 0
                 Return TileType.Dynamit
             Case 10
-                Text = Translate(StringResolver.GetString(258556724))
-                Disabled = _diamondCount > 0
+                name = Translate(StringResolver.GetString(258556724))
+                owned = _diamondCount > 0
                 Return TileType.Diamant
             Case 11
-                Text = Translate(StringResolver.GetString(258556706))
-                Disabled = _hasHammer
+                name = Translate(StringResolver.GetString(258556706))
+                owned = _hasHammer
                 Return TileType.Primak
             Case 12
-                Text = Translate(StringResolver.GetString(258556881))
-                Disabled = _hasRing
+                name = Translate(StringResolver.GetString(258556881))
+                owned = _hasRing
                 Return TileType.Prsten
             Case Else
-                Disabled = False
+                owned = False
                 Return TileType.Empty
         End Select
     End Function
 
     Friend Sub EnterBuilding()
-        Select Case GetItem(_playerX, _playerY)
+        Select Case GetTile(_playerX, _playerY)
             Case TileType.DvereNemoc
                 CurrentScreen = Localization.Screen.Nemocnica
 
@@ -946,16 +948,16 @@ Friend NotInheritable Class MineGame
         PlaySound(SoundEffect.DoorOpen, False)
     End Sub
 
-    Friend Function UseElevator(ByVal Height As Integer) As Boolean
-        ' Height is the row change. A target below _topFloor is refused and returns False.
-        If _topFloor < _playerY + Height Then
+    Friend Function UseElevator(ByVal rows As Integer) As Boolean
+        ' rows is the row change. A target below _lowestFloor is refused and returns False.
+        If _lowestFloor < _playerY + rows Then
             PlaySound(SoundEffect.NedaSa, False)
             Hud.AddMessage(StringResolver.GetString(258556850), Brushes.White, True)
             Exit Function
         End If
 
         ' Targets above row 3, the surface, return False without moving anything.
-        If _playerY + Height >= 3 Then
+        If _playerY + rows >= 3 Then
             ' Only rides that leave the surface cost 30.
             If _playerY = 3 Then
                 PlaySound(SoundEffect.Peniaze, False)
@@ -964,52 +966,52 @@ Friend NotInheritable Class MineGame
                 PlaySound(SoundEffect.Elevator, False)
             End If
 
-            Dim uy As Integer
-            Dim Joe As TileType
+            Dim newY As Integer
+            Dim tile As TileType
             If IsOnGround() Or _playerY - 1 = 3 Then
-                Joe = TileType.Obloha
+                tile = TileType.Obloha
             Else
-                Joe = TileType.Sachta
+                tile = TileType.Sachta
             End If
 
             ' The old three cells are cleared before the new cabin is drawn. On a one-row ride the
             ' two ranges overlap, and the new cabin must overwrite the old cells.
-            SetTile(41, _playerY - 1, Joe)
+            SetTile(41, _playerY - 1, tile)
             SetTile(41, _playerY, CByte(IIf(IsOnGround(), TileType.Obloha, TileType.Sachta)))
             SetTile(41, _playerY + 1, TileType.Sachta)
 
-            uy = _playerY + Height
+            newY = _playerY + rows
             ' The cabin top uses the outdoor sprite when the cabin sits on or just below the
             ' surface row.
-            If uy = 3 Or uy - 1 = 3 Then
-                Joe = TileType.VytahTopVonku
+            If newY = 3 Or newY - 1 = 3 Then
+                tile = TileType.VytahTopVonku
             Else
-                Joe = TileType.VytahTop
+                tile = TileType.VytahTop
             End If
 
-            SetTile(41, uy - 1, Joe)
-            SetTile(41, uy, TileType.Elevator)
-            SetTile(41, uy + 1, TileType.VytahSpodok)
+            SetTile(41, newY - 1, tile)
+            SetTile(41, newY, TileType.Elevator)
+            SetTile(41, newY + 1, TileType.VytahSpodok)
 
             Return True
         End If
     End Function
 
-    Friend Sub HandleElevator(ByVal State As Boolean)
-        Dim GoY As Integer
-        ' On the surface, State True walks to column 19. False rides down from column 41, or first
+    Friend Sub HandleElevator(ByVal up As Boolean)
+        Dim rows As Integer
+        ' On the surface, up True walks to column 19. False rides down from column 41, or first
         ' walks to the elevator at (41, 3).
         If IsOnGround() Then
-            If State Then
+            If up Then
                 If _playerX <> 19 Then
                     PlaySound(SoundEffect.WalkOut, False)
                     MoveTo(19, _playerY)
                 End If
             Else
                 If _playerX = 41 Then
-                    GoY = _topFloor - _playerY
-                    UseElevator(GoY)
-                    MoveTo(_playerX, _topFloor)
+                    rows = _lowestFloor - _playerY
+                    UseElevator(rows)
+                    MoveTo(_playerX, _lowestFloor)
                     ' Places the camera so the player sits on row 5 of the view.
                     GameModule.Board._offset = _playerY - 5
                 Else
@@ -1019,19 +1021,19 @@ Friend NotInheritable Class MineGame
             End If
         Else
             If _playerX = 41 Then
-                If State Then
+                If up Then
                     PlaySound(SoundEffect.Elevator, False)
                     ' Rides up to the surface row 3 and resets the camera to the top.
-                    GoY = _playerY - 3
-                    UseElevator(-GoY)
+                    rows = _playerY - 3
+                    UseElevator(-rows)
                     MoveTo(41, 3)
                     GameModule.Board._offset = 0
                 Else
-                    If Not _playerY = _topFloor Then
+                    If Not _playerY = _lowestFloor Then
                         PlaySound(SoundEffect.Elevator, False)
-                        GoY = _topFloor - _playerY
-                        UseElevator(GoY)
-                        MoveTo(_playerX, _topFloor)
+                        rows = _lowestFloor - _playerY
+                        UseElevator(rows)
+                        MoveTo(_playerX, _lowestFloor)
                         GameModule.Board._offset = _playerY - 5
                     End If
                 End If
@@ -1055,24 +1057,24 @@ Friend NotInheritable Class MineGame
         End If
     End Sub
 
-    Private Function GetItem(ByVal i As Integer, ByVal i2 As Integer) As TileType
+    Private Function GetTile(ByVal x As Integer, ByVal y As Integer) As TileType
         ' Row-major with 42 columns, so (5, 2) is index 89. There is no bounds check here;
-        ' IsInAreal gives the valid 42 by 126 range.
-        Return TileMap(i2 * 42 + i)
+        ' IsInArea gives the valid 42 by 126 range.
+        Return TileMap(y * 42 + x)
     End Function
 
-    Private Function IsInAreal(ByVal Indexx As Integer, ByVal IndexY As Integer) As Boolean
-        If IndexY < 0 Or IndexY >= 126 Then Return False
-        If Indexx < 0 Or Indexx >= 42 Then Return False
+    Private Function IsInArea(ByVal x As Integer, ByVal y As Integer) As Boolean
+        If y < 0 Or y >= 126 Then Return False
+        If x < 0 Or x >= 42 Then Return False
         Return True
     End Function
 
-    Friend Sub SetTile(ByVal Position As Integer, ByVal PositionY As Integer, ByVal Item As TileType)
-        TileMap(PositionY * 42 + Position) = Item
+    Friend Sub SetTile(ByVal x As Integer, ByVal y As Integer, ByVal tile As TileType)
+        TileMap(y * 42 + x) = tile
     End Sub
 
-    Friend Sub SetEdgeMask(ByVal i As Integer, ByVal i2 As Integer, ByVal Item As ItemKind)
-        SpriteMap(i2 * 42 + i) = Item
+    Friend Sub SetEdgeMask(ByVal x As Integer, ByVal y As Integer, ByVal edge As ItemKind)
+        SpriteMap(y * 42 + x) = edge
     End Sub
 
     Friend Function IsOnGround() As Boolean
@@ -1080,16 +1082,16 @@ Friend NotInheritable Class MineGame
         Return _playerY = 3
     End Function
 
-    Private Sub TileEffect_Complete(ByVal i As TileType, ByVal i2 As Integer, ByVal x3 As Integer) Handles TileEffect.OnScroll
-        CaughtTreasure(i, i2, x3)
+    Private Sub TileEffect_Complete(ByVal tile As TileType, ByVal x As Integer, ByVal y As Integer) Handles TileEffect.OnScroll
+        CaughtTreasure(tile, x, y)
         ' Disposed and cleared so the next dig can start a new effect.
         TileEffect.Dispose()
         TileEffect = Nothing
     End Sub
 
-    Private Sub Fuse_Complete(ByVal i As Integer, ByVal i2 As Integer) Handles Fuse.OnTime
+    Private Sub Fuse_Complete(ByVal x As Integer, ByVal y As Integer) Handles Fuse.OnTime
         PlaySound(SoundEffect.Vybuch, False)
-        TriggerHazard(i, i2, TileType.Dynamit)
+        TriggerHazard(x, y, TileType.Dynamit)
         Fuse.Dispose()
         ' Clearing Fuse lets UseDynamite light another charge.
         Fuse = Nothing

@@ -487,7 +487,7 @@ Partial Friend NotInheritable Class ScreenController
         rect.Y += lineHeight
         If DrawMenuItem(Localization.MenuAction.BuyElevator, brush, rect) Then Exit Sub
         Localization.Session.GetGraphics().DrawString(String.Format(Localization.Translate(StringResolver.GetString(258559341)), _
-            CStr((GameModule.Game._topFloor - 4) * Localization.FloorDepth) & Localization.DepthUnit, _
+            CStr((GameModule.Game._lowestFloor - 4) * Localization.FloorDepth) & Localization.DepthUnit, _
             CStr(10 * Localization.FloorDepth) & Localization.DepthUnit, _
             CStr(100) & Localization.Currency), currentFont, brush, rect, formatCenter)
         GameModule.Hud.DrawStats()
@@ -825,7 +825,7 @@ Partial Friend NotInheritable Class ScreenController
         Dim newHealth As Integer
         If action = Localization.MenuAction.BuyElevator Then
             amount = -100
-            GameModule.Game._topFloor += 10
+            GameModule.Game._lowestFloor += 10
         End If
         If action = Localization.MenuAction.NemUplne Or action = Localization.MenuAction.HospitalDay Then
             ' At health 10 or less, both full care and the day stay are refused with a message.
@@ -966,9 +966,9 @@ Partial Friend NotInheritable Class ScreenController
             Case Localization.MenuAction.BuyDynamit
                 Return GameModule.Game._money >= 300
             Case Localization.MenuAction.BuyElevator
-                ' Each purchase adds 10 to _topFloor. The item is disabled only when the value is
+                ' Each purchase adds 10 to _lowestFloor. The item is disabled only when the value is
                 ' exactly 120.
-                If GameModule.Game._topFloor = 120 OrElse GameModule.Game._money < 100 Then Return False
+                If GameModule.Game._lowestFloor = 120 OrElse GameModule.Game._money < 100 Then Return False
                 Return True
             Case Localization.MenuAction.NemUplne
                 ' Enabled below health 97 when money covers (100 - health) * 10. For example,

@@ -2,7 +2,7 @@ Option Explicit On
 Option Strict On
 
 ''' <summary>
-''' One-shot 300 ms timer that reports a tile and its coordinates. Start sets Game._unusedFlag;
+''' One-shot 300 ms timer that reports a tile and its coordinates. Start sets Game._digging;
 ''' the tick leaves it set, and DisposeResources clears it.
 ''' </summary>
 Public NotInheritable Class TileTimer : Implements IDisposable
@@ -33,14 +33,14 @@ Public NotInheritable Class TileTimer : Implements IDisposable
         xx = x
         yy = y
         wher = where
-        GameModule.Game._unusedFlag = True
+        GameModule.Game._digging = True
         tickTimer.Enabled = True
     End Sub
 
     Protected Sub DisposeResources(ByVal disposing As Boolean)
         If Not Me.disposed Then
             tickTimer.Dispose()
-            GameModule.Game._unusedFlag = False
+            GameModule.Game._digging = False
         End If
         Me.disposed = True
     End Sub

@@ -59,7 +59,7 @@ Public Class RuleTests
         NewGame()
         Dim roll As New FixedRandom
         GetType(GameScreen).GetField("_random", BindingFlags.NonPublic Or BindingFlags.Instance).SetValue(Localization.Session, roll)
-        Dim find As MethodInfo = GetType(MineGame).GetMethod("GetNahodnyItem", BindingFlags.NonPublic Or BindingFlags.Instance)
+        Dim find As MethodInfo = GetType(MineGame).GetMethod("GetRandomTile", BindingFlags.NonPublic Or BindingFlags.Instance)
         ' At (40, 4) every roll is shifted by 40 - 39 - 4 = -3.
         GameModule.Game.MoveTo(40, 4)
         Dim ranges As New Dictionary(Of Integer, TileType) From {
@@ -94,12 +94,12 @@ Public Class RuleTests
             For side As Integer = 0 To mask.Open.Length - 1 Step 2
                 GameModule.Game.SetTile(20 + mask.Open(side), 20 + mask.Open(side + 1), TileType.Empty)
             Next
-            GameModule.Game.RevealNeighbors(20, 19)
+            GameModule.Game.UpdateNeighborEdges(20, 19)
             Assert.Equal(mask.Kind, Localization.SpriteMap(20 * 42 + 20))
         Next
         Localization.SpriteMap(20 * 42 + 20) = ItemKind.LiquidFull
         GameModule.Game.SetTile(20, 20, TileType.Ramik)
-        GameModule.Game.RevealNeighbors(20, 19)
+        GameModule.Game.UpdateNeighborEdges(20, 19)
         Assert.Equal(ItemKind.LiquidFull, Localization.SpriteMap(20 * 42 + 20))
     End Sub
 
@@ -144,15 +144,15 @@ Public Class RuleTests
         Assert.False(GameModule.Game._hasShovel)
         Assert.Equal(50, GameModule.Game._money)
         GameModule.Game._money = 1000
-        GameModule.Game._topFloor = 120
+        GameModule.Game._lowestFloor = 120
         For i As Integer = 1 To 7
             Press(Keys.Down)
         Next
         Press(Keys.Enter)
         Assert.Equal(1000, GameModule.Game._money)
-        GameModule.Game._topFloor = 110
+        GameModule.Game._lowestFloor = 110
         Press(Keys.Enter)
-        Assert.Equal(120, GameModule.Game._topFloor)
+        Assert.Equal(120, GameModule.Game._lowestFloor)
         Assert.Equal(900, GameModule.Game._money)
         Press(Keys.Escape)
 
@@ -264,7 +264,7 @@ Public Class RuleTests
     End Sub
 
     <Fact>
-    Public Sub ElevatorRefusesToGoPastTheTopFloor()
+    Public Sub ElevatorRefusesToGoPastTheLowestFloor()
         NewGame()
         Press(Keys.End)
         Press(Keys.End)
