@@ -43,15 +43,15 @@ Friend Module Assets
         Return New Bitmap(24, 36)
     End Function
 
-    Friend Function GatherImage() As Bitmap
+    Friend Function TileImage() As Bitmap
         Return New Bitmap(240, 216)
     End Function
 
-    Friend Function GatherImageBackground() As Bitmap
+    Friend Function BackgroundImage() As Bitmap
         Return New Bitmap(512, 512)
     End Function
 
-    Friend Function GatherImageObrazky() As Bitmap
+    Friend Function EdgeImage() As Bitmap
         Return New Bitmap(120, 72)
     End Function
 

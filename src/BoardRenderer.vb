@@ -1,136 +1,136 @@
 Friend NotInheritable Class BoardRenderer
 
     'Budujem obraz viditelnej oblasti
-    Dim Screen As Bitmap    'Viditelna oblast
-    Dim Tmp As Graphics
+    Dim _view As Bitmap    'Viditelna oblast
+    Dim _graphics As Graphics
     Friend _tiles As Bitmap
-    Dim tmpBack As Bitmap   'Backgroundy
-    Dim tmpObrazky As Bitmap  'Tlacidla v obrazkoch
+    Dim _background As Bitmap   'Backgroundy
+    Dim _edgeSprites As Bitmap  'Tlacidla v obrazkoch
     Dim offset As Integer   'Posunutie o ktore posuvam Dim v obrazku
     Friend _offset As Integer  'O kolko sa pohlo nieco v X alebo Y
 
 
     Friend Sub New()
-        Screen = New Bitmap(1008, 820)
-        Tmp = Graphics.FromImage(Screen)
+        _view = New Bitmap(1008, 820)
+        _graphics = Graphics.FromImage(_view)
     End Sub
     Friend Sub LoadImages()
         'Vytvaram si priame objekty nahravania Tlacidiel s perom
 
-        Me._tiles = Assets.GatherImage()
-        Me.tmpBack = Assets.GatherImageBackground()
-        Me.tmpObrazky = Assets.GatherImageObrazky()
+        Me._tiles = Assets.TileImage()
+        Me._background = Assets.BackgroundImage()
+        Me._edgeSprites = Assets.EdgeImage()
     End Sub
 
-    Private Sub Level()
-        Dim Pix As Localization.TileType
-        Const WIDTH_MAP& = 41
+    Private Sub DrawLevel()
+        Dim tile As Localization.TileType
+        Const LAST_COLUMN& = 41
         UBound(Localization.TileMap, 1)
 
-        Const YAH& = 19
+        Const LAST_ROW& = 19
 
-        For k& = 0 To YAH
-            For m& = 0 To WIDTH_MAP
-                ' TileMap is row-major with 42 cells per row; for example, _offset 3, k 2, m 5
+        For row& = 0 To LAST_ROW
+            For col& = 0 To LAST_COLUMN
+                ' TileMap is row-major with 42 cells per row; for example, _offset 3, row 2, col 5
                 ' gives 5*42+5 = 215.
-                Dim pos& = (Me._offset + k) * 42 + m
+                Dim pos& = (Me._offset + row) * 42 + col
                 ' Any exception, such as pos past the end of TileMap, skips that cell and the loop
                 ' goes on.
                 Try
-                    Pix = Localization.TileMap(pos)
-                    Select Case Pix
+                    tile = Localization.TileMap(pos)
+                    Select Case tile
                         Case Localization.TileType.Dirt
                             'Nothing
                         Case Localization.TileType.Nieco
                             'Nothing
                         Case Else
-                            If Pix = Localization.TileType.Pumpa OrElse Pix = Localization.TileType.Stvorlistok OrElse Pix = Localization.TileType.Dynamit OrElse Pix = Localization.TileType.Diamant OrElse Pix = Localization.TileType.Prsten Then
+                            If tile = Localization.TileType.Pumpa OrElse tile = Localization.TileType.Stvorlistok OrElse tile = Localization.TileType.Dynamit OrElse tile = Localization.TileType.Diamant OrElse tile = Localization.TileType.Prsten Then
                                 ' For these kinds, tile 0 is drawn first, and the item's tile is
                                 ' then drawn over it.
-                                Me.DrawTile(0, m * 24, k * 36)        'zem zmazem
+                                Me.DrawTile(0, col * 24, row * 36)        'zem zmazem
                             End If
-                            Me.DrawTile(CByte(Pix), m * 24, k * 36)
+                            Me.DrawTile(CByte(tile), col * 24, row * 36)
                     End Select
                     'Overim rovno aj objekty
-                    If GameModule.Game.IsDiggable(Pix) Then
+                    If GameModule.Game.IsDiggable(tile) Then
                         'Ziskam mu kluc a posuniem obrazok
-                        Me.IsLegalTiles(pos, m * 24, k * 36)
+                        Me.DrawEdge(pos, col * 24, row * 36)
                     End If
 
                 Catch ex As Exception
                 End Try
-            Next m
-        Next k
+            Next col
+        Next row
 
     End Sub
 
-    Private Sub DrawTile(ByVal El As Integer, ByVal posX As Integer, ByVal posY As Integer)
+    Private Sub DrawTile(ByVal tile As Integer, ByVal posX As Integer, ByVal posY As Integer)
 
-        Dim Grafil As Rectangle
-        Grafil = New Rectangle()
-        ' The tile atlas holds 10 tiles per row, 24x36 each; El 23 reads from (72, 72).
-        Grafil.X = (El Mod 10) * 24
-        Grafil.Y = (El \ 10) * 36
-        Grafil.Width = 24
-        Grafil.Height = 36
-        Tmp.DrawImage(Me._tiles, posX, posY, Grafil, GraphicsUnit.Pixel)
+        Dim source As Rectangle
+        source = New Rectangle()
+        ' The tile atlas holds 10 tiles per row, 24x36 each; tile 23 reads from (72, 72).
+        source.X = (tile Mod 10) * 24
+        source.Y = (tile \ 10) * 36
+        source.Width = 24
+        source.Height = 36
+        _graphics.DrawImage(Me._tiles, posX, posY, source, GraphicsUnit.Pixel)
 
     End Sub 'DrawTile
 
-    Private Sub IsLegalTiles(ByVal keyO As Integer, ByVal posX As Integer, ByVal posY As Integer)
-        Dim el As Localization.ItemKind
-        el = Localization.SpriteMap(keyO)
+    Private Sub DrawEdge(ByVal index As Integer, ByVal posX As Integer, ByVal posY As Integer)
+        Dim edge As Localization.ItemKind
+        edge = Localization.SpriteMap(index)
         'Overim ci obrazok ktory chcem vykreslit nie je 9
-        If el = 9 Then Exit Sub
-        Dim Data As Rectangle
-        Data = New Rectangle
-        ' The item sheet holds 5 sprites per row; el 7 reads from (48, 36).
-        Data.X = (el Mod 5) * 24
-        Data.Y = (el \ 5) * 36
-        Data.Width = 24
-        Data.Height = 36
-        Tmp.DrawImage(Me.tmpObrazky, posX, posY, Data, GraphicsUnit.Pixel)
+        If edge = 9 Then Exit Sub
+        Dim source As Rectangle
+        source = New Rectangle
+        ' The item sheet holds 5 sprites per row; edge 7 reads from (48, 36).
+        source.X = (edge Mod 5) * 24
+        source.Y = (edge \ 5) * 36
+        source.Width = 24
+        source.Height = 36
+        _graphics.DrawImage(Me._edgeSprites, posX, posY, source, GraphicsUnit.Pixel)
     End Sub
 
-    Private Sub Backrounds()
+    Private Sub DrawBackground()
         Const Width& = 512
         Dim Height& = 512
-        Dim offY&, cyY&, cyX&, BackY&
+        Dim destY&, stripHeight&, stripWidth&, sourceY&
         ' The background moves 36 px per scrolled row and wraps on its 512 px height; _offset 20
         ' gives 720 Mod 512 = 208.
-        BackY = (Me._offset * 36) Mod Height 'Posunutie backgroudu
+        sourceY = (Me._offset * 36) Mod Height 'Posunutie backgroudu
         'Vykreslovanie zhora dole
-        Do While offY < 720
-            cyY = Height - BackY
-            cyX = Width
-            Dim src As New Rectangle(0, BackY, cyX, cyY)
+        Do While destY < 720
+            stripHeight = Height - sourceY
+            stripWidth = Width
+            Dim src As New Rectangle(0, sourceY, stripWidth, stripHeight)
             'Prvy šec v scope Width
-            Tmp.DrawImage(Me.tmpBack, 0, offY, src, GraphicsUnit.Pixel)
-            cyY = Height - BackY
-            cyX = 1008 - Width
-            src = New Rectangle(0, BackY, cyX, cyY)
+            _graphics.DrawImage(Me._background, 0, destY, src, GraphicsUnit.Pixel)
+            stripHeight = Height - sourceY
+            stripWidth = 1008 - Width
+            src = New Rectangle(0, sourceY, stripWidth, stripHeight)
             'Druhu šec rozdelim to zmensujem šír (cyx)
-            Tmp.DrawImage(Me.tmpBack, Width, offY, src, GraphicsUnit.Pixel)
-            offY += src.Height
-            BackY = 0
+            _graphics.DrawImage(Me._background, Width, destY, src, GraphicsUnit.Pixel)
+            destY += src.Height
+            sourceY = 0
             ' This shortens the last strip so the drawing stops at 720.
-            If offY + Height > 720 Then Height = 720 - offY
+            If destY + Height > 720 Then Height = 720 - destY
         Loop
-    End Sub 'Backrounds
+    End Sub 'DrawBackground
 
     Friend Sub Render()
         'Build final Pic
-        Me.Backrounds()
+        Me.DrawBackground()
         ' Tiles must come after the background so they cover it.
-        Me.Level()
-        Dim havesBackround&
+        Me.DrawLevel()
+        Dim shift&
 
         ' A whole-row _offset makes this 0, so the copy starts at the top of Screen.
-        havesBackround& = (Me._offset * 36) Mod 36 'Posunutie backgroudu
+        shift& = (Me._offset * 36) Mod 36 'Posunutie backgroudu
 
-        Dim obrKarty2 As New Rectangle(0, havesBackround, 1008, 720)
+        Dim source As New Rectangle(0, shift, 1008, 720)
 
-        Localization.Session.GetGraphics().DrawImage(Me.Screen, 0, 0, obrKarty2, GraphicsUnit.Pixel)
+        Localization.Session.GetGraphics().DrawImage(Me._view, 0, 0, source, GraphicsUnit.Pixel)
 
     End Sub
 
