@@ -29,8 +29,8 @@ Public NotInheritable Class HudOverlay
         ' Item grid has six 24x36 slots at a 33 px pitch. For example, 1008 - 33*6 = 810, giving
         ' columns 810, 843, 876, 909, 942, 975. The last slot ends at 999.
         Dim col1 As Integer = 1008 - (24 + gap) * 6
-        Dim posline1_Left As Integer = col1 + 24 + gap
-        Dim col3 As Integer = posline1_Left + 24 + gap
+        Dim col2 As Integer = col1 + 24 + gap
+        Dim col3 As Integer = col2 + 24 + gap
         Dim col4 As Integer = col3 + 24 + gap
         Dim col5 As Integer = col4 + 24 + gap
         Dim col6 As Integer = col5 + 24 + gap
@@ -43,7 +43,7 @@ Public NotInheritable Class HudOverlay
             Localization.Session.DrawGlyph(TileType.Lopata, col1, row1)
         End If
         If GameModule.Game._hasPickaxe Then
-            Localization.Session.DrawGlyph(TileType.Krompac, posline1_Left, row1)
+            Localization.Session.DrawGlyph(TileType.Krompac, col2, row1)
         End If
         If GameModule.Game._hasDrill Then
             Localization.Session.DrawGlyph(TileType.Vrtak, col3, row1)
@@ -66,7 +66,7 @@ Public NotInheritable Class HudOverlay
             End If
         End If
         If GameModule.Game._hasHammer Then
-            Localization.Session.DrawGlyph(TileType.Primak, posline1_Left, row2)
+            Localization.Session.DrawGlyph(TileType.Primak, col2, row2)
         End If
         If GameModule.Game._diamondCount > 0 Then
             Localization.Session.DrawGlyph(TileType.Diamant, col3, row2)
@@ -93,85 +93,84 @@ Public NotInheritable Class HudOverlay
 
         ' Text rows start at 722 and step by _lineHeight. The fourth row is used only by the
         ' fourth message.
-        Dim lz1_m_Top As Integer = 722
-        Dim lz2_m_Top As Integer = lz1_m_Top + _lineHeight
-        Dim lz3_m_Top As Integer = lz2_m_Top + _lineHeight
-        Dim lineLevel2_Top As Integer = lz3_m_Top + _lineHeight
+        Dim textRow1 As Integer = 722
+        Dim textRow2 As Integer = textRow1 + _lineHeight
+        Dim textRow3 As Integer = textRow2 + _lineHeight
+        Dim textRow4 As Integer = textRow3 + _lineHeight
 
         ' 800 serves as the width of the fourth message row, so from x=5 it stops at 805, just
         ' left of the first item column at 810.
-        Dim line1_Left As Integer = col1 - 10
+        Dim row4Width As Integer = col1 - 10
 
-        Dim line_Left As Integer = 5
-        Dim line_Widths As Integer = 400
-        Dim line1_Width As Integer = 550
+        Dim textLeft As Integer = 5
+        Dim figuresLeft As Integer = 400
+        Dim statusLeft As Integer = 550
         ' The first three message rows are 390 wide from x=5, ending at 395, before the resource
         ' figures at x=400.
-        Dim r1 As New Rectangle(line_Left, lz1_m_Top, line_Widths - 10, _lineHeight)
+        Dim rect As New Rectangle(textLeft, textRow1, figuresLeft - 10, _lineHeight)
 
         ' Index 0 is the oldest message, so the newest always appears lowest.
-        If _messages.Count > 0 Then Localization.Session.GetGraphics().DrawString(_messages(0).Text, _textFont, _messages(0).Fill, CType(r1, RectangleF), _format)
+        If _messages.Count > 0 Then Localization.Session.GetGraphics().DrawString(_messages(0).Text, _textFont, _messages(0).Fill, CType(rect, RectangleF), _format)
         If _messages.Count > 1 Then
-            r1.Y = lz2_m_Top
-            Localization.Session.GetGraphics().DrawString(_messages(1).Text, _textFont, _messages(1).Fill, CType(r1, RectangleF), _format)
+            rect.Y = textRow2
+            Localization.Session.GetGraphics().DrawString(_messages(1).Text, _textFont, _messages(1).Fill, CType(rect, RectangleF), _format)
         End If
         If _messages.Count > 2 Then
-            r1.Y = lz3_m_Top
-            Localization.Session.GetGraphics().DrawString(_messages(2).Text, _textFont, _messages(2).Fill, CType(r1, RectangleF), _format)
+            rect.Y = textRow3
+            Localization.Session.GetGraphics().DrawString(_messages(2).Text, _textFont, _messages(2).Fill, CType(rect, RectangleF), _format)
         End If
         If _messages.Count > 3 Then
-            r1.Y = lineLevel2_Top
-            r1.Width = line1_Left
-            Localization.Session.GetGraphics().DrawString(_messages(3).Text, _textFont, _messages(3).Fill, CType(r1, RectangleF), _format)
+            rect.Y = textRow4
+            rect.Width = row4Width
+            Localization.Session.GetGraphics().DrawString(_messages(3).Text, _textFont, _messages(3).Fill, CType(rect, RectangleF), _format)
         End If
         If Localization.DebugMode Then
-            r1.Y = lz1_m_Top
-            r1.Width = line_Widths - 10
-            Localization.Session.GetGraphics().DrawRectangle(Pens.Red, r1)
-            r1.Y = lz2_m_Top
-            Localization.Session.GetGraphics().DrawRectangle(Pens.Red, r1)
-            r1.Y = lz3_m_Top
-            Localization.Session.GetGraphics().DrawRectangle(Pens.Red, r1)
-            r1.Y = lineLevel2_Top
-            r1.Width = line1_Left
-            Localization.Session.GetGraphics().DrawRectangle(Pens.Red, r1)
+            rect.Y = textRow1
+            rect.Width = figuresLeft - 10
+            Localization.Session.GetGraphics().DrawRectangle(Pens.Red, rect)
+            rect.Y = textRow2
+            Localization.Session.GetGraphics().DrawRectangle(Pens.Red, rect)
+            rect.Y = textRow3
+            Localization.Session.GetGraphics().DrawRectangle(Pens.Red, rect)
+            rect.Y = textRow4
+            rect.Width = row4Width
+            Localization.Session.GetGraphics().DrawRectangle(Pens.Red, rect)
         End If
-        ' line_Widths is used here as the x position of the resource column.
-        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258562469)) + CStr(GameModule.Game._platinumCount), _textFont, Brushes.LightBlue, CSng(line_Widths), lz1_m_Top, _format)
-        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258562478)) + CStr(GameModule.Game._goldCount), _textFont, Brushes.Gold, CSng(line_Widths), lz2_m_Top, _format)
-        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258562139)) + CStr(GameModule.Game._silverCount), _textFont, Brushes.White, CSng(line_Widths), lz3_m_Top, _format)
+        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258562469)) + CStr(GameModule.Game._platinumCount), _textFont, Brushes.LightBlue, CSng(figuresLeft), textRow1, _format)
+        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258562478)) + CStr(GameModule.Game._goldCount), _textFont, Brushes.Gold, CSng(figuresLeft), textRow2, _format)
+        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258562139)) + CStr(GameModule.Game._silverCount), _textFont, Brushes.White, CSng(figuresLeft), textRow3, _format)
         If Localization.DebugMode Then
             ' Debug boxes are lineHeight squares marking only where each figure starts, not its
             ' full width.
-            Localization.Session.GetGraphics().DrawRectangle(Pens.Red, line_Widths, lz1_m_Top, _lineHeight, _lineHeight)
-            Localization.Session.GetGraphics().DrawRectangle(Pens.Red, line_Widths, lz2_m_Top, _lineHeight, _lineHeight)
-            Localization.Session.GetGraphics().DrawRectangle(Pens.Red, line_Widths, lz3_m_Top, _lineHeight, _lineHeight)
+            Localization.Session.GetGraphics().DrawRectangle(Pens.Red, figuresLeft, textRow1, _lineHeight, _lineHeight)
+            Localization.Session.GetGraphics().DrawRectangle(Pens.Red, figuresLeft, textRow2, _lineHeight, _lineHeight)
+            Localization.Session.GetGraphics().DrawRectangle(Pens.Red, figuresLeft, textRow3, _lineHeight, _lineHeight)
         End If
 
 
-        Dim hitBrush As Brush
+        Dim healthBrush As Brush
         ' Above 50 is lime, above 20 up to 50 is orange, and 20 or below is red.
         If GameModule.Game._health > 50 Then
-            hitBrush = Brushes.Lime
+            healthBrush = Brushes.Lime
         Else
             If GameModule.Game._health > 20 Then
-                hitBrush = Brushes.Orange
+                healthBrush = Brushes.Orange
             Else
-                hitBrush = Brushes.Red
+                healthBrush = Brushes.Red
             End If
         End If
-        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258562116)) + CStr(GameModule.Game._health) + StringResolver.GetString(258562165), _textFont, hitBrush, CSng(line1_Width), lz1_m_Top, _format)
-        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258562173)) + Format(GameModule.Game._money, StringResolver.GetString(258562155)) + Localization.Currency, _textFont, Brushes.ForestGreen, CSng(line1_Width), lz2_m_Top, _format)
+        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258562116)) + CStr(GameModule.Game._health) + StringResolver.GetString(258562165), _textFont, healthBrush, CSng(statusLeft), textRow1, _format)
+        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258562173)) + Format(GameModule.Game._money, StringResolver.GetString(258562155)) + Localization.Currency, _textFont, Brushes.ForestGreen, CSng(statusLeft), textRow2, _format)
         ' Levels up to 4 show 0. For example, level 7 shows 3 times Localization.FloorDepth.
         Dim lvl As Integer = 0
         If GameModule.Game._playerY > 4 Then
             lvl = GameModule.Game._playerY - 4
         End If
-        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258562077)) + CStr(lvl * Localization.FloorDepth) + Localization.DepthUnit, _textFont, Brushes.Sienna, CSng(line1_Width), lz3_m_Top, _format)
+        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258562077)) + CStr(lvl * Localization.FloorDepth) + Localization.DepthUnit, _textFont, Brushes.Sienna, CSng(statusLeft), textRow3, _format)
         If Localization.DebugMode Then
-            Localization.Session.GetGraphics().DrawRectangle(Pens.Red, line1_Width, lz1_m_Top, _lineHeight, _lineHeight)
-            Localization.Session.GetGraphics().DrawRectangle(Pens.Red, line1_Width, lz2_m_Top, _lineHeight, _lineHeight)
-            Localization.Session.GetGraphics().DrawRectangle(Pens.Red, line1_Width, lz3_m_Top, _lineHeight, _lineHeight)
+            Localization.Session.GetGraphics().DrawRectangle(Pens.Red, statusLeft, textRow1, _lineHeight, _lineHeight)
+            Localization.Session.GetGraphics().DrawRectangle(Pens.Red, statusLeft, textRow2, _lineHeight, _lineHeight)
+            Localization.Session.GetGraphics().DrawRectangle(Pens.Red, statusLeft, textRow3, _lineHeight, _lineHeight)
         End If
     End Sub
 
@@ -180,17 +179,17 @@ Public NotInheritable Class HudOverlay
     ''' checking for exactly 4 is enough to drop the oldest before appending.
     ''' </summary>
     Friend Sub AddMessage(message As String, brush As Brush, translate As Boolean)
-        Dim _logline As New HudMessage()
+        Dim entry As New HudMessage()
         If translate = True Then
-            _logline.Text = Localization.Translate(message)
+            entry.Text = Localization.Translate(message)
         Else
-            _logline.Text = message
+            entry.Text = message
         End If
-        _logline.Fill = brush
+        entry.Fill = brush
         If _messages.Count = 4 Then
             _messages.RemoveAt(0)
         End If
-        _messages.Add(_logline)
+        _messages.Add(entry)
     End Sub
 
     ''' <summary>
