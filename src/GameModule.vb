@@ -50,7 +50,7 @@ Friend Module GameModule
 
   Private Declare Function GetAsyncKeyState Lib "user32.dll" (ByVal vKey As Integer) As UShort
 
-  Friend Sub WaitForKeyRelease(ByRef mainWindow As GameWindow)
+  Friend Sub HideUntilKeyPressed(ByRef mainWindow As GameWindow)
 
     mainWindow.Visible = False
     ' The window stays hidden for at least one second. After that the key is polled every 200 ms
@@ -129,11 +129,11 @@ Friend Module GameModule
 
     ' Layout: a 4-byte format tag at offset 0, then two Int32 sizes at offsets 4 and 8 in
     ' BitConverter byte order, then the data from offset 12.
-    Dim mis() As Byte = {77, 73, 83, 65} '"MISA" megani identifikator
-    Dim start As String
-    Dim start_b() As Byte
-    Dim map() As Byte
-    Dim size_start_s As Integer
+    Dim tag() As Byte = {77, 73, 83, 65} '"MISA" megani identifikator
+    Dim status As String
+    Dim status_b() As Byte
+    Dim size_b() As Byte
+    Dim size_status As Integer
     Dim map_b() As Byte
     Dim size_map_s As Integer
     Dim all_b() As Byte
@@ -141,7 +141,7 @@ Friend Module GameModule
     ' On an exception the dialog is shown and the function returns its default value, False.
     Try
       With Game
-        start = StringResolver.GetString(258563359) & CurrentLanguage & StringResolver.GetString(258563334) &
+        status = StringResolver.GetString(258563359) & CurrentLanguage & StringResolver.GetString(258563334) &
                 ._playerX & StringResolver.GetString(258563334) &
                 ._playerY & StringResolver.GetString(258563334) &
                 ._platinumCount & StringResolver.GetString(258563334) &
@@ -168,10 +168,10 @@ Friend Module GameModule
                 ._dynamiteCount & StringResolver.GetString(258563334)
       End With
 
-      start_b = GzipCompress(System.Text.Encoding.ASCII.GetBytes(start))
+      status_b = GzipCompress(System.Text.Encoding.ASCII.GetBytes(status))
       ' UBound, not Length, goes into the header. LoadGame sizes its arrays and finds the map
       ' offset with the same convention, so both places must change together.
-      size_start_s = UBound(start_b)
+      size_status = UBound(status_b)
 
       map_b = GzipCompress(TileMap)
       size_map_s = UBound(map_b)
@@ -179,16 +179,16 @@ Friend Module GameModule
       ' The stored sizes are upper bounds, one less than the lengths, so this array holds the 12
       ' header bytes plus both full blocks. Example: 100 compressed status bytes and 200 map bytes
       ' give sizes 99 and 199, an upper bound of 311 and 312 bytes in all.
-      ReDim all_b(12 + size_start_s + size_map_s + 1)
-      mis.CopyTo(all_b, 0) 'skopirujem ID formatu
-      map = BitConverter.GetBytes(size_start_s)
-      map.CopyTo(all_b, 4) 'velkost start custom stringu, vypocitam preto aby som neriesil pripadne zaokruhlenie atd
-      map = BitConverter.GetBytes(size_map_s)
-      map.CopyTo(all_b, 8) 'velkost map
-      start_b.CopyTo(all_b, 12)
+      ReDim all_b(12 + size_status + size_map_s + 1)
+      tag.CopyTo(all_b, 0) 'skopirujem ID formatu
+      size_b = BitConverter.GetBytes(size_status)
+      size_b.CopyTo(all_b, 4) 'velkost start custom stringu, vypocitam preto aby som neriesil pripadne zaokruhlenie atd
+      size_b = BitConverter.GetBytes(size_map_s)
+      size_b.CopyTo(all_b, 8) 'velkost map
+      status_b.CopyTo(all_b, 12)
       ' The map block starts right after the status block. In the 100-byte example above it begins
       ' at offset 112.
-      map_b.CopyTo(all_b, 12 + size_start_s + 1)
+      map_b.CopyTo(all_b, 12 + size_status + 1)
       If WriteBytesFile(System.Windows.Forms.Application.StartupPath & "\" & PlayerName & ".map", all_b) = False Then Return False
 
       Return True
@@ -201,9 +201,9 @@ Friend Module GameModule
 
     Dim all_b() As Byte = Nothing
     Dim path As String = System.Windows.Forms.Application.StartupPath & "\" & PlayerName & ".map"
-    Dim start_b() As Byte
+    Dim status_b() As Byte
     Dim map_b() As Byte
-    Dim size_start, size_map As Integer
+    Dim size_status, size_map As Integer
     Dim s As String
     Dim sa() As String
 
@@ -215,17 +215,17 @@ Friend Module GameModule
 
       ' Offsets 4 and 8 match the layout written by SaveGame. A file shorter than 12 bytes throws
       ' here and ends in the Catch dialog.
-      size_start = BitConverter.ToInt32(all_b, 4)
+      size_status = BitConverter.ToInt32(all_b, 4)
       size_map = BitConverter.ToInt32(all_b, 8)
 
-      ReDim start_b(size_start)
-      Array.Copy(all_b, 12, start_b, 0, size_start) 'nascitam od 12 bytu lebo v 8 je velkost samotnej mapy, start_b ide od 0 do velkost
+      ReDim status_b(size_status)
+      Array.Copy(all_b, 12, status_b, 0, size_status) 'nascitam od 12 bytu lebo v 8 je velkost samotnej mapy, status_b ide od 0 do velkost
       ReDim map_b(size_map)
       ' The map block begins one byte past the stored status size, mirroring the offset used when
       ' saving.
-      Array.Copy(all_b, 12 + size_start + 1, map_b, 0, size_map)
+      Array.Copy(all_b, 12 + size_status + 1, map_b, 0, size_map)
 
-      all_b = GzipDecompress(start_b)
+      all_b = GzipDecompress(status_b)
       s = System.Text.Encoding.ASCII.GetString(all_b)
       ' The status string ends with a separator, so the split leaves an empty last element. The
       ' indexes below must follow the field order built in SaveGame.
@@ -334,7 +334,7 @@ Friend Module GameModule
     Dim i, size As Integer
     Dim top_b() As Byte
     Dim all_b() As Byte
-    Dim dlzka_a_b() As Byte = {77, 73, 83, 67}
+    Dim tag() As Byte = {77, 73, 83, 67}
 
     Try
       size = UBound(HighScores)
@@ -349,7 +349,7 @@ Friend Module GameModule
       ' The upper bound of top_b plus 4 gives room for exactly 4 tag bytes followed by the
       ' compressed table.
       ReDim all_b(UBound(top_b) + 4)
-      dlzka_a_b.CopyTo(all_b, 0)
+      tag.CopyTo(all_b, 0)
       top_b.CopyTo(all_b, 4)
       If WriteBytesFile(path, all_b) = False Then Return False
 
@@ -487,26 +487,26 @@ Friend Module GameModule
 
   End Sub
 
-  Friend Sub PlaySound(ByVal effect As SoundEffect, Optional ByVal sopec As Boolean = False)
+  Friend Sub PlaySound(ByVal effect As SoundEffect, Optional ByVal immediately As Boolean = False)
     Dim rnd As Integer = -1
 
     If Localization.Mode = GameMode.NoSound Then Exit Sub
 
     Static walkLeft As Boolean
-    Static x As Integer
-    Static last_e As SoundEffect
-    Static last_rnd As Integer
-    Dim time_zostanie As Integer
+    Static lastTick As Integer
+    Static lastEffect As SoundEffect
+    Static lastVariant As Integer
+    Dim delay As Integer
 
-    ' x and last_e remember the last sound actually played. A new sound is dropped until the delay
-    ' for that previous effect has passed. Example: after Vybuch at tick T, a Walk at T+500 is
-    ' skipped and one at T+700 plays. The time passed is taken modulo 2^32, so it stays right when
-    ' the tick count is negative or wraps.
-    time_zostanie = GetSoundDelay(effect, last_e, last_rnd)
+    ' lastTick and lastEffect remember the last sound actually played. A new sound is dropped until
+    ' the delay for that previous effect has passed. Example: after Vybuch at tick T, a Walk at
+    ' T+500 is skipped and one at T+700 plays. The time passed is taken modulo 2^32, so it stays
+    ' right when the tick count is negative or wraps.
+    delay = GetSoundDelay(effect, lastEffect, lastVariant)
 
-    ' sopec bypasses the wait. Dropped and skipped sounds return before the statics below are
+    ' immediately bypasses the wait. Dropped and skipped sounds return before the statics below are
     ' updated, so they do not restart the delay.
-    If ((CLng(Environment.TickCount) - x) And &HFFFFFFFFL) < time_zostanie And Not sopec Then Exit Sub
+    If ((CLng(Environment.TickCount) - lastTick) And &HFFFFFFFFL) < delay And Not immediately Then Exit Sub
 
     Select Case effect
       Case SoundEffect.NedaSa : Session.CreateSoundFromBuffer(Assets.CantDoSound, 0)
@@ -600,18 +600,18 @@ Friend Module GameModule
       Case Else : LogAndShowMessage(String.Format(StringResolver.GetString(258562894), effect.ToString), MsgBoxStyle.Critical, True)
     End Select
 
-    last_e = effect
-    last_rnd = rnd
-    x = Environment.TickCount
+    lastEffect = effect
+    lastVariant = rnd
+    lastTick = Environment.TickCount
 
   End Sub
 
-  Friend Function GetSoundDelay(ByVal novy As SoundEffect, ByVal stary As SoundEffect, ByVal rnd_stary As Integer) As Integer
+  Friend Function GetSoundDelay(ByVal newEffect As SoundEffect, ByVal lastEffect As SoundEffect, ByVal lastVariant As Integer) As Integer
 
     ' These three return 0, so they are never held back by what played before.
-    If novy = SoundEffect.Vybuch Or novy = SoundEffect.Zaval Or novy = SoundEffect.Pramen Then Return 0 'toto ma prednost (nechcem sa dostat doprdele do vybuchu
+    If newEffect = SoundEffect.Vybuch Or newEffect = SoundEffect.Zaval Or newEffect = SoundEffect.Pramen Then Return 0 'toto ma prednost (nechcem sa dostat doprdele do vybuchu
 
-    Select Case stary
+    Select Case lastEffect
       Case SoundEffect.Vybuch, SoundEffect.Zaval, SoundEffect.Pramen : Return 700
       Case SoundEffect.Voda : Return 400
       Case SoundEffect.Pumpuj, SoundEffect.Drill, SoundEffect.NasielNieco, SoundEffect.Mineral : Return 300

@@ -70,7 +70,7 @@ Friend NotInheritable Class GameWindow
                     Case Keys.Enter
                         GameModule.Game.EnterBuilding()
                     Case Keys.Oemtilde
-                        GameModule.WaitForKeyRelease(Me)
+                        GameModule.HideUntilKeyPressed(Me)
                     Case Keys.D
                         GameModule.Game.UseDynamite()
                 End Select
