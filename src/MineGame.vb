@@ -1082,7 +1082,7 @@ Friend NotInheritable Class MineGame
         Return _playerY = 3
     End Function
 
-    Private Sub TileEffect_Complete(ByVal tile As TileType, ByVal x As Integer, ByVal y As Integer) Handles TileEffect.OnScroll
+    Private Sub TileEffect_Complete(ByVal tile As TileType, ByVal x As Integer, ByVal y As Integer) Handles TileEffect.OnTime
         CaughtTreasure(tile, x, y)
         ' Disposed and cleared so the next dig can start a new effect.
         TileEffect.Dispose()

@@ -8,7 +8,7 @@ Option Strict On
 Public NotInheritable Class TileTimer : Implements IDisposable
 
     Private WithEvents tickTimer As Timer
-    Private xx, yy As Integer
+    Private tileX, tileY As Integer
     Private disposed As Boolean = False
 
     Public Sub New()
@@ -16,23 +16,23 @@ Public NotInheritable Class TileTimer : Implements IDisposable
         tickTimer.Interval = 300
     End Sub
 
-    Friend Event OnScroll As TileHandler
+    Friend Event OnTime As TileHandler
 
     Private Sub TimerTick(ByVal sender As Object, ByVal e As System.EventArgs) Handles tickTimer.Tick
         tickTimer.Enabled = False
-        RaiseEvent OnScroll(wher, xx, yy)
+        RaiseEvent OnTime(tile, tileX, tileY)
     End Sub
 
-    Private wher As Localization.TileType
+    Private tile As Localization.TileType
 
     ''' <summary>
     ''' A second Start before the tick overwrites the stored tile and coordinates, so only the
     ''' latest values are reported.
     ''' </summary>
     Friend Sub Start(ByVal where As Localization.TileType, ByVal x As Integer, ByVal y As Integer)
-        xx = x
-        yy = y
-        wher = where
+        tileX = x
+        tileY = y
+        tile = where
         GameModule.Game._digging = True
         tickTimer.Enabled = True
     End Sub
