@@ -45,9 +45,9 @@ Friend NotInheritable Class BoardRenderer
                             'Nothing
                         Case Else
                             If tile = Localization.TileType.Pumpa OrElse tile = Localization.TileType.Stvorlistok OrElse tile = Localization.TileType.Dynamit OrElse tile = Localization.TileType.Diamant OrElse tile = Localization.TileType.Prsten Then
-                                ' For these kinds, tile 0 is drawn first, and the item's tile is
-                                ' then drawn over it.
-                                Me.DrawTile(0, col * 24, row * 36)        'zem zmazem
+                                ' For these kinds, the Empty tile is drawn first, and the item's
+                                ' tile is then drawn over it.
+                                Me.DrawTile(Localization.TileType.Empty, col * 24, row * 36)        'zem zmazem
                             End If
                             Me.DrawTile(CByte(tile), col * 24, row * 36)
                     End Select
@@ -81,7 +81,7 @@ Friend NotInheritable Class BoardRenderer
         Dim edge As Localization.ItemKind
         edge = Localization.SpriteMap(index)
         'Overim ci obrazok ktory chcem vykreslit nie je 9
-        If edge = 9 Then Exit Sub
+        If edge = Localization.ItemKind.Hracia Then Exit Sub
         Dim source As Rectangle
         source = New Rectangle
         ' The item sheet holds 5 sprites per row; edge 7 reads from (48, 36).

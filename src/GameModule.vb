@@ -57,7 +57,7 @@ Friend Module GameModule
     ' until GetAsyncKeyState reports a non-zero state.
     Threading.Thread.Sleep(1000)
     Do
-      If GetAsyncKeyState(192) <> 0 Then
+      If GetAsyncKeyState(Keys.Oemtilde) <> 0 Then
         mainWindow.Visible = True
         Exit Do
       End If

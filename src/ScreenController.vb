@@ -458,31 +458,31 @@ Partial Friend NotInheritable Class ScreenController
         iconX = 200
         rect.Y += CInt(lineHeight * 1.5)
         If DrawMenuItem(Localization.MenuAction.BuyLopata, brush, rect) Then Exit Sub
-        Localization.Session.DrawGlyph(37, iconX, rect.Y)
+        Localization.Session.DrawGlyph(Localization.TileType.Lopata, iconX, rect.Y)
         Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258559730)) & CStr(100) & Localization.Currency, currentFont, brush, rect, formatCenter)
         rect.Y += lineHeight
         If DrawMenuItem(Localization.MenuAction.BuyKrompac, brush, rect) Then Exit Sub
-        Localization.Session.DrawGlyph(36, iconX, rect.Y)
+        Localization.Session.DrawGlyph(Localization.TileType.Krompac, iconX, rect.Y)
         Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258559720)) & CStr(150) & Localization.Currency, currentFont, brush, rect, formatCenter)
         rect.Y += lineHeight
         If DrawMenuItem(Localization.MenuAction.BuyVrtak, brush, rect) Then Exit Sub
-        Localization.Session.DrawGlyph(38, iconX, rect.Y)
+        Localization.Session.DrawGlyph(Localization.TileType.Vrtak, iconX, rect.Y)
         Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258559644)) & CStr(250) & Localization.Currency, currentFont, brush, rect, formatCenter)
         rect.Y += lineHeight
         If DrawMenuItem(Localization.MenuAction.BuyFakla, brush, rect) Then Exit Sub
-        Localization.Session.DrawGlyph(39, iconX, rect.Y)
+        Localization.Session.DrawGlyph(Localization.TileType.Fakla, iconX, rect.Y)
         Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258559667)) & CStr(100) & Localization.Currency, currentFont, brush, rect, formatCenter)
         rect.Y += lineHeight
         If DrawMenuItem(Localization.MenuAction.BuyLampa, brush, rect) Then Exit Sub
-        Localization.Session.DrawGlyph(40, iconX, rect.Y)
+        Localization.Session.DrawGlyph(Localization.TileType.Lampa, iconX, rect.Y)
         Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258559654)) & CStr(300) & Localization.Currency, currentFont, brush, rect, formatCenter)
         rect.Y += lineHeight
         If DrawMenuItem(Localization.MenuAction.BuyVedro, brush, rect) Then Exit Sub
-        Localization.Session.DrawGlyph(41, iconX, rect.Y)
+        Localization.Session.DrawGlyph(Localization.TileType.Vedro, iconX, rect.Y)
         Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258559327)) & CStr(200) & Localization.Currency, currentFont, brush, rect, formatCenter)
         rect.Y += lineHeight
         If DrawMenuItem(Localization.MenuAction.BuyDynamit, brush, rect) Then Exit Sub
-        Localization.Session.DrawGlyph(44, iconX, rect.Y)
+        Localization.Session.DrawGlyph(Localization.TileType.Dynamit, iconX, rect.Y)
         Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258559349)) & CStr(300) & Localization.Currency, currentFont, brush, rect, formatCenter)
         rect.Y += lineHeight
         If DrawMenuItem(Localization.MenuAction.BuyElevator, brush, rect) Then Exit Sub
