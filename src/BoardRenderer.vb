@@ -49,7 +49,7 @@ Friend NotInheritable Class BoardRenderer
                                 ' tile is then drawn over it.
                                 Me.DrawTile(Localization.TileType.Empty, col * 24, row * 36)        'zem zmazem
                             End If
-                            Me.DrawTile(CByte(tile), col * 24, row * 36)
+                            Me.DrawTile(tile, col * 24, row * 36)
                     End Select
                     'Overim rovno aj objekty
                     If GameModule.Game.IsDiggable(tile) Then

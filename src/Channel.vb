@@ -17,7 +17,6 @@ Friend NotInheritable Class Channel
         Return result
     End Function
     Friend Sub SetHandle(ByVal handle As System.IntPtr)
-        Me._handle = New IntPtr
         Me._handle = handle
     End Sub
     Friend Function GetHandle() As System.IntPtr

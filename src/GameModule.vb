@@ -251,17 +251,17 @@ Friend Module GameModule
         ._lowestFloor = CInt(sa(10))
         ._torchTimer = CInt(sa(11))
         ._lampTimer = CInt(sa(12))
-        ._hasPickaxe = CBool(IIf(sa(13) = "1", True, False))
-        ._hasShovel = CBool(IIf(sa(14) = "1", True, False))
-        ._hasDrill = CBool(IIf(sa(15) = "1", True, False))
-        ._torchOn = CBool(IIf(sa(16) = "1", True, False))
-        ._lampOn = CBool(IIf(sa(17) = "1", True, False))
-        ._hasBucket = CBool(IIf(sa(18) = "1", True, False))
-        ._hasPump = CBool(IIf(sa(19) = "1", True, False))
-        ._hasRing = CBool(IIf(sa(20) = "1", True, False))
-        ._hasCompass = CBool(IIf(sa(21) = "1", True, False))
-        ._hasHammer = CBool(IIf(sa(22) = "1", True, False))
-        ._hasClover = CBool(IIf(sa(23) = "1", True, False))
+        ._hasPickaxe = sa(13) = "1"
+        ._hasShovel = sa(14) = "1"
+        ._hasDrill = sa(15) = "1"
+        ._torchOn = sa(16) = "1"
+        ._lampOn = sa(17) = "1"
+        ._hasBucket = sa(18) = "1"
+        ._hasPump = sa(19) = "1"
+        ._hasRing = sa(20) = "1"
+        ._hasCompass = sa(21) = "1"
+        ._hasHammer = sa(22) = "1"
+        ._hasClover = sa(23) = "1"
         ._diamondCount = CInt(sa(24))
         ._dynamiteCount = CInt(sa(25))
       End With
@@ -317,7 +317,7 @@ Friend Module GameModule
         sa0 = Split(sa(i), StringResolver.GetString(258563334))
         HighScores(i)._score = CInt(sa0(0))
         HighScores(i)._name = sa0(1)
-        HighScores(i)._isWinner = CBool(IIf(sa0(2) = "1", True, False))
+        HighScores(i)._isWinner = sa0(2) = "1"
       Next
 
       Return True

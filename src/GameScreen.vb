@@ -37,8 +37,8 @@ Friend NotInheritable Class GameScreen
         ' The buffer is sized from the form's outer Size, which includes border and title bar, so
         ' it is at least as large as the client area set above.
         Me._buffer = New System.Drawing.Bitmap(Me._form.Size.Width, Me._form.Size.Height)
-        Me._pictureBox.Image = CType(Me._buffer, System.Drawing.Image)
-        Me._graphics = System.Drawing.Graphics.FromImage(CType(Me._buffer, System.Drawing.Image))
+        Me._pictureBox.Image = Me._buffer
+        Me._graphics = System.Drawing.Graphics.FromImage(Me._buffer)
         Me._graphics.TextRenderingHint = System.Drawing.Text.TextRenderingHint.AntiAlias
         Me.SetFont(StringResolver.GetString(258562391), 14, System.Drawing.FontStyle.Regular)
         If Localization.Mode <> GameMode.NoSound Then
@@ -53,7 +53,7 @@ Friend NotInheritable Class GameScreen
     ''' buffer since.
     ''' </summary>
     Friend Sub RefreshImage()
-        Me._pictureBox.Image = CType(Me._buffer, System.Drawing.Image)
+        Me._pictureBox.Image = Me._buffer
     End Sub
     Friend Sub SetFont(ByVal familyName As String, ByVal size As Integer, ByVal style As System.Drawing.FontStyle)
         ' The size is in pixels, not points, so text keeps the same pixel height at any screen
@@ -95,7 +95,7 @@ Friend NotInheritable Class GameScreen
         source.Y = (glyph \ 10) * 36
         source.Width = 24
         source.Height = 36
-        Me._graphics.DrawImage(CType(GameModule.Board._tiles, System.Drawing.Image), x, y, source, System.Drawing.GraphicsUnit.Pixel)
+        Me._graphics.DrawImage(GameModule.Board._tiles, x, y, source, System.Drawing.GraphicsUnit.Pixel)
     End Sub
     ''' <summary>
     ''' Static locals keep the counts between calls. The first call usually opens a window and
@@ -164,7 +164,6 @@ Friend NotInheritable Class GameScreen
         Dim result As FmodResult
         ' Versions are compared as plain numbers, and any value below this one is rejected.
         Const requiredVersion As Integer = &H44427
-        version = &H0
         result = SoundSystemFactory.CreateSystem(Me._soundSystem)
         If Me.CheckResult(result, True) Then
             Return False
@@ -182,7 +181,7 @@ Friend NotInheritable Class GameScreen
         If Me.CheckResult(result, True) Then
             Return False
         End If
-        If driverCount = &H0I Then
+        If driverCount = 0 Then
             Localization.LogAndShowMessage((Localization.Translate(StringResolver.GetString(258562362)) + StringResolver.GetString(258563470)) + Localization.Translate(StringResolver.GetString(258562498)), MsgBoxStyle.Exclamation, True)
             Localization.Mode = GameMode.NoSound
             Return False

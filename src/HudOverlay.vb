@@ -62,7 +62,7 @@ Public NotInheritable Class HudOverlay
         If GameModule.Game._dynamiteCount > 0 Then
             Localization.Session.DrawGlyph(TileType.Dynamit, col1, row2)
             If GameModule.Game._dynamiteCount > 1 Then
-                Localization.Session.GetGraphics().DrawString(CStr(GameModule.Game._dynamiteCount), _countFont, Brushes.Chartreuse, CSng(col1), row2 + 30, _format)
+                Localization.Session.GetGraphics().DrawString(CStr(GameModule.Game._dynamiteCount), _countFont, Brushes.Chartreuse, col1, row2 + 30, _format)
             End If
         End If
         If GameModule.Game._hasHammer Then
@@ -71,7 +71,7 @@ Public NotInheritable Class HudOverlay
         If GameModule.Game._diamondCount > 0 Then
             Localization.Session.DrawGlyph(TileType.Diamant, col3, row2)
             If GameModule.Game._diamondCount > 1 Then
-                Localization.Session.GetGraphics().DrawString(CStr(GameModule.Game._diamondCount), _countFont, Brushes.Chartreuse, CSng(col3), row2 + 30, _format)
+                Localization.Session.GetGraphics().DrawString(CStr(GameModule.Game._diamondCount), _countFont, Brushes.Chartreuse, col3, row2 + 30, _format)
             End If
         End If
         If GameModule.Game._hasRing Then
@@ -110,19 +110,19 @@ Public NotInheritable Class HudOverlay
         Dim rect As New Rectangle(textLeft, textRow1, figuresLeft - 10, _lineHeight)
 
         ' Index 0 is the oldest message, so the newest always appears lowest.
-        If _messages.Count > 0 Then Localization.Session.GetGraphics().DrawString(_messages(0).Text, _textFont, _messages(0).Fill, CType(rect, RectangleF), _format)
+        If _messages.Count > 0 Then Localization.Session.GetGraphics().DrawString(_messages(0).Text, _textFont, _messages(0).Fill, rect, _format)
         If _messages.Count > 1 Then
             rect.Y = textRow2
-            Localization.Session.GetGraphics().DrawString(_messages(1).Text, _textFont, _messages(1).Fill, CType(rect, RectangleF), _format)
+            Localization.Session.GetGraphics().DrawString(_messages(1).Text, _textFont, _messages(1).Fill, rect, _format)
         End If
         If _messages.Count > 2 Then
             rect.Y = textRow3
-            Localization.Session.GetGraphics().DrawString(_messages(2).Text, _textFont, _messages(2).Fill, CType(rect, RectangleF), _format)
+            Localization.Session.GetGraphics().DrawString(_messages(2).Text, _textFont, _messages(2).Fill, rect, _format)
         End If
         If _messages.Count > 3 Then
             rect.Y = textRow4
             rect.Width = row4Width
-            Localization.Session.GetGraphics().DrawString(_messages(3).Text, _textFont, _messages(3).Fill, CType(rect, RectangleF), _format)
+            Localization.Session.GetGraphics().DrawString(_messages(3).Text, _textFont, _messages(3).Fill, rect, _format)
         End If
         If Localization.DebugMode Then
             rect.Y = textRow1
@@ -136,9 +136,9 @@ Public NotInheritable Class HudOverlay
             rect.Width = row4Width
             Localization.Session.GetGraphics().DrawRectangle(Pens.Red, rect)
         End If
-        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258562469)) + CStr(GameModule.Game._platinumCount), _textFont, Brushes.LightBlue, CSng(figuresLeft), textRow1, _format)
-        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258562478)) + CStr(GameModule.Game._goldCount), _textFont, Brushes.Gold, CSng(figuresLeft), textRow2, _format)
-        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258562139)) + CStr(GameModule.Game._silverCount), _textFont, Brushes.White, CSng(figuresLeft), textRow3, _format)
+        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258562469)) + CStr(GameModule.Game._platinumCount), _textFont, Brushes.LightBlue, figuresLeft, textRow1, _format)
+        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258562478)) + CStr(GameModule.Game._goldCount), _textFont, Brushes.Gold, figuresLeft, textRow2, _format)
+        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258562139)) + CStr(GameModule.Game._silverCount), _textFont, Brushes.White, figuresLeft, textRow3, _format)
         If Localization.DebugMode Then
             ' Debug boxes are lineHeight squares marking only where each figure starts, not its
             ' full width.
@@ -159,14 +159,14 @@ Public NotInheritable Class HudOverlay
                 healthBrush = Brushes.Red
             End If
         End If
-        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258562116)) + CStr(GameModule.Game._health) + StringResolver.GetString(258562165), _textFont, healthBrush, CSng(statusLeft), textRow1, _format)
-        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258562173)) + Format(GameModule.Game._money, StringResolver.GetString(258562155)) + Localization.Currency, _textFont, Brushes.ForestGreen, CSng(statusLeft), textRow2, _format)
+        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258562116)) + CStr(GameModule.Game._health) + StringResolver.GetString(258562165), _textFont, healthBrush, statusLeft, textRow1, _format)
+        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258562173)) + Format(GameModule.Game._money, StringResolver.GetString(258562155)) + Localization.Currency, _textFont, Brushes.ForestGreen, statusLeft, textRow2, _format)
         ' Levels up to 4 show 0. For example, level 7 shows 3 times Localization.FloorDepth.
         Dim lvl As Integer = 0
         If GameModule.Game._playerY > 4 Then
             lvl = GameModule.Game._playerY - 4
         End If
-        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258562077)) + CStr(lvl * Localization.FloorDepth) + Localization.DepthUnit, _textFont, Brushes.Sienna, CSng(statusLeft), textRow3, _format)
+        Localization.Session.GetGraphics().DrawString(Localization.Translate(StringResolver.GetString(258562077)) + CStr(lvl * Localization.FloorDepth) + Localization.DepthUnit, _textFont, Brushes.Sienna, statusLeft, textRow3, _format)
         If Localization.DebugMode Then
             Localization.Session.GetGraphics().DrawRectangle(Pens.Red, statusLeft, textRow1, _lineHeight, _lineHeight)
             Localization.Session.GetGraphics().DrawRectangle(Pens.Red, statusLeft, textRow2, _lineHeight, _lineHeight)

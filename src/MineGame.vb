@@ -572,7 +572,7 @@ Friend NotInheritable Class MineGame
         Dim j As Integer
         ' damage starts at 0, so any path that does not set it leaves _health unchanged at the
         ' end.
-        Dim damage As Integer = Nothing
+        Dim damage As Integer
         Dim radius As Integer
         Dim x As Integer
         Dim y As Integer
@@ -977,7 +977,7 @@ Friend NotInheritable Class MineGame
             ' The old three cells are cleared before the new cabin is drawn. On a one-row ride the
             ' two ranges overlap, and the new cabin must overwrite the old cells.
             SetTile(41, _playerY - 1, tile)
-            SetTile(41, _playerY, CByte(IIf(IsOnGround(), TileType.Obloha, TileType.Sachta)))
+            SetTile(41, _playerY, If(IsOnGround(), TileType.Obloha, TileType.Sachta))
             SetTile(41, _playerY + 1, TileType.Sachta)
 
             newY = _playerY + rows

@@ -39,13 +39,13 @@ Public NotInheritable Class ScrollLayer
     End Sub
     ''' <summary>
     ''' Shifts the layer up by 36 pixels per unit of player depth before drawing. For example, depth
-    ''' 3 moves a layer at Y 800 to Y 692, and it is drawn because 692 is below 720 (&amp;H2D0).
+    ''' 3 moves a layer at Y 800 to Y 692, and it is drawn because 692 is below 720.
     ''' </summary>
     Friend Sub MoveUpAndDraw()
         Dim location As System.Drawing.Point
         location = Me._position
         location.Y -= GameModule.Board._offset * 36
-        If location.Y < &H2D0 Then
+        If location.Y < 720 Then
             Me.DrawAt(location)
         End If
     End Sub
@@ -57,6 +57,6 @@ Public NotInheritable Class ScrollLayer
     ''' This fails if no image has been set.
     ''' </summary>
     Friend Sub DrawAt(ByVal location As System.Drawing.Point)
-        Localization.Session.GetGraphics().DrawImage(CType(Me._image, System.Drawing.Image), location.X, location.Y, Me._image.Width, Me._image.Height)
+        Localization.Session.GetGraphics().DrawImage(Me._image, location.X, location.Y, Me._image.Width, Me._image.Height)
     End Sub
 End Class

@@ -7,7 +7,6 @@ Friend NotInheritable Class Sound
         Return NativeRelease(Me._handle)
     End Function
     Friend Sub SetHandle(ByVal handle As System.IntPtr)
-        Me._handle = New IntPtr
         Me._handle = handle
     End Sub
     Friend Function GetHandle() As System.IntPtr

@@ -15,7 +15,6 @@ Friend NotInheritable Class SoundSystem
     Friend Function CreateSound(ByVal data As Byte(), ByVal mode As SoundMode, ByVal info As NativeApiTable, ByRef sound As Sound) As FmodResult
         Dim handle As System.IntPtr
         Dim result As FmodResult
-        handle = Nothing
         result = NativeCreateSound(Me._handle, data, mode, info, handle)
         If result = FmodResult.FMOD_OK Then
             sound = New Sound
@@ -29,7 +28,6 @@ Friend NotInheritable Class SoundSystem
     Friend Function PlaySound(ByVal channelIndex As ChannelGroup, ByVal sound As Sound, ByVal paused As Boolean, ByRef channel As Channel) As FmodResult
         Dim handle As System.IntPtr
         Dim result As FmodResult
-        handle = Nothing
         result = NativePlaySound(Me._handle, channelIndex, sound.GetHandle(), If(paused, 1, 0), handle)
         If result = FmodResult.FMOD_OK Then
             channel = New Channel

@@ -3,8 +3,6 @@ Friend NotInheritable Class SoundSystemFactory
         Dim created As SoundSystem
         Dim handle As System.IntPtr
         Dim result As FmodResult
-        created = Nothing
-        handle = Nothing
         ' Only 32-bit processes pass this check. A 64-bit process gets FMOD_ERR_VERSION before the
         ' native library is called.
         If IntPtr.Size <> 4 Then
