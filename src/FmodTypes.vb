@@ -23,17 +23,17 @@ Friend Enum SoundFormat
     CD_Timelocation
 End Enum
 
-Friend Enum SecurityAttributes
+Friend Enum TimeUnit
     FMOD_TIMEUNIT_PCM = 2
 End Enum
 
 ''' <summary>
-''' Extra information for creating a sound, passed to the native call by reference. Length is the
-''' structure's own size and Version the length of the sound's data.
+''' Extra information for creating a sound, passed to the native call by reference. Size is the
+''' structure's own size and DataLength the length of the sound's data.
 ''' </summary>
-Friend Structure NativeApiTable
-    Friend Length As Integer
-    Friend Version As Integer
+Friend Structure CreateSoundInfo
+    Friend Size As Integer
+    Friend DataLength As Integer
     Friend Context As SoundFormat
-    Friend Attributes As SecurityAttributes
+    Friend Unit As TimeUnit
 End Structure

@@ -199,14 +199,14 @@ Friend NotInheritable Class GameScreen
     ''' Errors here are reported but leave the sound mode unchanged.
     ''' </summary>
     Friend Sub CreateSoundFromBuffer(ByRef buffer As Byte(), ByVal channelIndex As Integer)
-        Dim info As NativeApiTable
-        info = New NativeApiTable
-        ' Length is set to the structure's own marshalled size. Version is given the buffer's byte
+        Dim info As CreateSoundInfo
+        info = New CreateSoundInfo
+        ' Size is set to the structure's own marshalled size. DataLength is given the buffer's byte
         ' length.
-        info.Length = Marshal.SizeOf(info)
+        info.Size = Marshal.SizeOf(info)
         info.Context = SoundFormat.CD_Timelocation
-        info.Attributes = SecurityAttributes.FMOD_TIMEUNIT_PCM
-        info.Version = buffer.Length
+        info.Unit = TimeUnit.FMOD_TIMEUNIT_PCM
+        info.DataLength = buffer.Length
         Dim result As FmodResult
         result = Me._soundSystem.CreateSound(buffer, SoundMode.FMOD_SOFTWARE, info, Me._sound)
         If Me.CheckResult(result, False) Then

@@ -12,7 +12,7 @@ Friend NotInheritable Class SoundSystem
     ''' <summary>
     ''' The buffer holds the sound's data; on success, sound wraps the new native handle.
     ''' </summary>
-    Friend Function CreateSound(ByVal data As Byte(), ByVal mode As SoundMode, ByVal info As NativeApiTable, ByRef sound As Sound) As FmodResult
+    Friend Function CreateSound(ByVal data As Byte(), ByVal mode As SoundMode, ByVal info As CreateSoundInfo, ByRef sound As Sound) As FmodResult
         Dim handle As System.IntPtr
         Dim result As FmodResult
         result = NativeCreateSound(Me._handle, data, mode, info, handle)
@@ -44,6 +44,6 @@ Friend NotInheritable Class SoundSystem
     Private Declare Function NativeGetVersion Lib "fmodex" Alias "FMOD_System_GetVersion" (ByVal system As System.IntPtr, ByRef version As UInteger) As FmodResult
     Private Declare Function NativeGetNumDrivers Lib "fmodex" Alias "FMOD_System_GetNumDrivers" (ByVal system As System.IntPtr, ByRef numDrivers As Integer) As FmodResult
     Private Declare Function NativeInit Lib "fmodex" Alias "FMOD_System_Init" (ByVal system As System.IntPtr, ByVal maxChannels As Integer, ByVal flags As PlaybackMode, ByVal extraDriverData As System.IntPtr) As FmodResult
-    Private Declare Function NativeCreateSound Lib "fmodex" Alias "FMOD_System_CreateSound" (ByVal system As System.IntPtr, ByVal data As Byte(), ByVal mode As SoundMode, ByRef info As NativeApiTable, ByRef sound As System.IntPtr) As FmodResult
+    Private Declare Function NativeCreateSound Lib "fmodex" Alias "FMOD_System_CreateSound" (ByVal system As System.IntPtr, ByVal data As Byte(), ByVal mode As SoundMode, ByRef info As CreateSoundInfo, ByRef sound As System.IntPtr) As FmodResult
     Private Declare Function NativePlaySound Lib "fmodex" Alias "FMOD_System_PlaySound" (ByVal system As System.IntPtr, ByVal channelIndex As ChannelGroup, ByVal sound As System.IntPtr, ByVal paused As Integer, ByRef channel As System.IntPtr) As FmodResult
 End Class
