@@ -1,5 +1,5 @@
 ''' <summary>
-''' One short test a job, through the game's own key routing and frame loop.
+''' What the player does, each driven through the game's own key routing and frame loop.
 ''' </summary>
 Public Class JobTests
     Implements IDisposable

@@ -1,7 +1,7 @@
 Imports System.Reflection
 
 ''' <summary>
-''' The rules, branches and error paths that the jobs rest on.
+''' The rules, branches and error paths that the player's actions rest on.
 ''' </summary>
 Public Class RuleTests
     Implements IDisposable
