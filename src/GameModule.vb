@@ -135,7 +135,7 @@ Friend Module GameModule
     Dim size_b() As Byte
     Dim size_status As Integer
     Dim map_b() As Byte
-    Dim size_map_s As Integer
+    Dim size_map As Integer
     Dim all_b() As Byte
 
     ' On an exception the dialog is shown and the function returns its default value, False.
@@ -174,16 +174,16 @@ Friend Module GameModule
       size_status = UBound(status_b)
 
       map_b = GzipCompress(TileMap)
-      size_map_s = UBound(map_b)
+      size_map = UBound(map_b)
 
       ' The stored sizes are upper bounds, one less than the lengths, so this array holds the 12
       ' header bytes plus both full blocks. Example: 100 compressed status bytes and 200 map bytes
       ' give sizes 99 and 199, an upper bound of 311 and 312 bytes in all.
-      ReDim all_b(12 + size_status + size_map_s + 1)
+      ReDim all_b(12 + size_status + size_map + 1)
       tag.CopyTo(all_b, 0) 'skopirujem ID formatu
       size_b = BitConverter.GetBytes(size_status)
       size_b.CopyTo(all_b, 4) 'velkost start custom stringu, vypocitam preto aby som neriesil pripadne zaokruhlenie atd
-      size_b = BitConverter.GetBytes(size_map_s)
+      size_b = BitConverter.GetBytes(size_map)
       size_b.CopyTo(all_b, 8) 'velkost map
       status_b.CopyTo(all_b, 12)
       ' The map block starts right after the status block. In the 100-byte example above it begins
