@@ -22,8 +22,8 @@ Friend NotInheritable Class GameWindow
         End If
         Select Case Localization.CurrentScreen
             Case Localization.Screen.Game
-                ' Keys are ignored while animating, not queued, and CheckGameState does not run
-                ' for them.
+                ' Keys are ignored while a dig is under way, not queued, and CheckGameState does not
+                ' run for them.
                 If GameModule.Game._digging Then
                     Return
                 End If

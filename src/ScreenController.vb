@@ -196,7 +196,7 @@ Partial Friend NotInheritable Class ScreenController
         Next
         'rozmer panelu pre text
         dialogWidth = widest + 60
-        ' In VB the = comparison treats Nothing as equal to String.Empty. So with no addressee,
+        ' In VB the = comparison treats Nothing as equal to String.Empty. So with no caption,
         ' its row takes no space.
         If dialogCaption = String.Empty Then
             captionTop = 0 : captionHeight = 0
@@ -204,7 +204,7 @@ Partial Friend NotInheritable Class ScreenController
             captionTop = 10 : captionHeight = smallFont.Height
         End If
         textTop = captionTop + captionHeight + 20
-        ' Panel layout is measured from the panel top. With an addressee it runs: addressee at 10,
+        ' Panel layout is measured from the panel top. With a caption it runs: caption at 10,
         ' its height H, a 20 gap, n text lines of H each, a 30 gap, a button 1.5H tall, then a 15
         ' bottom margin. For example, H = 20 and n = 2 give text at 50, the button at 120 and a
         ' total height of 165.
