@@ -130,7 +130,7 @@ Friend Module GameModule
     ' Layout: a 4-byte format tag at offset 0, then two Int32 sizes at offsets 4 and 8 in
     ' BitConverter byte order, then the data from offset 12.
     Dim tag() As Byte = {77, 73, 83, 65} '"MISA" megani identifikator
-    Dim status As String
+    Dim statusText As String
     Dim status_b() As Byte
     Dim size_b() As Byte
     Dim size_status As Integer
@@ -141,7 +141,7 @@ Friend Module GameModule
     ' On an exception the dialog is shown and the function returns its default value, False.
     Try
       With Game
-        status = StringResolver.GetString(258563359) & CurrentLanguage & StringResolver.GetString(258563334) &
+        statusText = StringResolver.GetString(258563359) & CurrentLanguage & StringResolver.GetString(258563334) &
                 ._playerX & StringResolver.GetString(258563334) &
                 ._playerY & StringResolver.GetString(258563334) &
                 ._platinumCount & StringResolver.GetString(258563334) &
@@ -168,7 +168,7 @@ Friend Module GameModule
                 ._dynamiteCount & StringResolver.GetString(258563334)
       End With
 
-      status_b = GzipCompress(System.Text.Encoding.ASCII.GetBytes(status))
+      status_b = GzipCompress(System.Text.Encoding.ASCII.GetBytes(statusText))
       ' UBound, not Length, goes into the header. LoadGame sizes its arrays and finds the map
       ' offset with the same convention, so both places must change together.
       size_status = UBound(status_b)
